@@ -1,0 +1,3 @@
+Partial Public Class DayBoxAppointmentControl
+
+End Class

@@ -1,0 +1,209 @@
+Imports TORTERIO.XMLStructure
+
+''' <summary>
+''' Shared database helpers; each call runs its statements separately, with no transaction around
+''' them.
+''' </summary>
+Public Class IFCExtensions
+
+    Public Shared Function GetIfcProjectNameID(ds As TORTERIODataSource) As DataTable
+        Dim strSQL = $"Select ifcproject.IFC_PROJECT_ID, ifcproject.NAME from fmsProjectIfcProject ifcproject"
+        Dim returnDT = ds.RunQuery(strSQL)
+        Return returnDT
+    End Function
+
+    ''' <summary>
+    ''' Left joins keep every FMS project, with null IFC columns when unassigned; a project assigned
+    ''' to several IFC projects appears once per assignment.
+    ''' </summary>
+    Public Shared Function GetIfcOverview(ds As TORTERIODataSource) As DataTable
+        Dim strSQL = $"select 
+                        fmsproj.Name,
+                        ifcproj.NAME, 
+                        ifcproj.CRDAT,
+                        ifcproj.CRUID,
+                        ifcproj.CHDAT,
+                        ifcproj.CHUID,
+                        fmsproj.id,
+                        ifcproj.ifc_project_id
+                    from fmsProject fmsproj 
+                    left join dbo.fmsProjectIfcProjectAssign ifcprojassign on fmsproj.Id = ifcprojassign.FMS_PROJECT_ID
+                    left join dbo.fmsProjectIfcProject ifcproj on ifcprojassign.IFC_PROJECT_ID = ifcproj.IFC_PROJECT_ID"
+        Dim returnDT = ds.RunQuery(strSQL)
+        Return returnDT
+    End Function
+
+    Public Shared Function GetIfcProjects(ds As TORTERIODataSource) As DataTable
+        Dim strSQL = $"select
+                        fmsproj.*
+                    from fmsProjectIfcProject fmsproj"
+        Dim returnDt = ds.RunQuery(strSQL)
+        Return returnDt
+    End Function
+
+    ''' <summary>
+    ''' Models without a colour still appear with null assign columns; a model with several Color
+    ''' rows appears once per row.
+    ''' </summary>
+    Public Shared Function GetIfcModelsForProjectId(ds As TORTERIODataSource, projId As Guid) As DataTable
+        Dim strSQL = $"select
+                        *
+                    from fmsProjectIfcModel fmsproj
+                    left join T_IFC_ASSIGN IfcAssign on IfcAssign.ModelID = fmsproj.IFC_MODEL_ID AND IfcAssign.ASSIGN_TYPE = 'Color'
+                    where fmsproj.IFC_PROJECT_ID = @projid"
+        Dim returnDt = ds.RunQuery(strSQL, ds.GetNewParameter("@projid", projId))
+        Return returnDt
+    End Function
+
+    ''' <summary>
+    ''' Filtering on ifcproj drops assignments whose IFC project row is missing; Name is null when
+    ''' the FMS project is missing.
+    ''' </summary>
+    Public Shared Function GetFmsNodesForProjectId(ds As TORTERIODataSource, projId As Guid) As DataTable
+        Dim strSQL = $"select
+                        ifcassign.IFC_PROJECT_ID,FMS_PROJECT_ID,fmsproj.Name
+                    from fmsProjectIfcProjectAssign ifcassign
+                    left join fmsProjectIfcProject ifcproj on ifcassign.IFC_PROJECT_ID = ifcproj.IFC_PROJECT_ID
+                    left join fmsProject fmsproj on fmsproj.Id = ifcassign.FMS_PROJECT_ID
+                    where ifcproj.IFC_PROJECT_ID = @projectid"
+        Dim returnDt = ds.RunQuery(strSQL, ds.GetNewParameter("projectid", projId))
+        Return returnDt
+    End Function
+
+    ''' <summary>
+    ''' Adds a new row on every call without checking for an existing pair, so repeated calls create
+    ''' duplicates.
+    ''' </summary>
+    Public Shared Sub AssignFmsProjToIfcId(ds As TORTERIODataSource, ifcProjectId As Guid, fmsProjectId As Integer)
+        Dim SQL = $"insert into fmsProjectIfcProjectAssign (ASSIGN_UID, IFC_PROJECT_ID, FMS_PROJECT_ID, CRUID, CRDAT)
+                    values (@guid, @ifcProjectId,@fmsProjectId,@crUid,@crDat);"
+        Dim userid = TORTERIO.PlugInLib.PlugInManager.Instance.SecurityProvider.CurrentUser.ID
+        Dim paras = New List(Of System.Data.Common.DbParameter)
+        paras.Add(ds.GetNewParameter("@guid", Guid.NewGuid()))
+        paras.Add(ds.GetNewParameter("@ifcProjectId", ifcProjectId))
+        paras.Add(ds.GetNewParameter("@fmsProjectId", fmsProjectId))
+        paras.Add(ds.GetNewParameter("@crUid", userid))
+        paras.Add(ds.GetNewParameter("@crDat", DateTime.Now))
+        ds.RunQuery(SQL, paras.ToArray)
+    End Sub
+
+    ''' <summary>
+    ''' Removes every row for the pair, duplicates included.
+    ''' </summary>
+    Public Shared Sub DeleteAssignFmsProjToIfcId(ds As TORTERIODataSource, ifcProjectId As Guid, fmsProjectId As Integer)
+        Dim SQL = $"delete
+                    from fmsProjectIfcProjectAssign
+                    where IFC_PROJECT_ID = @ifcprojId AND FMS_PROJECT_ID = @fmsprojId"
+        Dim paras = New List(Of System.Data.Common.DbParameter)
+        paras.Add(ds.GetNewParameter("@ifcprojId", ifcProjectId))
+        paras.Add(ds.GetNewParameter("@fmsprojId", fmsProjectId))
+        ds.RunQuery(SQL, paras.ToArray)
+    End Sub
+
+    ''' <summary>
+    ''' The id is generated by newid() in the database and not returned, so callers must reread the
+    ''' projects to find it.
+    ''' </summary>
+    Public Shared Sub CreateIfcProject(ds As TORTERIODataSource, name As String, description As String)
+        Dim strSql = $"insert into fmsProjectIfcProject (IFC_PROJECT_ID, NAME, DESCRIPTION, CRUID, CRDAT, CHUID, CHDAT, END_DATE)
+                    values (newid(), @Name, @description, @CRUID, @CHDAT, @CRUID,@CHDAT,@EndDate);"
+        Dim userid = TORTERIO.PlugInLib.PlugInManager.Instance.SecurityProvider.CurrentUser.ID
+        Dim paras = New List(Of System.Data.Common.DbParameter)
+        paras.Add(ds.GetNewParameter("@Name", name))
+        paras.Add(ds.GetNewParameter("@description", description))
+        paras.Add(ds.GetNewParameter("@CRUID", userid))
+        paras.Add(ds.GetNewParameter("@CRDAT", DateTime.Now))
+        paras.Add(ds.GetNewParameter("@CHUID", userid))
+        paras.Add(ds.GetNewParameter("@CHDAT", DateTime.Now))
+        paras.Add(ds.GetNewParameter("@EndDate", DateTime.MaxValue))
+        ds.RunQuery(strSql, paras.ToArray)
+    End Sub
+
+    ''' <summary>
+    ''' Deletes only the project row; its models, files and assignments are not touched here.
+    ''' </summary>
+    Public Shared Sub DeleteIfcProject(ds As TORTERIODataSource, ifcProjectId As Guid)
+        Dim strSQL = $"delete
+                    from fmsProjectIfcProject
+                    where IFC_PROJECT_ID = @projectId"
+        ds.RunQuery(strSQL, ds.GetNewParameter("@projectId", ifcProjectId))
+    End Sub
+
+    ''' <summary>
+    ''' The id is generated here so it can be returned; VERSION_NUM starts at 0.
+    ''' </summary>
+    Public Shared Function CreateIfcModel(ds As TORTERIODataSource, ifcProjectId As Guid, modelName As String, displayName As String, description As String, defaultVisible As Boolean) As Guid
+        Dim SQLQuery = $"insert into fmsProjectIfcModel (IFC_MODEL_ID, IFC_PROJECT_ID, NAME, DISPLAY_NAME, DESCRIPTION, IS_VISIBLE, VERSION_NUM, CRUID, CRDAT, CHUID, CHDAT, END_DATE)
+                    values (@GUID, @ifcProjId,@modelName,@displayName,@description,@Visible,@versionN,@CRUID,@CRDAT,@CHUID,@CHDAT,@endDate);"
+        Dim userid = TORTERIO.PlugInLib.PlugInManager.Instance.SecurityProvider.CurrentUser.ID
+        Dim paras = New List(Of System.Data.Common.DbParameter)
+        Dim modelGuid As Guid = Guid.NewGuid
+        paras.Add(ds.GetNewParameter("@GUID", modelGuid))
+        paras.Add(ds.GetNewParameter("@ifcProjId", ifcProjectId))
+        paras.Add(ds.GetNewParameter("@modelName", modelName))
+        paras.Add(ds.GetNewParameter("@displayName", displayName))
+        paras.Add(ds.GetNewParameter("@description", description))
+        paras.Add(ds.GetNewParameter("@versionN", 0))
+        paras.Add(ds.GetNewParameter("@CRUID", userid))
+        paras.Add(ds.GetNewParameter("@CRDAT", DateTime.Now))
+        paras.Add(ds.GetNewParameter("@CHUID", userid))
+        paras.Add(ds.GetNewParameter("@CHDAT", DateTime.Now))
+        paras.Add(ds.GetNewParameter("@endDate", DateTime.MaxValue))
+        paras.Add(ds.GetNewParameter("@Visible", defaultVisible))
+        ds.RunQuery(SQLQuery, paras.ToArray)
+        Return modelGuid
+
+    End Function
+
+    ''' <summary>
+    ''' Files match by model id and a name starting with modelName + ".ifc-processed", e.g.
+    ''' "Haus.ifc-processed_2"; % or _ inside modelName act as LIKE wildcards. Colour rows are not
+    ''' deleted.
+    ''' </summary>
+    Public Shared Sub DeleteIfcModel(ds As TORTERIODataSource, ifcProjectID As Guid, modelID As Guid, modelName As String)
+        Dim strSqlDeleteModel = $"delete from fmsProjectIfcModel
+                    where IFC_PROJECT_ID = @ifcProjId and IFC_MODEL_ID = @modelGuid"
+
+        Dim strSqlDeleteModelFiles = $"delete from fmsProjectIfcModelFile
+                    where FILE_NAME like @IfcmodelName+'.ifc-processed%' and IFC_MODEL_ID = @modelGuid"
+
+        Dim paras = New List(Of System.Data.Common.DbParameter)
+        paras.Add(ds.GetNewParameter("@ifcProjId", ifcProjectID))
+        paras.Add(ds.GetNewParameter("@modelGuid", modelID))
+        paras.Add(ds.GetNewParameter("@IfcmodelName", modelName))
+        ds.RunQuery(strSqlDeleteModel, paras.ToArray)
+
+        ' A separate list holds only the parameters the file statement uses.
+        Dim parasFiles = New List(Of System.Data.Common.DbParameter)
+        parasFiles.Add(ds.GetNewParameter("@modelGuid", modelID))
+        parasFiles.Add(ds.GetNewParameter("@IfcmodelName", modelName))
+        ds.RunQuery(strSqlDeleteModelFiles, parasFiles.ToArray)
+
+    End Sub
+
+    ''' <summary>
+    ''' Each call adds another Color row, which multiplies that model's rows in
+    ''' GetIfcModelsForProjectId; use UpdateColorForIfcModel when one exists.
+    ''' </summary>
+    Public Shared Sub InsertColorForIfcModel(ds As TORTERIODataSource, modelId As Guid, color As String)
+        Dim SQLInsertTIfcAssign = "INSERT INTO dbo.T_IFC_ASSIGN (ASSIGN_UID, ModelID, ASSIGN_TYPE, ASSIGN_VALUE) VALUES (newid(), @modelId, N'Color', @color);"
+        Dim paras = New List(Of System.Data.Common.DbParameter)
+        paras.Add(ds.GetNewParameter("@modelId", modelId))
+        paras.Add(ds.GetNewParameter("@color", color))
+        ds.RunQuery(SQLInsertTIfcAssign, paras.ToArray)
+    End Sub
+
+    ''' <summary>
+    ''' The colour string is stored as given; its format is not checked.
+    ''' </summary>
+    Public Shared Sub UpdateColorForIfcModel(ds As TORTERIODataSource, assignUid As Guid, color As String)
+        Dim SQLUpdateTIfcAssign = $"update T_IFC_ASSIGN
+                    set ASSIGN_VALUE = @color
+                    where ASSIGN_UID = @ASSIGN_UID;"
+        Dim paras = New List(Of System.Data.Common.DbParameter)
+        paras.Add(ds.GetNewParameter("@ASSIGN_UID", assignUid))
+        paras.Add(ds.GetNewParameter("@color", color))
+        ds.RunQuery(SQLUpdateTIfcAssign, paras.ToArray)
+    End Sub
+
+End Class
