@@ -11,8 +11,8 @@ Partial Public Class CompanySelector
     ''' </summary>
     Public GewerkFilter As String
     Dim m_ds As XMLStructure.TORTERIODataSource
-    Private WithEvents m_Firmen As Data.DataView
-    Private WithEvents m_Gewerke As Data.DataView
+    Private WithEvents m_Firmen As System.Data.DataView
+    Private WithEvents m_Gewerke As System.Data.DataView
     Dim m_usePNR As Boolean
     Dim m_IsLoaded As Boolean = False
 

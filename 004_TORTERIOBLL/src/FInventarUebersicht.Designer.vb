@@ -44,7 +44,7 @@ Partial Class FInventarUebersicht
         Me.cmdHelp = New System.Windows.Forms.Button()
         Me.DataGridViewTextBoxColumn1 = New System.Windows.Forms.DataGridViewTextBoxColumn()
         Me.DataGridViewTextBoxColumn2 = New System.Windows.Forms.DataGridViewTextBoxColumn()
-        Me.hlp = New TORTERIO.TORTERIOHelpProvider()
+        Me.hlp = New TORTERIO.BLL.TORTERIOHelpProvider()
         Me.cmbObjekt = New System.Windows.Forms.ComboBox()
         Me.TableLayoutPanel1.SuspendLayout()
         CType(Me.dgInventar, System.ComponentModel.ISupportInitialize).BeginInit()

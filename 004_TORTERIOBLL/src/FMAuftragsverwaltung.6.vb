@@ -11,7 +11,6 @@ Imports System.Drawing.Imaging
 Imports System.Runtime.InteropServices
 Imports System.ComponentModel
 Imports OfficeOpenXml
-Imports System.Drawing
 Imports OfficeOpenXml.Style
 
 Imports System.Text.RegularExpressions

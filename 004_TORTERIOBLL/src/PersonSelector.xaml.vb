@@ -111,15 +111,15 @@ GetType(PersonSelector) _
 
 #End Region
 
-    Public Property QuickSelectItems As Data.DataView
+    Public Property QuickSelectItems As System.Data.DataView
         Get
             Return GetValue(QuickSelectItemsProperty)
         End Get
-        Set(value As Data.DataView)
+        Set(value As System.Data.DataView)
             SetValue(QuickSelectItemsProperty, value)
         End Set
     End Property
-    Public Shared ReadOnly QuickSelectItemsProperty As DependencyProperty = DependencyProperty.Register(NameOf(QuickSelectItems), GetType(Data.DataView), GetType(PersonSelector), New PropertyMetadata(Nothing))
+    Public Shared ReadOnly QuickSelectItemsProperty As DependencyProperty = DependencyProperty.Register(NameOf(QuickSelectItems), GetType(System.Data.DataView), GetType(PersonSelector), New PropertyMetadata(Nothing))
 
     ''' <summary>
     ''' Adds an IsChecked column to the underlying table if it is missing and unchecks every row, so

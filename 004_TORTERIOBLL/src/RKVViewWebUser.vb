@@ -1,3 +1,4 @@
+Namespace WebApiBase
 Public Class RKVViewWebUser
     Implements Secure.Interface.IUser
     Public Property ID As Integer Implements Secure.Interface.IUser.ID
@@ -65,3 +66,4 @@ Public Class RKVViewWebUser
     End Function
 
 End Class
+End Namespace

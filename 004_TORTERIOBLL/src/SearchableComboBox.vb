@@ -80,7 +80,7 @@ Public Class SearchableComboBox
     Dim myItemsSource = ItemsSource
     Try
       If TypeOf myItemsSource Is DataView Then
-        AddHandler CType(Me.ItemsSource, Data.DataView).ListChanged, AddressOf OrignalItemsSource_ListChanged
+        AddHandler CType(Me.ItemsSource, System.Data.DataView).ListChanged, AddressOf OrignalItemsSource_ListChanged
       End If
     Catch ex As Exception
       ItemsSource = myItemsSource

@@ -205,11 +205,11 @@ Partial Public Class StandortSelector
         Dim retValue As String = String.Empty
 
         Try
-            Dim arrel As String() = Common.ObjectKeyProvider.GetObjIds_FromROOMs_Arr()
+            Dim arrel As String() = ObjectKeyProvider.GetObjIds_FromROOMs_Arr()
             If arrel IsNot Nothing AndAlso arrel.Count > 0 Then
                 retValue = arrel(0)
             Else
-                Dim arrlieg As String() = Common.ObjectKeyProvider.GetLiegIds_FromROOMs_Arr()
+                Dim arrlieg As String() = ObjectKeyProvider.GetLiegIds_FromROOMs_Arr()
                 If arrlieg IsNot Nothing AndAlso arrlieg.Count > 0 Then
                     retValue = arrlieg(0)
                 End If

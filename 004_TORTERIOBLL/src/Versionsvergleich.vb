@@ -60,11 +60,11 @@ Public Class Versionsvergleich
         Dim floorids As String
         Dim floorids_arr As String()
 
-        floorids = Common.ObjectKeyProvider.GetFloorIds_FromROOMs_SQLIn
+        floorids = ObjectKeyProvider.GetFloorIds_FromROOMs_SQLIn
         ' An empty ID string still splits into one empty element.
         floorids_arr = floorids.Split(","c)
         Dim rkvids As String
-        rkvids = Common.ObjectKeyProvider.GetRKVIds_FromCurrentSel_SQLIn("NETTOFLAECHE")
+        rkvids = ObjectKeyProvider.GetRKVIds_FromCurrentSel_SQLIn("NETTOFLAECHE")
 
         Dim ReportsPath As String = PlugInLib.PlugInManager.ReportsPath
         m_tRepForm = New FReports(ReportsPath, m_BerichtName, floorids_arr, m_ds.Connection, rkvids, m_CurrentUser,

@@ -1,3 +1,4 @@
+Namespace WebApiBase
 ''' <summary>
 ''' Unless they are set, a web function uses GET, needs a login, extends the session, reads the
 ''' session only and is exported as FUNC.
@@ -126,6 +127,11 @@ Public Class WebFunction
     End Property
 
 
+    ''' <summary>
+    ''' A POST body that is plain text (not JSON) is handed to the function as it is.
+    ''' </summary>
+    Public Property allowPlainTextPost As Boolean = False
+
     Private _exportType As JSExportType = JSExportType.FUNC
     Public Property exportType As JSExportType
         Get
@@ -206,6 +212,14 @@ Public Class WebFunction
     Public Enum RequestTypes
         POST
         [GET]
+        ' Writing requests of the modules; they are sent as POST.
+        UPDATE = POST
+        edit = POST
+        Save = POST
+        ISHOBJ = POST
+        requestGet = [GET]
+        ' GET or POST.
+        requestAny
     End Enum
 
     ''' <summary>
@@ -219,6 +233,8 @@ Public Class WebFunction
     Public Enum WebSecurityType
         [PUBLIC]
         LOGIN
+        None = [PUBLIC]
+        Authenticated = LOGIN
     End Enum
 
     Public Enum JSExportType
@@ -271,11 +287,12 @@ Public Class WebFunction
         Inherits Attribute
     End Class
 
+End Class
     ''' <summary>
     ''' Status defaults to OK. MimeType, ContentEncoding and FileName stay Nothing unless a
     ''' constructor sets them.
     ''' </summary>
-    Public Class Response
+    Public Class TORTERIOWebResponse
         Public Property Status As Net.HttpStatusCode = Net.HttpStatusCode.OK
         Public Property MimeType As String = Nothing
         Public Property ContentEncoding As Text.Encoding = Nothing
@@ -333,4 +350,4 @@ Public Class WebFunction
         End Sub
     End Class
 
-End Class
+End Namespace

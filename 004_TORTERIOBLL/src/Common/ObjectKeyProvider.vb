@@ -3,7 +3,6 @@ Imports TORTERIO.TORTERIOCollections
 Imports TORTERIO.XMLStructure
 Imports TORTERIO.XMLStructure.XMLDocument
 
-Namespace Common
 
 ''' <summary>
 ''' Liefert Objekt-IDs verschiedener Objekte aus dem aktuell geladenen Dokument.
@@ -658,5 +657,3 @@ Public Class ObjectKeyProvider
 #End Region
 
 End Class
-
-End Namespace

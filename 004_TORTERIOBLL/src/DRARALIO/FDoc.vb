@@ -929,7 +929,7 @@ Public Class FDoc
                 Case colIPA.Name
                     Dim rowViewe As DataRowView = dgDoc.Rows(e.RowIndex).DataBoundItem
 
-                    Dim ipax As New PersonSelector(rowViewe("EMailZusaetzlichePNR"), 10, m_ds, PersonSelector.FormContent.IPA_External, PersonSelector.FormInitialState.IPA, PersonSelector.ExternalActions.SelectAddRemove, Nothing)
+                    Dim ipax As New Persons.PersonSelector(rowViewe("EMailZusaetzlichePNR"), 10, m_ds, Persons.PersonSelector.FormContent.IPA_External, Persons.PersonSelector.FormInitialState.IPA, Persons.PersonSelector.ExternalActions.SelectAddRemove, Nothing)
 
                     If ipax.ShowSelector(Nothing) = DialogResult.OK Then
                         ' E-mails are resolved from the chosen PNRs. The PNRs themselves are kept
@@ -941,7 +941,7 @@ Public Class FDoc
                 Case colPerson1Btn.Name
                     Dim rowViewe As DataRowView = dgDoc.Rows(e.RowIndex).DataBoundItem
 
-                    Dim ipax As New PersonSelector(rowViewe("Person1"), 1, m_ds, PersonSelector.FormContent.IPA_External, PersonSelector.FormInitialState.IPA, PersonSelector.ExternalActions.SelectAddRemove, Nothing)
+                    Dim ipax As New Persons.PersonSelector(rowViewe("Person1"), 1, m_ds, Persons.PersonSelector.FormContent.IPA_External, Persons.PersonSelector.FormInitialState.IPA, Persons.PersonSelector.ExternalActions.SelectAddRemove, Nothing)
 
                     If ipax.ShowSelector(Nothing) = DialogResult.OK Then
                         dgDoc.Rows(e.RowIndex).Cells("colPerson1").Value = FMCommon.GetIdentFromPNR(m_ds, ipax.PNRs)

@@ -434,7 +434,7 @@ Namespace Documents
                 Dim result As String = ""
 
                 Try
-                    result = MimeMappings.GetMimeType(Ext)
+                    result = WebApiBase.MimeTypeMappings.GetMimeForFile(Ext)
                 Catch ex As Exception
 
                 End Try

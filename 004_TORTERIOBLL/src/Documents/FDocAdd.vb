@@ -241,8 +241,8 @@ Public Class FDocAdd
         ' The AI button is shown only when an LLM is configured and document AI is allowed. The
         ' cast requires the security provider to derive from SecurityProviderBase, or Load throws.
         _cmdAIAnalyze.Visible = _
-            LLMConnector.LLMExtensions.IsLLLMConfigured(m_ds) AndAlso
-            LLMConnector.LLMExtensions.IsDokumentAIAllowed(
+            LLMExtensions.IsLLLMConfigured(m_ds) AndAlso
+            LLMExtensions.IsDokumentAIAllowed(
                CType(PlugInLib.PlugInManager.Instance.SecurityProvider, Secure.Interface.SecurityProviderBase))
     End Sub
 
@@ -543,7 +543,7 @@ Public Class FDocAdd
     End Sub
 
     Private Sub cmdFirma_Click(sender As Object, e As EventArgs) Handles cmdFirma.Click
-        Dim Form As New BLL.Documents.FDocFirmenAuswahl(m_ds)
+        Dim Form As New FDocFirmenAuswahl(m_ds)
         Form.StartPosition = FormStartPosition.CenterParent
         Form.ShowDialog()
         ' A value of -1 means no company was picked.
@@ -692,7 +692,7 @@ Public Class FDocAdd
                 Exit Sub
             End If
 
-            Dim apiKey = LLMConnector.LLMExtensions.GetAPIKey(m_ds)
+            Dim apiKey = LLMExtensions.GetAPIKey(m_ds)
             If apiKey Is Nothing Then
                 LogHandler.ShowWarn(GetType(FDocAdd), "Das KI-Assistenzsystem ist leider noch nicht konfiguriert.", Nothing)
                 Exit Sub
@@ -701,9 +701,9 @@ Public Class FDocAdd
             Dim dtSchlagwort = FMDocuments.GetAlleSchlagwortdefinitionen(m_ds, "Schlagwort")
             Dim dtSchlagwort2 = FMDocuments.GetAlleSchlagwortdefinitionen(m_ds, "Schlagwort2")
 
-            Dim searchParams = LLMConnector.LLMExtensions.GetDefaultDocumentAnalyzePrompt(m_ds, dtSchlagwort, dtSchlagwort2)
+            Dim searchParams = LLMExtensions.GetDefaultDocumentAnalyzePrompt(m_ds, dtSchlagwort, dtSchlagwort2)
             ' The "$DokumentKategorie$" placeholder of the prompt receives the category list.
-            searchParams.Add("$DokumentKategorie$", LLMConnector.LLMExtensions.GetDocumentCategories(m_ds))
+            searchParams.Add("$DokumentKategorie$", LLMExtensions.GetDocumentCategories(m_ds))
 
             Dim newDoc As New Document
 
@@ -717,9 +717,9 @@ Public Class FDocAdd
             ' Only the listed extensions are sent. Any other type ends with a message.
             Select Case Path.GetExtension(filePath).ToLower()
                 Case ".pdf"
-                    llmdokumentTask = Task.Run(Function() LLMConnector.LLMExtensions.CategorizeDoc(m_ds, securityProvider, newDoc, LLMConnector.AIProcessingOption.ImageOnly, "05449EA7-A315-4901-ADE2-B7A9EF15DAAE", searchParams, False))
+                    llmdokumentTask = Task.Run(Function() LLMExtensions.CategorizeDoc(m_ds, securityProvider, newDoc, LLMConnector.AIProcessingOption.ImageOnly, "05449EA7-A315-4901-ADE2-B7A9EF15DAAE", searchParams, False))
                 Case ".png", ".jpeg", ".jpg", ".xml", ".docx", ".doc", ".pptx", ".ppt", ".xlsx", ".xls", ".txt"
-                    llmdokumentTask = Task.Run(Function() LLMConnector.LLMExtensions.CategorizeDoc(m_ds, securityProvider, newDoc, LLMConnector.AIProcessingOption.ImageOnly, "05449EA7-A315-4901-ADE2-B7A9EF15DAAE", searchParams, False))
+                    llmdokumentTask = Task.Run(Function() LLMExtensions.CategorizeDoc(m_ds, securityProvider, newDoc, LLMConnector.AIProcessingOption.ImageOnly, "05449EA7-A315-4901-ADE2-B7A9EF15DAAE", searchParams, False))
                 Case Else
                     LogHandler.ShowInfo(GetType(FDocAdd), "Dieser Dateityp wird leider nicht unterstützt.")
                     Exit Sub

@@ -1,10 +1,12 @@
-Namespace WebReports
+Namespace Report
     Public Enum ReportFormats
         PDF
         Excel
         Word
         Image
     End Enum
+End Namespace
+Namespace WebReports
     ''' <summary>
     ''' Carries the inputs of one report run and receives its results: RunReport fills Bytes and
     ''' DocId on this object.
