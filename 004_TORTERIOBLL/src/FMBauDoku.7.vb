@@ -423,7 +423,7 @@ Partial Public Class FMBauDoku
     Public Shared Sub DeleteMangel(ds As TORTERIODataSource, mangelUID As String)
         Dim SQL As String = "update T_FM_BAUDOKU_MANGEL" & vbNewLine
         ' The defect is only marked deleted: the row and its position rows stay in place.
-        SQL &= "set STATUS = '" & Report.RLReportFileStatus.DELETED & "'" & vbNewLine
+        SQL &= "set STATUS = '" & MangelStatus.Geloescht & "'" & vbNewLine
         SQL &= "where MANGEL_UID = @muid" & vbNewLine
         Dim paramlist As New List(Of System.Data.Common.DbParameter)
         paramlist.Add(ds.GetNewParameter("@muid", If(mangelUID, String.Empty)))

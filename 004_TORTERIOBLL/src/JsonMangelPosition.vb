@@ -1,4 +1,4 @@
-Imports FMBauDoku
+Imports TORTERIO.BLL.FMBauDoku
 
 ''' <summary>
 ''' Einfache Datenklasse zum Serialisieren der Mangel Position mit Json

@@ -15,7 +15,7 @@ Namespace FmsTreeNodes
                 Dim str() As String = {"000000-000-000"}
                 Dim ReportsPath As String = PlugInLib.PlugInManager.ReportsPath
                 Dim reportForm As New BLL.DRARALIO.FReports(ReportsPath, Bereich, str, ds.Connection, "", "",
-                                                         BLL.DRARALIO.ReportWindowStyle.Buttons, BLL.DRARALIO.EnumReportAusgabe.Normal)
+                                                         BLL.Reporting.ReportWindowStyle.Buttons, BLL.Reporting.EnumReportAusgabe.Normal)
                 reportForm.Filter = BLL.DRARALIO.FReports.FilterScope.User
                 reportForm.SQLParameters.Add("@TempPfad", PlugInLib.PlugInManager.AppDataPath)
                 reportForm.SQLParameters.Add("@Liegenschaftsgruppen", Liegenschaftsgruppen)
