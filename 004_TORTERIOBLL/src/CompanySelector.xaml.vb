@@ -95,7 +95,7 @@ Partial Public Class CompanySelector
     ''' Lädt eine kopierte Liste der Gewerke, damit auch Kein Gewerk angezeigt werden kann
     ''' </summary>
     Private Sub LoadGewerke()
-        Dim TabGewerke As Data.DataTable = FMFirmen.GetGewerke(m_ds)
+        Dim TabGewerke As System.Data.DataTable = FMFirmen.GetGewerke(m_ds)
         For Each row In TabGewerke.Rows
             ' Empty or DBNull trades become "(Kein Gewerk)" so they can be listed and matched by
             ' the filters; LoadFirmen does the same for companies.
@@ -113,7 +113,7 @@ Partial Public Class CompanySelector
             m_Gewerke = m_Gewerke.ToTable.DefaultView
             cmbGewerk.ItemsSource = m_Gewerke
         Else
-            Dim row As Data.DataRow = TabGewerke.NewRow
+            Dim row As System.Data.DataRow = TabGewerke.NewRow
             row("gewerk") = "Alle Gewerke"
             ' Index 0 puts the "all" entry first; cmbGewerk_SelectionChanged maps it to the
             ' wildcard.
@@ -126,7 +126,7 @@ Partial Public Class CompanySelector
 
     Private Sub LoadFirmen()
 
-        Dim Tab As Data.DataTable = FMFirmen.GetAlleFirmenWoUserBerechtigt(m_ds, True, PlugInLib.PlugInManager.Instance.SecurityProvider)
+        Dim Tab As System.Data.DataTable = FMFirmen.GetAlleFirmenWoUserBerechtigt(m_ds, True, PlugInLib.PlugInManager.Instance.SecurityProvider)
         For Each row In Tab.Rows
             If row("gewerk").ToString = "" Then
                 row("gewerk") = "(Kein Gewerk)"
@@ -177,14 +177,14 @@ Partial Public Class CompanySelector
 
             ' Both lists get a leading placeholder with AutoId -1, which the Id properties map to
             ' Nothing.
-            Dim AnspTab As Data.DataTable = FMFirmen.GetAnsprechpartnerByFirmenID(m_ds, If(IsDBNull(cmbComp.SelectedValue), 0, cmbComp.SelectedValue), FMFirmen.AnsprechpartnerTyp.Ansprechpartner)
-            Dim NewRow As Data.DataRow = AnspTab.NewRow
+            Dim AnspTab As System.Data.DataTable = FMFirmen.GetAnsprechpartnerByFirmenID(m_ds, If(IsDBNull(cmbComp.SelectedValue), 0, cmbComp.SelectedValue), FMFirmen.AnsprechpartnerTyp.Ansprechpartner)
+            Dim NewRow As System.Data.DataRow = AnspTab.NewRow
             NewRow("Ansprechperson") = "Bitte wählen..."
             NewRow("AutoId") = -1
             AnspTab.Rows.InsertAt(NewRow, 0)
             cmbAnsp.ItemsSource = AnspTab.DefaultView
 
-            Dim PostTab As Data.DataTable = FMFirmen.GetAnsprechpartnerByFirmenID(m_ds, If(IsDBNull(cmbComp.SelectedValue), 0, cmbComp.SelectedValue), FMFirmen.AnsprechpartnerTyp.Postfach)
+            Dim PostTab As System.Data.DataTable = FMFirmen.GetAnsprechpartnerByFirmenID(m_ds, If(IsDBNull(cmbComp.SelectedValue), 0, cmbComp.SelectedValue), FMFirmen.AnsprechpartnerTyp.Postfach)
             NewRow = PostTab.NewRow
             NewRow("Ansprechperson") = "Bitte wählen..."
             NewRow("AutoId") = -1

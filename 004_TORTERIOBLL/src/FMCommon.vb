@@ -13,7 +13,7 @@ Imports System.Data.Common
 Imports System.Data.SqlClient
 Imports System.ComponentModel
 
-Public Class FMCommon
+Partial Public Class FMCommon
 
     Private Shared AssignedLiegsFromCurrentUser As Dictionary(Of Integer, Dictionary(Of String, DataTable))
 

@@ -5,7 +5,7 @@ Imports TORTERIO.PlugInLib
 
 #End Region
 
-Public Class FMPerson
+Partial Public Class FMPerson
 
 
 #Region "PerstypeConsts"

@@ -339,7 +339,7 @@ Public Class FMProjektLayer
                         Dim vals() = gAss.Split(";".ToCharArray(), StringSplitOptions.RemoveEmptyEntries)
                         Dim saveVals() = assignValue.Split(";".ToCharArray(), StringSplitOptions.RemoveEmptyEntries)
                         'prüfen, ob neue Werte enthalten sind, die noch nicht in Global gespeichert wurden
-                        For Each val In saveVals
+                        For Each val As String In saveVals
                             If Not vals.Contains(val) Then
                                 gAss = gAss & ";" & val
                             End If

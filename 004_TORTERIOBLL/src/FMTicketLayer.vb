@@ -932,7 +932,7 @@ Public Class FMTicketLayer
 		Dim statusString As String = ";" & String.Join(";", status) & ";"
 
 		If filters?.Rows.Count > 0 Then
-			For Each filter In filters.Rows
+			For Each filter As DataRow In filters.Rows
 				If filter("Column") = "TicketStatusNum" AndAlso filter("Checked") = True AndAlso Not atvStatusString.Contains(";" & filter("Value") & ";") Then
 					FMAuftragsverwaltung.SaveFilter(ds, "TicketStatusNum", security.CurrentUser.ID, CStr(filter("Value")), False, bereichId, True)
 				End If

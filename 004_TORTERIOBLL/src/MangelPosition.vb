@@ -20,12 +20,12 @@ Partial Public Class FMBauDoku
 
          If Not IsDBNull(dwgFullPath) AndAlso Not dwgFullPath = String.Empty Then
             dwgPath = Path.GetDirectoryName(dwgFullPath)
-            dwgName = FMBauDoku.DwgFileNameFromPath(dwgFullPath)
+            dwgName = DwgFileNameFromPath(dwgFullPath)
          End If
 
          If Not IsDBNull(dwfFullPath) AndAlso Not dwfFullPath = String.Empty Then
             dwfPath = Path.GetDirectoryName(dwfFullPath)
-            dwfName = FMBauDoku.DwfFileNameFromPath(dwfFullPath)
+            dwfName = DwfFileNameFromPath(dwfFullPath)
          End If
 
          FMBauDoku.InsertPosition(ds, mangelUid, dwgPath, dwgName, dwfPath, dwfName, x, y, zrel, coordSystem, docID, dateiName, dateiPath, rkvId, z, is360, Guid.Empty)

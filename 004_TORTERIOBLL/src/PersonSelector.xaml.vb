@@ -131,7 +131,7 @@ GetType(PersonSelector) _
             If Not QuickSelectItems.Table.Columns.Contains("IsChecked") Then
                 QuickSelectItems.Table.Columns.Add("IsChecked", GetType(Boolean))
             End If
-            For Each Row As Data.DataRowView In QuickSelectItems
+            For Each Row As System.Data.DataRowView In QuickSelectItems
                 Row("IsChecked") = False
             Next
         End If
@@ -238,7 +238,7 @@ GetType(PersonSelector) _
     ''' </summary>
     Private Sub CheckBox_Click(sender As Object, e As RoutedEventArgs)
         Dim PNRs As String = ""
-        For Each Row As Data.DataRowView In QuickSelectItems
+        For Each Row As System.Data.DataRowView In QuickSelectItems
             If CBool(Row("IsChecked")) Then
                 PNRs &= Row("PNR") & ";"
             End If

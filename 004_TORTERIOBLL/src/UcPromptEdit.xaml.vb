@@ -132,7 +132,7 @@ Public Class UcPromptEdit
             ' Replacing ItemsSource on reload clears the selection and fires this handler with no
             ' item. Returning leaves the editor showing the previous prompt, and saving stays
             ' blocked until a row is chosen.
-            Dim rV = CType(dgPrompList.SelectedItem, Data.DataRowView)
+            Dim rV = CType(dgPrompList.SelectedItem, System.Data.DataRowView)
             If rV Is Nothing Then
                 Return
             End If
