@@ -170,7 +170,7 @@ Partial Public Class FMAuftragsverwaltung
         ' The join keeps only the lowest non-empty HID per order, so each order appears once. The
         ' year gets a trailing ';' so the years collected per person form a ';'-separated list.
         ' Orders whose staff field holds only semicolons are excluded.
-        Dim sql As String = "select a.Ausfuehrende, a.StatusNum, a.CHUID,a.CRUID, a.Standort, zuw.HID _AssignedHID, a.AUFTRAGSNUMMER_JAHR + ';' AUFTRAGSNUMMER_JAHR
+        Dim sql As String = "select a.ID, a.Ausfuehrende, a.StatusNum, a.CHUID,a.CRUID, a.Standort, zuw.HID _AssignedHID, a.AUFTRAGSNUMMER_JAHR + ';' AUFTRAGSNUMMER_JAHR
 from ATV_Auftrag a
 left join (
 	select AuftragID,HID, ROW_NUMBER() over (PARTITION by AuftragID order by hid) rownum

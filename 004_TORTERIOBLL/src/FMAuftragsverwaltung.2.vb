@@ -344,14 +344,6 @@ Partial Public Class FMAuftragsverwaltung
         Return "[" & name.Replace("]", "]]") & "]"
     End Function
 
-    Private Shared Function ToIdList(ids As String) As String
-        Dim parts As New List(Of String)
-        For Each part As String In ids.Split(","c)
-            parts.Add(Long.Parse(part.Trim(), NumberStyles.Integer, CultureInfo.InvariantCulture).ToString(CultureInfo.InvariantCulture))
-        Next
-        Return String.Join(",", parts)
-    End Function
-
     Private Shared Sub ApplyEscalationLevel(ds As XMLStructure.TORTERIODataSource, auftraege As DataTable)
         ApplyEscalationLevel(ds, auftraege.Select)
 
