@@ -2309,11 +2309,11 @@ Partial Public Class FMCommon
         If splits.Length > 2 Then
             Dim objid As String = splits(1)
             Dim geschidx As String = splits(2)
-            geschoss = FMRaum.GetGeschossFromID(ds, $"{liegid}-{objid}-{geschidx}")
+            geschoss = FMRKVLayer.GetGeschossName(ds, $"{liegid}-{objid}-{geschidx}")
         End If
         Dim raum As String = ""
         If splits.Length > 4 Then
-            raum = FMRaum.GetTuersnrFromID(ds, rkvid)
+            raum = FMRKVLayer.GetRoomName(ds, rkvid, False, "")
         End If
         Dim result = String.Join(" - ", {wk, objname, geschoss, raum})
         Return result.Trim({"-"c, " "c})

@@ -24,7 +24,7 @@ Public Class LookupConverter
                 If Ds IsNot Nothing Then
                     ' Only the first row's VALUE_STR is cached. A miss is not cached, so it is
                     ' queried again on the next call.
-                    Dim tb As DataTable = FMLookup.SelectLookup(Ds, value.ToString)
+                    Dim tb As DataTable = FMBegehung.SelectLookupValue(Ds, value.ToString)
                     If tb IsNot Nothing AndAlso tb.Rows.Count > 0 Then
                         m_Lookup.Add(value, tb.Rows(0)("VALUE_STR").ToString)
                         Return m_Lookup(value)
