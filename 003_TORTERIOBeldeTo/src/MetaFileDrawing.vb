@@ -579,13 +579,13 @@ Public Class MetaFileDrawing
             Return
         End If
         If bmih_biWidth > 0 AndAlso cScans > 0 Then
-            If cScans > Math.Abs(bmih_biHeight) OrElse offBitsSrc < 8 OrElse
+            If cScans > System.Math.Abs(bmih_biHeight) OrElse offBitsSrc < 8 OrElse
                CLng(offBitsSrc) - 8 + CLng(cScans) * bmih_biWidth * 4 > data.Length Then
                 Return
             End If
         End If
 
-        Dim newBitMap = New Bitmap(Math.Abs(bmih_biWidth), Math.Abs(bmih_biHeight))
+        Dim newBitMap = New Bitmap(System.Math.Abs(bmih_biWidth), System.Math.Abs(bmih_biHeight))
 
 
         For y = 0 To cScans - 1

@@ -574,7 +574,7 @@ Public NotInheritable Class NativeTextRenderer
         Dim newTextHeight As Double = 0
         Dim counter As Integer = 1
         newTextHeight = NativeTextRenderer.GetCharHeight(refFont, "A")
-        Do While Math.Abs(font.Size - newTextHeight) > 0.001 And counter < 10
+        Do While System.Math.Abs(font.Size - newTextHeight) > 0.001 And counter < 10
             dblMeasureDiff = font.Size / newTextHeight
             newFontSize *= dblMeasureDiff
             refFont = New Drawing.Font(font.FontFamily.Name, newFontSize, font.Style)

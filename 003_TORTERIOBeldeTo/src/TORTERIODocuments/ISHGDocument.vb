@@ -196,6 +196,11 @@ Namespace TORTERIODocuments
             EndPoint = 1
             MidPoint = 2
             BasePoint = 4
+            NearestPoint = 8
+            EndOrMid = EndPoint Or MidPoint
+            INSERTION_POINT = 16
+            GroupInstance = 32
+            Node = 64
         End Enum
 
         Public Enum OverlayDrawModeEnum As Integer
@@ -257,7 +262,7 @@ Namespace TORTERIODocuments
             AddEventHandler(Handler)
         End Sub
 
-        Public Sub NotifySubscribers(ByVal IRect As RectangleF, Optional e As RequestRedrawEventArgs = Nothing)
+        Public Sub NotifySubscribers(Optional ByVal IRect As RectangleF = Nothing, Optional RequestToRedraw As RequestRedrawEventArgs = Nothing)
             ' DropNotifySubscribers silences only redraw requests. Selection, command, mouse and
             ' scale events still go out.
             If pDropNotifySubcribers Then Return
@@ -269,11 +274,11 @@ Namespace TORTERIODocuments
                     ' the loop makes the enumeration throw.
                     For Each del As [Delegate] In pEventHandlersByKey.Values
                         If TypeOf del Is RequestRedraw Then
-                            ' A supplied e wins, and IRect is then ignored.
-                            If e Is Nothing Then
+                            ' A supplied RequestToRedraw wins, and IRect is then ignored.
+                            If RequestToRedraw Is Nothing Then
                                 CType(del, RequestRedraw).Invoke(Me, New RequestRedrawEventArgs(IRect))
                             Else
-                                CType(del, RequestRedraw).Invoke(Me, e)
+                                CType(del, RequestRedraw).Invoke(Me, RequestToRedraw)
                             End If
                         End If
                     Next
@@ -3784,16 +3789,16 @@ Namespace TORTERIODocuments
 #End Region
 
 #Region "Header Information"
-        Public Property CreateDateTime() As String
-        Public Property CreateUser() As String
-        Public Property CreateComputer() As String
+        Public Property CreateDateTime() As String Implements IObjectSyncInfo.CreateDateTime
+        Public Property CreateUser() As String Implements IObjectSyncInfo.CreateUser
+        Public Property CreateComputer() As String Implements IObjectSyncInfo.CreateComputer
 
-        Public Property AEDateTime() As String
-        Public Property AEUser() As String
-        Public Property AEComputer() As String
-        Public Property AEComment() As String
+        Public Property AEDateTime() As String Implements IObjectSyncInfo.AEDateTime
+        Public Property AEUser() As String Implements IObjectSyncInfo.AEUser
+        Public Property AEComputer() As String Implements IObjectSyncInfo.AEComputer
+        Public Property AEComment() As String Implements IObjectSyncInfo.AEComment
 
-        Public Sub SetAEInfo()
+        Public Sub SetAEInfo() Implements IObjectSyncInfo.SetAEInfo
             ' SuspendAE freezes the modification stamp until ResumeAE.
             If Not _AESuspended Then
                 _AEDateTime = Format(Now, "yyyyMMddhhmmss")
@@ -3806,23 +3811,23 @@ Namespace TORTERIODocuments
         ''' <summary>
         ''' Sets the creation and modification stamps together; the constructor calls this.
         ''' </summary>
-        Public Sub SetCreateInfo()
+        Public Sub SetCreateInfo() Implements IObjectSyncInfo.SetCreateInfo
             _CreateDateTime = Format(Now, "yyyyMMddhhmmss")
             _CreateUser = My.User.Name
             _CreateComputer = My.Computer.Name
             SetAEInfo()
 
         End Sub
-        Public Sub SetAEComment(Comment As String)
+        Public Sub SetAEComment(Comment As String) Implements IObjectSyncInfo.SetAEComment
             _AEComment = Comment
 
 
         End Sub
         Friend _AESuspended As Boolean = False
-        Public Sub ResumeAE()
+        Public Sub ResumeAE() Implements IObjectSyncInfo.ResumeAE
             _AESuspended = False
         End Sub
-        Public Sub SuspendAE()
+        Public Sub SuspendAE() Implements IObjectSyncInfo.SuspendAE
             _AESuspended = True
         End Sub
 

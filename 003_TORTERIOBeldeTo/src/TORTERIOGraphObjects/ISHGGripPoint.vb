@@ -165,7 +165,7 @@ Public Class ISHGGripPoint
         pReadonly = IsReadonly
     End Sub
 
-    Public Sub New(ByRef Point As TORTERIOPoint, ByRef GDoc As ISHGDocument, PointNumber As Integer, GObj As Object, IsReadonly As Boolean)
+    Public Sub New(ByRef Point As TORTERIOPoint, ByRef GDoc As ISHGDocument, Optional PointNumber As Integer = -1, Optional GObj As Object = Nothing, Optional IsReadonly As Boolean = False)
         X = Point.X
         Y = Point.Y
         pAttachedPoint = Point

@@ -1160,14 +1160,14 @@ Public Class ISHGPolyLine
         End Try
     End Function
 
-    Public Overrides Sub AddChild(Child As TORTERIO.BeldeTo.ISHGBase)
+    Public Overrides Sub AddChild(Child As TORTERIO.BeldeTo.TORTERIOGraphObjects.ISHGBase)
         If pChilds Is Nothing Then pChilds = New TORTERIOCollections.TORTERIOHashArrayList()
         ' Children are kept by name, both as value and as key.
         pChilds.Add(Child.Name, Child.Name)
         SetAEInfo()
     End Sub
 
-    Public Overrides Sub RemoveChild(Child As TORTERIO.BeldeTo.ISHGBase)
+    Public Overrides Sub RemoveChild(Child As TORTERIO.BeldeTo.TORTERIOGraphObjects.ISHGBase)
         pChilds.Remove(Child.Name)
         SetAEInfo()
     End Sub

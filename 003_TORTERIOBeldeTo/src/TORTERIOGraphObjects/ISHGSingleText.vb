@@ -322,7 +322,7 @@ Namespace TORTERIOGraphObjects
             g.Transform = saveMatrix
         End Sub
 
-        Public Overridable Sub Draw(ntr As NativeTextRenderer)
+        Public Overridable Overloads Sub Draw(ntr As NativeTextRenderer)
             Try
                 ' Text drawing can be switched off document-wide. Exceptions inside this method
                 ' are caught, and drawing simply stops.
@@ -494,7 +494,7 @@ Namespace TORTERIOGraphObjects
             ' Without a Graphics to measure with, the result is False.
             If Document.Graph Is Nothing Then Exit Function
             Dim cornerPoint As PointF = Document.TransformPoint(Me)
-            Point = Math.RotateVector(TORTERIOGeometrics.TORTERIOPoint.FromPointF(cornerPoint), Point, (Me.pRot * Math.PI / 180))
+            Point = Math.RotateVector(TORTERIOGeometrics.TORTERIOPoint.FromPointF(cornerPoint), Point, (Me.pRot * System.Math.PI / 180))
             Dim iFont As Font = ScaledFont
             If iFont Is Nothing Then Exit Function
             Dim size As SizeF

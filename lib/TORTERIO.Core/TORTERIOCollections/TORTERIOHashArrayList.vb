@@ -23,13 +23,22 @@ Namespace TORTERIO.TORTERIOCollections
             Return pKeys.ContainsKey(key)
         End Function
 
-        ''' <summary>Eintrag zum Schlüssel, Nothing wenn der Schlüssel fehlt.</summary>
-        Default Public Overloads ReadOnly Property Item(ByVal key As String) As Object
+        ''' <summary>Eintrag zum Schlüssel, Nothing wenn der Schlüssel fehlt. Setzen ersetzt den Eintrag an seiner Stelle (oder fügt ihn an).</summary>
+        Default Public Overloads Property Item(ByVal key As String) As Object
             Get
                 Dim value As Object = Nothing
                 pKeys.TryGetValue(key, value)
                 Return value
             End Get
+            Set(value As Object)
+                Dim old As Object = Nothing
+                If pKeys.TryGetValue(key, old) Then
+                    MyBase.Item(MyBase.IndexOf(old)) = value
+                    pKeys(key) = value
+                Else
+                    Add(value, key)
+                End If
+            End Set
         End Property
 
         ''' <summary>Entfernt den Eintrag zum Schlüssel; ist es kein Schlüssel, den gleichen Text aus der Liste.</summary>
