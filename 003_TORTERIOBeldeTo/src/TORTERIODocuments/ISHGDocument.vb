@@ -2327,7 +2327,7 @@ Namespace TORTERIODocuments
                     pBufferImage = Nothing
                     pBufferImageState = BufferImageStateEnum.NULL
                 Else
-                    If pBufferImage Is Nothing OrElse pOldLLCad Is Nothing OrElse pOldLLCad.X <> pLLCad.X Or pOldLLCad.Y <> pLLCad.Y Or pOldURCad.X <> pURCad.X Or pOldURCad.Y <> pURCad.Y Then
+                    If pBufferImage Is Nothing OrElse pOldLLCad Is Nothing OrElse pOldLLCad.X <> pLLCad.X OrElse pOldLLCad.Y <> pLLCad.Y OrElse pOldURCad.X <> pURCad.X OrElse pOldURCad.Y <> pURCad.Y Then
 
                         pOldLLCad = New TORTERIOPoint(pLLCad.X, pLLCad.Y)
                         pOldURCad = New TORTERIOPoint(pURCad.X, pURCad.Y)

@@ -333,7 +333,7 @@ Namespace TORTERIOGraphObjects
                 Dim fontSize As Single = CSng(Document.TransformDist2d(TextHeight))
                 ' Single text follows the matrix rotation plus the document rotation in degrees.
                 ' Attributes get objRot 0 and take only the document rotation, in drawAngle below.
-                Dim objRot As Double = If(TextType = TextTypes.SingleText, Matrix.RotateAngle + Math.RadToDegree(Me.Document.Rotation), 0.0#)
+                Dim objRot As Double = If(TextType = TextTypes.SingleText, If(Matrix Is Nothing, 0.0#, Matrix.RotateAngle) + Math.RadToDegree(Me.Document.Rotation), 0.0#)
                 ' pRotateDelta is added here and subtracted from Rotation in RotateEnd, so the
                 ' preview angle equals the committed one. Example: Rotation 30 and delta 10, with
                 ' no matrix or document rotation, give -20 during the drag. After RotateEnd sets

@@ -20,14 +20,14 @@ Namespace TORTERIO.TORTERIOCollections
         End Sub
 
         Public Function ContainsKey(ByVal key As String) As Boolean
-            Return pKeys.ContainsKey(key)
+            Return key IsNot Nothing AndAlso pKeys.ContainsKey(key)
         End Function
 
-        ''' <summary>Eintrag zum Schlüssel, Nothing wenn der Schlüssel fehlt. Setzen ersetzt den Eintrag an seiner Stelle (oder fügt ihn an).</summary>
+        ''' <summary>Eintrag zum Schlüssel, Nothing wenn der Schlüssel fehlt oder Nothing ist. Setzen ersetzt den Eintrag an seiner Stelle (oder fügt ihn an).</summary>
         Default Public Overloads Property Item(ByVal key As String) As Object
             Get
                 Dim value As Object = Nothing
-                pKeys.TryGetValue(key, value)
+                If key IsNot Nothing Then pKeys.TryGetValue(key, value)
                 Return value
             End Get
             Set(value As Object)
