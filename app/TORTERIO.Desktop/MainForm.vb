@@ -1,0 +1,19 @@
+''' <summary>
+''' Main window: a menu that opens the program's screens, and the plan drawing.
+''' </summary>
+Public Class MainForm
+    Inherits Form
+
+    Friend WithEvents mnuMain As New MenuStrip()
+
+    Public Sub New()
+        Text = "TORTERIO"
+        Size = New Size(1024, 768)
+        Dim mnuDatei As New ToolStripMenuItem("Datei")
+        mnuDatei.DropDownItems.Add("Beenden", Nothing, Sub() Close())
+        mnuMain.Items.Add(mnuDatei)
+        Controls.Add(mnuMain)
+        MainMenuStrip = mnuMain
+    End Sub
+
+End Class
