@@ -322,7 +322,7 @@ Namespace TORTERIOGraphObjects
             g.Transform = saveMatrix
         End Sub
 
-        Public Overridable Sub Draw(ntr As NativeTextRenderer)
+        Public Overridable Overloads Sub Draw(ntr As NativeTextRenderer)
             Try
                 ' Text drawing can be switched off document-wide. Exceptions inside this method
                 ' are caught, and drawing simply stops.
@@ -333,7 +333,7 @@ Namespace TORTERIOGraphObjects
                 Dim fontSize As Single = CSng(Document.TransformDist2d(TextHeight))
                 ' Single text follows the matrix rotation plus the document rotation in degrees.
                 ' Attributes get objRot 0 and take only the document rotation, in drawAngle below.
-                Dim objRot As Double = If(TextType = TextTypes.SingleText, Matrix.RotateAngle + Math.RadToDegree(Me.Document.Rotation), 0.0#)
+                Dim objRot As Double = If(TextType = TextTypes.SingleText, If(Matrix Is Nothing, 0.0#, Matrix.RotateAngle) + Math.RadToDegree(Me.Document.Rotation), 0.0#)
                 ' pRotateDelta is added here and subtracted from Rotation in RotateEnd, so the
                 ' preview angle equals the committed one. Example: Rotation 30 and delta 10, with
                 ' no matrix or document rotation, give -20 during the drag. After RotateEnd sets
@@ -494,7 +494,7 @@ Namespace TORTERIOGraphObjects
             ' Without a Graphics to measure with, the result is False.
             If Document.Graph Is Nothing Then Exit Function
             Dim cornerPoint As PointF = Document.TransformPoint(Me)
-            Point = Math.RotateVector(TORTERIOGeometrics.TORTERIOPoint.FromPointF(cornerPoint), Point, (Me.pRot * Math.PI / 180))
+            Point = Math.RotateVector(TORTERIOGeometrics.TORTERIOPoint.FromPointF(cornerPoint), Point, (Me.pRot * System.Math.PI / 180))
             Dim iFont As Font = ScaledFont
             If iFont Is Nothing Then Exit Function
             Dim size As SizeF
