@@ -34,7 +34,7 @@ Partial Class FBezugsgroessenEdit
         Me.cmdAbschliessen = New System.Windows.Forms.Button()
         Me.cmdSave = New System.Windows.Forms.Button()
         Me.cmdClose = New System.Windows.Forms.Button()
-        Me.dgBezugsgroessen = New TORTERIO.BLL.TORTERIO_DataGridView()
+        Me.dgBezugsgroessen = New TORTERIO_DataGridView()
         Me.TableLayoutPanel2.SuspendLayout()
         CType(Me.dgBezugsgroessen, System.ComponentModel.ISupportInitialize).BeginInit()
         Me.SuspendLayout()
@@ -206,5 +206,5 @@ Partial Class FBezugsgroessenEdit
     Friend WithEvents cmdAbschliessen As System.Windows.Forms.Button
     Friend WithEvents cmdSave As System.Windows.Forms.Button
     Friend WithEvents cmdClose As System.Windows.Forms.Button
-    Friend WithEvents dgBezugsgroessen As TORTERIO.BLL.TORTERIO_DataGridView
+    Friend WithEvents dgBezugsgroessen As TORTERIO_DataGridView
 End Class

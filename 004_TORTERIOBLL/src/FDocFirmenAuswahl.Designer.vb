@@ -27,7 +27,7 @@ Partial Class FDocFirmenAuswahl
         Dim DataGridViewCellStyle6 As System.Windows.Forms.DataGridViewCellStyle = New System.Windows.Forms.DataGridViewCellStyle()
         Dim resources As System.ComponentModel.ComponentResourceManager = New System.ComponentModel.ComponentResourceManager(GetType(FDocFirmenAuswahl))
         Me.cmdClose = New System.Windows.Forms.Button()
-        Me.dgFirma = New TORTERIO.BLL.TORTERIO_DataGridView()
+        Me.dgFirma = New TORTERIO_DataGridView()
         Me.Panel2 = New System.Windows.Forms.Panel()
         Me.picFilter = New System.Windows.Forms.PictureBox()
         Me.txtFilter = New System.Windows.Forms.TextBox()

@@ -29,7 +29,7 @@ Partial Class FDocKategorieEdit
         Dim resources As System.ComponentModel.ComponentResourceManager = New System.ComponentModel.ComponentResourceManager(GetType(FDocKategorieEdit))
         Me.TableLayoutPanel1 = New System.Windows.Forms.TableLayoutPanel()
         Me.Panel2 = New System.Windows.Forms.Panel()
-        Me.dgKat = New TORTERIO.BLL.TORTERIO_DataGridView()
+        Me.dgKat = New TORTERIO_DataGridView()
         Me.Label2 = New System.Windows.Forms.Label()
         Me.FlowLayoutPanel1 = New System.Windows.Forms.FlowLayoutPanel()
         Me.cmdClose = New System.Windows.Forms.Button()

@@ -32,7 +32,7 @@ Partial Class FFirmaSelectAnsprechpartner
         Me.cmdClose = New System.Windows.Forms.Button()
         Me.FlowLayoutPanel1 = New System.Windows.Forms.FlowLayoutPanel()
         Me.lbFirma = New System.Windows.Forms.Label()
-        Me.dgAnsprechpartner = New TORTERIO.BLL.TORTERIO_DataGridView()
+        Me.dgAnsprechpartner = New TORTERIO_DataGridView()
         Me.TableLayoutPanel3 = New System.Windows.Forms.TableLayoutPanel()
         Me.FlowLayoutPanel1.SuspendLayout()
         CType(Me.dgAnsprechpartner, System.ComponentModel.ISupportInitialize).BeginInit()

@@ -34,7 +34,7 @@ Partial Class FInventar
         Me.Panel1 = New System.Windows.Forms.Panel()
         Me.tbBetriebsInfo = New System.Windows.Forms.TextBox()
         Me.tbSonstigeInfo = New System.Windows.Forms.TextBox()
-        Me.dgMassnahmen = New TORTERIO.BLL.TORTERIO_DataGridView()
+        Me.dgMassnahmen = New TORTERIO_DataGridView()
         Me.colName = New System.Windows.Forms.DataGridViewTextBoxColumn()
         Me.colBau = New System.Windows.Forms.DataGridViewCheckBoxColumn()
         Me.colBetrieb = New TORTERIO.BLL.CalendarColumn()

@@ -27,8 +27,8 @@ Partial Class FInventarUebersicht
         Dim DataGridViewCellStyle3 As System.Windows.Forms.DataGridViewCellStyle = New System.Windows.Forms.DataGridViewCellStyle()
         Dim resources As System.ComponentModel.ComponentResourceManager = New System.ComponentModel.ComponentResourceManager(GetType(FInventarUebersicht))
         Me.TableLayoutPanel1 = New System.Windows.Forms.TableLayoutPanel()
-        Me.dgInventar = New TORTERIO.TORTERIO_DataGridView()
-        Me.colName = New TORTERIO.TORTERIO_LinkColumn()
+        Me.dgInventar = New TORTERIO_DataGridView()
+        Me.colName = New TORTERIO_LinkColumn()
         Me.colDel = New System.Windows.Forms.DataGridViewImageColumn()
         Me.colautoid = New System.Windows.Forms.DataGridViewTextBoxColumn()
         Me.colFill = New System.Windows.Forms.DataGridViewTextBoxColumn()
@@ -320,7 +320,7 @@ Partial Class FInventarUebersicht
 
     End Sub
     Friend WithEvents TableLayoutPanel1 As System.Windows.Forms.TableLayoutPanel
-    Friend WithEvents dgInventar As TORTERIO.TORTERIO_DataGridView
+    Friend WithEvents dgInventar As TORTERIO_DataGridView
     Friend WithEvents cmdClose As System.Windows.Forms.Button
     Friend WithEvents lbUeberschrift As System.Windows.Forms.Label
     Friend WithEvents cmdAdd As System.Windows.Forms.Button
@@ -332,7 +332,7 @@ Partial Class FInventarUebersicht
     Friend WithEvents Label1 As System.Windows.Forms.Label
     Friend WithEvents Label2 As System.Windows.Forms.Label
     Friend WithEvents cbJahr As System.Windows.Forms.ComboBox
-    Friend WithEvents colName As TORTERIO.TORTERIO_LinkColumn
+    Friend WithEvents colName As TORTERIO_LinkColumn
     Friend WithEvents colDel As System.Windows.Forms.DataGridViewImageColumn
     Friend WithEvents colautoid As System.Windows.Forms.DataGridViewTextBoxColumn
     Friend WithEvents colFill As System.Windows.Forms.DataGridViewTextBoxColumn

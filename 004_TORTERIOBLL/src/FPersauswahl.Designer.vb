@@ -59,7 +59,7 @@ Partial Class FPersauswahl
         Me.cmdDelZuweisen = New System.Windows.Forms.Button()
         Me.Panel3 = New System.Windows.Forms.Panel()
         Me.GroupBox1 = New System.Windows.Forms.GroupBox()
-        Me.dgZugewiesene = New TORTERIO.BLL.TORTERIO_DataGridView()
+        Me.dgZugewiesene = New TORTERIO_DataGridView()
         Me.FlowLayoutPanel7 = New System.Windows.Forms.FlowLayoutPanel()
         Me.DataGridFilterBox2 = New TORTERIO.BLL.DataGridFilterBox()
         Me.lbAnzahlZugew = New System.Windows.Forms.Label()

@@ -25,7 +25,7 @@ Partial Class ucVersionAdmin
         Dim DataGridViewCellStyle8 As System.Windows.Forms.DataGridViewCellStyle = New System.Windows.Forms.DataGridViewCellStyle()
         Me.lblBereich = New System.Windows.Forms.Label()
         Me.cmbVersionRanges = New System.Windows.Forms.ComboBox()
-        Me.dgVersion = New TORTERIO.BLL.TORTERIO_DataGridView()
+        Me.dgVersion = New TORTERIO_DataGridView()
         Me.colVersion = New System.Windows.Forms.DataGridViewTextBoxColumn()
         Me.colName = New System.Windows.Forms.DataGridViewTextBoxColumn()
         Me.colDesc = New System.Windows.Forms.DataGridViewTextBoxColumn()

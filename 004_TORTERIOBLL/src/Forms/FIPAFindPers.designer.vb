@@ -27,7 +27,7 @@ Partial Class FIPAFindPers
         Me.txtVNAM = New System.Windows.Forms.TextBox()
         Me.txtFNAM = New System.Windows.Forms.TextBox()
         Me.cmdSearch = New System.Windows.Forms.Button()
-        Me.dgPers = New TORTERIO.TORTERIO_DataGridView()
+        Me.dgPers = New TORTERIO_DataGridView()
         Me.colPNR = New System.Windows.Forms.DataGridViewTextBoxColumn()
         Me.colDVERNR = New System.Windows.Forms.DataGridViewTextBoxColumn()
         Me.colVNAM = New System.Windows.Forms.DataGridViewTextBoxColumn()
@@ -361,7 +361,7 @@ Partial Class FIPAFindPers
     Friend WithEvents txtVNAM As System.Windows.Forms.TextBox
     Friend WithEvents txtFNAM As System.Windows.Forms.TextBox
     Friend WithEvents cmdSearch As System.Windows.Forms.Button
-    Friend WithEvents dgPers As TORTERIO.TORTERIO_DataGridView
+    Friend WithEvents dgPers As TORTERIO_DataGridView
     Friend WithEvents Label2 As System.Windows.Forms.Label
     Friend WithEvents Label3 As System.Windows.Forms.Label
     Friend WithEvents Panel2 As System.Windows.Forms.Panel
