@@ -127,7 +127,7 @@ Public Class FMVersionManager
             Using cmd As DbCommand = m_DataSource.Connection.CreateCommand
                 ' NewVersion returns the ID that FMVersionLayer.NewVersion gives back for the new
                 ' version.
-                Return FMVersionLayer.NewVersion(m_DataSource, BerID, Name, Desc, RKV_ID, UID)
+                Return FMVersionLayer.NewVersion(m_DataSource, BerID, Name, Desc, RKV_ID, UID, Nothing, Nothing)
             End Using
         Catch ex As Exception
             Throw ex

@@ -46,7 +46,7 @@ Public Class ucVersionAdmin
     Private m_UID As Integer
     Private m_Presenter As FMVersionPresenter
     Private m_LastError As String
-    Public Sub AttachPresenter(ByVal presenter As FMVersionPresenter)
+    Public Sub AttachPresenter(ByVal presenter As FMVersionPresenter) Implements IFMVersionView.AttachPresenter
         m_Presenter = presenter
     End Sub
 
