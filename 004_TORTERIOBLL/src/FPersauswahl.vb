@@ -22,7 +22,7 @@ Public Class FPersauswahl
     Private m_MaxNames As Integer = 1
 
     Private m_PNRs As String = ""
-    Public Property PNRs As String
+    Public Property PNRs As String Implements Persons.IPersonSelector.PNRs
         Get
             Return m_PNRs
         End Get
@@ -32,7 +32,7 @@ Public Class FPersauswahl
     End Property
 
     Private m_Names As String = ""
-    Public Property Names As String
+    Public Property Names As String Implements Persons.IPersonSelector.Names
         Get
             Return m_Names
         End Get
@@ -46,7 +46,7 @@ Public Class FPersauswahl
     ''' Setting this after construction reloads the person types and the person list with the new
     ''' visibility.
     ''' </summary>
-    Public Property ShowVirtuellePersonen As Boolean
+    Public Property ShowVirtuellePersonen As Boolean Implements Persons.IPersonSelector.ShowVirtuellePersonen
         Get
             Return m_ShowVirtuellePersonen
         End Get
