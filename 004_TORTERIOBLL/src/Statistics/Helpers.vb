@@ -205,7 +205,7 @@ Public Module Helpers
                             success = True
                         End If
                     Catch ex As Exception
-                        Threading.Thread.Sleep(1000)
+                        System.Threading.Thread.Sleep(1000)
                     End Try
                 End While
 

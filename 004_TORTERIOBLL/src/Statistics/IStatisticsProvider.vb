@@ -5,8 +5,9 @@ Namespace Statistics
     ''' Out makes a provider of a derived payload usable wherever a provider of a base payload is
     ''' expected.
     ''' </summary>
-    Public Interface IStatisticsProvider(Of Out TStats As IAdditionalStatisticsData)
-        Function GetStatistics() As TStats
+    Public Interface IStatisticsProvider(Of Out TStats As StatisticsDataSet)
+        Inherits IStatisticsProvider
+        Function GetStatistics(dateFrom As Date, dateTo As Date) As TStats
 
     End Interface
 

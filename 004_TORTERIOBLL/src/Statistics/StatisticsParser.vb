@@ -24,7 +24,7 @@ Public MustInherit Class StatisticsParser(Of TStats As StatisticsDataSet)
         Return GenerateDataset(f, Me.GetType.GetCustomAttribute(Of StatisticScopeAttribute)().Scope)
     End Function
     Public MustOverride Function GetStatistics(dateFrom As Date, dateTo As Date) As TStats Implements IStatisticsProvider(Of TStats).GetStatistics
-    Public MustOverride Function GetTimeGroupedStatistics(dateFrom As Date, dateTo As Date, groupBy As StatisticsTimeGrouping, countBeforeGrouping As Boolean) As List(Of GroupedStatistics)
+    Public MustOverride Function GetTimeGroupedStatistics(dateFrom As Date, dateTo As Date, groupBy As StatisticsTimeGrouping, countBeforeGrouping As Boolean) As List(Of GroupedStatistics) Implements IStatisticsProvider.GetTimeGroupedStatistics
 
 End Class
 End Namespace
