@@ -1,0 +1,110 @@
+Namespace TORTERIO.TORTERIO_Theming
+
+    ''' <summary>Farben des Programmdesigns.</summary>
+    Public Class Theme
+        Public Property AccentColor As Color = Color.FromArgb(0, 99, 177)
+        Public Property InfoColor As Color = Color.FromArgb(255, 242, 204)
+        Public Property HeaderForeColor As Color = Color.White
+        Public Property AlternatingRowColor As Color = Color.FromArgb(242, 242, 242)
+    End Class
+
+    Public Class Theming
+        ''' <summary>Das aktive Design; das Programm kann es ersetzen, bevor Fenster geöffnet werden.</summary>
+        Public Shared Property CurrentTheme As New Theme
+    End Class
+
+    ''' <summary>DataGridView im Programmdesign: Spaltenköpfe in der Akzentfarbe, abwechselnde Zeilen, doppelt gepuffert.</summary>
+    Public Class TORTERIO_DataGridView
+        Inherits DataGridView
+
+        Public Sub New()
+            DoubleBuffered = True
+            EnableHeadersVisualStyles = False
+            ColumnHeadersDefaultCellStyle = New TORTERIO_ColumnHeadersDefaultCellStyleDG
+            RowHeadersDefaultCellStyle = New TORTERIO_RowHeadersDefaultCellStyleDG
+            AlternatingRowsDefaultCellStyle = New TORTERIO_AlternatingRowsDefaultCellStyleDG
+        End Sub
+    End Class
+
+    ''' <summary>Zellformat der Spaltenköpfe im Programmdesign.</summary>
+    Public Class TORTERIO_ColumnHeadersDefaultCellStyleDG
+        Inherits DataGridViewCellStyle
+
+        Public Sub New()
+            BackColor = Theming.CurrentTheme.AccentColor
+            ForeColor = Theming.CurrentTheme.HeaderForeColor
+            SelectionBackColor = Theming.CurrentTheme.AccentColor
+            SelectionForeColor = Theming.CurrentTheme.HeaderForeColor
+            Alignment = DataGridViewContentAlignment.MiddleLeft
+            WrapMode = DataGridViewTriState.True
+        End Sub
+    End Class
+
+    ''' <summary>Zellformat der Zeilenköpfe im Programmdesign.</summary>
+    Public Class TORTERIO_RowHeadersDefaultCellStyleDG
+        Inherits DataGridViewCellStyle
+
+        Public Sub New()
+            BackColor = Theming.CurrentTheme.AccentColor
+            ForeColor = Theming.CurrentTheme.HeaderForeColor
+            SelectionBackColor = ControlPaint.Dark(Theming.CurrentTheme.AccentColor)
+            SelectionForeColor = Theming.CurrentTheme.HeaderForeColor
+        End Sub
+    End Class
+
+    ''' <summary>Zellformat jeder zweiten Zeile im Programmdesign.</summary>
+    Public Class TORTERIO_AlternatingRowsDefaultCellStyleDG
+        Inherits DataGridViewCellStyle
+
+        Public Sub New()
+            BackColor = Theming.CurrentTheme.AlternatingRowColor
+        End Sub
+    End Class
+
+    ''' <summary>Link-Spalte im Programmdesign.</summary>
+    Public Class TORTERIO_LinkColumn
+        Inherits DataGridViewLinkColumn
+
+        Public Sub New()
+            LinkColor = Theming.CurrentTheme.AccentColor
+            ActiveLinkColor = ControlPaint.Dark(Theming.CurrentTheme.AccentColor)
+            VisitedLinkColor = Theming.CurrentTheme.AccentColor
+            LinkBehavior = LinkBehavior.HoverUnderline
+            TrackVisitedState = False
+        End Sub
+    End Class
+
+    ''' <summary>ListView im Programmdesign (doppelt gepuffert, Detailansicht mit Gitterlinien).</summary>
+    Public Class TORTERIO_ListView
+        Inherits ListView
+
+        Public Sub New()
+            DoubleBuffered = True
+            GridLines = True
+        End Sub
+    End Class
+
+    ''' <summary>TreeView im Programmdesign (doppelt gepuffert, Auswahl in der Akzentfarbe).</summary>
+    Public Class TORTERIO_TreeView
+        Inherits TreeView
+
+        Public Sub New()
+            DoubleBuffered = True
+            HideSelection = False
+            DrawMode = TreeViewDrawMode.OwnerDrawText
+        End Sub
+
+        Protected Overrides Sub OnDrawNode(e As DrawTreeNodeEventArgs)
+            If (e.State And TreeNodeStates.Selected) <> 0 Then
+                Using b As New SolidBrush(Theming.CurrentTheme.AccentColor)
+                    e.Graphics.FillRectangle(b, e.Bounds)
+                End Using
+                TextRenderer.DrawText(e.Graphics, e.Node.Text, If(e.Node.NodeFont, Font), e.Bounds, Theming.CurrentTheme.HeaderForeColor, TextFormatFlags.VerticalCenter)
+            Else
+                e.DrawDefault = True
+            End If
+            MyBase.OnDrawNode(e)
+        End Sub
+    End Class
+
+End Namespace
