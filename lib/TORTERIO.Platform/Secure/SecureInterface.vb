@@ -154,9 +154,9 @@ Namespace Secure.Interface
             Return result
         End Function
 
-        ''' <summary>Administrator der Sicherheitsgruppen: Benutzer mit Gruppenstufe (ixUser.Group) von 1 bis 100.</summary>
+        ''' <summary>Administrator der Sicherheitsgruppen: sein allgemeines Recht (ProvidedName "") hat GroupLevel 100 oder kleiner.</summary>
         Public Function IsUserSGAdmin() As Boolean Implements ISecurityProvider.IsUserSGAdmin
-            Return CurrentUser IsNot Nothing AndAlso CurrentUser.Group > 0 AndAlso CurrentUser.Group <= 100
+            Return GroupPolicies.Any(Function(p) String.IsNullOrEmpty(p.ProvidedName) AndAlso p.GroupLevel <= 100)
         End Function
 
     End Class
