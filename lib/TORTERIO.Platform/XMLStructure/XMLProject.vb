@@ -57,11 +57,13 @@ Namespace TORTERIO.XMLStructure
 
         ''' <summary>Übernimmt die connectionStrings der Programmkonfiguration (nicht die der machine.config).</summary>
         Public Sub AddDataSourcesFromSettings()
-            Dim appConfig As String = AppDomain.CurrentDomain.SetupInformation.ConfigurationFile
+            Dim machine As New Dictionary(Of String, String)
+            For Each cs As ConnectionStringSettings In ConfigurationManager.OpenMachineConfiguration().ConnectionStrings.ConnectionStrings
+                machine(cs.Name) = cs.ConnectionString
+            Next
             For Each cs As ConnectionStringSettings In ConfigurationManager.ConnectionStrings
-                Dim source As String = cs.ElementInformation.Source
-                If source IsNot Nothing AndAlso Not String.Equals(IO.Path.GetFullPath(source), IO.Path.GetFullPath(appConfig), StringComparison.OrdinalIgnoreCase) Then Continue For
                 If String.IsNullOrEmpty(cs.ProviderName) Then Continue For
+                If machine.ContainsKey(cs.Name) AndAlso machine(cs.Name) = cs.ConnectionString Then Continue For
                 AddDataSource(cs.Name, cs.ProviderName, cs.ConnectionString)
             Next
             Dim defaultName As String = ConfigurationManager.AppSettings("DefaultDataSource")
