@@ -30,6 +30,10 @@ Public Class DataGridColumn
         Return If(column Is Nothing, Nothing, New DataGridColumn(column))
     End Operator
 
+    Public Shared Widening Operator CType(column As DataGridColumn) As System.Windows.Controls.DataGridColumn
+        Return column?.Column
+    End Operator
+
     Public Property Header As Object
         Get
             Return Column.Header

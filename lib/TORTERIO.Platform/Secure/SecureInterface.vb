@@ -83,6 +83,8 @@ Namespace Secure.Interface
         ReadOnly Property SecPolicesProjectDependend As Dictionary(Of String, ISecurityPolicy)
         Function GetInheritedSecPolicy(providedName As String) As ISecurityPolicy
         Function GetInheritedSecPolicyProjectDependend(providedName As String, rkvId As String) As ISecurityPolicy
+        ''' <summary>Das Recht, das für alle diese RKV-Ids gilt.</summary>
+        Function GetInheritedSecPolicyProjectDependend(providedName As String, rkvIds As String()) As ISecurityPolicy
         ''' <summary>Die Richtlinien des Benutzers zu einem ProvidedName je Gruppen-Id.</summary>
         Function GetSecurityPolicies(providedName As String) As Dictionary(Of Integer, ISecurityPolicy)
         Function IsUserSGAdmin() As Boolean
@@ -144,6 +146,22 @@ Namespace Secure.Interface
             Dim key As String = If(rkvId, "")
             Dim groups As New HashSet(Of Integer)(GroupProjects.Where(Function(gp) Not String.IsNullOrEmpty(gp.Value) AndAlso key.StartsWith(gp.Value, StringComparison.OrdinalIgnoreCase)).Select(Function(gp) gp.Key))
             Return SecurityPolicy.Combine(providedName, PoliciesFor(providedName, Function(g) groups.Contains(g)))
+        End Function
+
+        Public Function GetInheritedSecPolicyProjectDependend(providedName As String, rkvIds As String()) As ISecurityPolicy Implements ISecurityProvider.GetInheritedSecPolicyProjectDependend
+            Dim result As SecurityPolicy = Nothing
+            For Each rkvId In rkvIds
+                Dim p As ISecurityPolicy = GetInheritedSecPolicyProjectDependend(providedName, rkvId)
+                If result Is Nothing Then
+                    result = New SecurityPolicy With {.ProvidedName = providedName, .Description = p.Description, .GroupLevel = p.GroupLevel, .AllowRead = p.AllowRead, .AllowWrite = p.AllowWrite, .Group = p.Group, .GroupIds = New List(Of Integer)(p.GroupIds)}
+                Else
+                    If p.GroupLevel > result.GroupLevel Then result.GroupLevel = p.GroupLevel : result.Group = p.Group : result.Description = p.Description
+                    result.AllowRead = result.AllowRead AndAlso p.AllowRead
+                    result.AllowWrite = result.AllowWrite AndAlso p.AllowWrite
+                    result.GroupIds = result.GroupIds.Intersect(p.GroupIds).ToList()
+                End If
+            Next
+            Return If(result, SecurityPolicy.Combine(providedName, Enumerable.Empty(Of ISecurityPolicy)()))
         End Function
 
         Public Function GetSecurityPolicies(providedName As String) As Dictionary(Of Integer, ISecurityPolicy) Implements ISecurityProvider.GetSecurityPolicies

@@ -106,6 +106,12 @@ Namespace TORTERIO.XMLStructure
             Return Execute(sql, CommandType.Text, CommandTimeout, params, Function(cmd) cmd.ExecuteScalar())
         End Function
 
+        ''' <summary>Wert der Spalte in der ersten Zeile des Ergebnisses, Nothing ohne Zeile.</summary>
+        Public Function GetValue(sql As String, columnName As String) As Object
+            Dim row As DataRow = GetFirstRow(sql)
+            Return If(row Is Nothing, Nothing, row(columnName))
+        End Function
+
         ''' <summary>Erste Zeile des Ergebnisses oder Nothing.</summary>
         Public Function GetFirstRow(sql As String, ParamArray params() As DbParameter) As DataRow
             Dim dt As DataTable = RunQuery(sql, params)
