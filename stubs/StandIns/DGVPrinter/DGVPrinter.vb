@@ -53,11 +53,7 @@ Namespace DGVPrinterHelper
 
         Public ReadOnly Property PageSettings As PageSettings
             Get
-                If m_PageSettings Is Nothing Then
-                    m_PageSettings = New PageSettings()
-                    ' Without an installed printer there is no paper size; A4 is taken then.
-                    If m_PageSettings.PaperSize Is Nothing Then m_PageSettings.PaperSize = New PaperSize("A4", 827, 1169)
-                End If
+                If m_PageSettings Is Nothing Then m_PageSettings = New PageSettings()
                 Return m_PageSettings
             End Get
         End Property
@@ -87,15 +83,35 @@ Namespace DGVPrinterHelper
             End Using
         End Sub
 
+        ''' <summary>
+        ''' The page is drawn on a bitmap (200 dpi) and printed as an image: Mono's printer graphics
+        ''' place shapes and text at different scales.
+        ''' </summary>
         Private Sub PrintPage(sender As Object, e As PrintPageEventArgs)
-            Dim g = e.Graphics
-            Dim area As RectangleF = e.MarginBounds
+            Dim bounds = e.PageBounds
+            Using bmp As New Bitmap(bounds.Width * 2, bounds.Height * 2)
+                bmp.SetResolution(100, 100)
+                Using g = Graphics.FromImage(bmp)
+                    g.Clear(Color.White)
+                    g.ScaleTransform(2, 2)
+                    e.HasMorePages = DrawPage(g, e.MarginBounds)
+                End Using
+                e.Graphics.DrawImage(bmp, bounds)
+            End Using
+        End Sub
+
+        ''' <summary>Draws the next page (units: hundredths of an inch); True while rows are left.</summary>
+        Private Function DrawPage(g As Graphics, area As RectangleF) As Boolean
             Dim y As Single = area.Top
             m_Page += 1
             Dim pageLabel = PageText & m_Page.ToString
 
+            ' Images at their own size (hundredths of an inch); an image without resolution counts as 96 dpi.
             For Each img In ImbeddedImageList
-                If img.theImage IsNot Nothing Then g.DrawImage(img.theImage, img.ImageX, img.ImageY, img.theImage.Width * 100.0F / img.theImage.HorizontalResolution, img.theImage.Height * 100.0F / img.theImage.VerticalResolution)
+                If img.theImage Is Nothing Then Continue For
+                Dim dpiX = If(img.theImage.HorizontalResolution > 0, img.theImage.HorizontalResolution, 96.0F)
+                Dim dpiY = If(img.theImage.VerticalResolution > 0, img.theImage.VerticalResolution, 96.0F)
+                g.DrawImage(img.theImage, img.ImageX, img.ImageY, img.theImage.Width * 100.0F / dpiX, img.theImage.Height * 100.0F / dpiY)
             Next
 
             If PrintHeader Then
@@ -132,8 +148,8 @@ Namespace DGVPrinterHelper
                 y += h
                 m_NextRow += 1
             End While
-            e.HasMorePages = m_NextRow < m_Rows.Count
-        End Sub
+            Return m_NextRow < m_Rows.Count
+        End Function
 
         Private Function RowHeight(g As Graphics, texts As String(), font As Font, widths As Single()) As Single
             Dim h As Single = g.MeasureString("X", font).Height + 4

@@ -57,8 +57,11 @@ Namespace Microsoft.Reporting.WinForms
             Dim pages = ReportRenderer.Layout(LocalReport.BuildContent())
             Dim index = 0
             Using doc As New PrintDocument With {.DocumentName = LocalReport.DisplayName}
+                ' Each page is printed as an image: Mono's printer graphics place shapes and text at different scales.
                 AddHandler doc.PrintPage, Sub(s, e)
-                                              ReportRenderer.DrawPage(e.Graphics, pages(index))
+                                              Using bmp = ReportRenderer.PageBitmap(pages(index), 200)
+                                                  e.Graphics.DrawImage(bmp, e.PageBounds)
+                                              End Using
                                               index += 1
                                               e.HasMorePages = index < pages.Count
                                           End Sub
