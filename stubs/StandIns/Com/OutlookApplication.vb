@@ -39,8 +39,9 @@ Namespace ComStandIns
             sb.Append("--" & boundary & vbCrLf & "Content-Type: text/plain; charset=utf-8" & vbCrLf & "Content-Transfer-Encoding: base64" & vbCrLf & vbCrLf)
             sb.Append(Convert.ToBase64String(Encoding.UTF8.GetBytes(Body), Base64FormattingOptions.InsertLineBreaks) & vbCrLf)
             For Each file In Attachments.Files
-                sb.Append("--" & boundary & vbCrLf & "Content-Type: application/octet-stream; name=""" & enc(IO.Path.GetFileName(file)) & """" & vbCrLf)
-                sb.Append("Content-Transfer-Encoding: base64" & vbCrLf & "Content-Disposition: attachment; filename=""" & enc(IO.Path.GetFileName(file)) & """" & vbCrLf & vbCrLf)
+                Dim name = "utf-8''" & Uri.EscapeDataString(IO.Path.GetFileName(file))
+                sb.Append("--" & boundary & vbCrLf & "Content-Type: application/octet-stream; name*=" & name & vbCrLf)
+                sb.Append("Content-Transfer-Encoding: base64" & vbCrLf & "Content-Disposition: attachment; filename*=" & name & vbCrLf & vbCrLf)
                 sb.Append(Convert.ToBase64String(IO.File.ReadAllBytes(file), Base64FormattingOptions.InsertLineBreaks) & vbCrLf)
             Next
             sb.Append("--" & boundary & "--" & vbCrLf)
