@@ -34,7 +34,7 @@ Namespace ComStandIns
 
         Friend ReadOnly List As New List(Of XlWorkbook)
 
-        Public ReadOnly Property Count As Integer
+        Friend ReadOnly Property Count As Integer
             Get
                 Return List.Count
             End Get
@@ -123,8 +123,7 @@ Namespace ComStandIns
         End Function
 
         ''' <summary>Whole columns: by number (1 = A) or by letters ("F:F", "A:Z").</summary>
-        Public Function Columns(Optional index As Object = Nothing) As XlRange
-            If index Is Nothing Then Return New XlRange(Sheet, 1, 1, ExcelPackage.MaxRows, ExcelPackage.MaxColumns)
+        Public Function Columns(index As Object) As XlRange
             If TypeOf index Is String Then
                 Dim parts = CStr(index).Split(":"c)
                 Return New XlRange(Sheet, 1, New ExcelAddress(parts(0) & "1").Start.Column, ExcelPackage.MaxRows, New ExcelAddress(parts(parts.Length - 1) & "1").Start.Column)
@@ -202,10 +201,7 @@ Namespace ComStandIns
             End Set
         End Property
 
-        Public Property NumberFormat As Object
-            Get
-                Return Sheet.Cells(Row1, Col1).Style.Numberformat.Format
-            End Get
+        Public WriteOnly Property NumberFormat As Object
             Set(value As Object)
                 If IsWholeColumns Then
                     For c = Col1 To Col2
@@ -308,10 +304,7 @@ Namespace ComStandIns
                 m_Range = range
             End Sub
 
-            Public Property Bold As Boolean
-                Get
-                    Return m_Range.Cells.Style.Font.Bold
-                End Get
+            Public WriteOnly Property Bold As Boolean
                 Set(value As Boolean)
                     m_Range.Cells.Style.Font.Bold = value
                 End Set

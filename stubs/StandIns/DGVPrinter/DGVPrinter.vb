@@ -30,7 +30,7 @@ Namespace DGVPrinterHelper
         Public Property Title As String = ""
         Public Property SubTitle As String = ""
         Public Property TitleFont As Font = New Font("Tahoma", 18, FontStyle.Bold)
-        Public Property SubTitleFont As Font = New Font("Tahoma", 12, FontStyle.Regular)
+        Private ReadOnly SubTitleFont As New Font("Tahoma", 12, FontStyle.Regular)
         Public Property SubTitleFormatFlags As StringFormatFlags = StringFormatFlags.NoWrap
         Public Property CellFormatFlags As StringFormatFlags = StringFormatFlags.NoWrap
         Public Property HeaderCellAlignment As StringAlignment = StringAlignment.Center

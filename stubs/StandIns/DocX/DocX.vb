@@ -392,8 +392,8 @@ Namespace Xceed.Words.NET
 
     Public Class Hyperlink
 
-        Public ReadOnly Property Text As String
-        Public ReadOnly Property Uri As Uri
+        Friend ReadOnly Text As String
+        Friend ReadOnly Uri As Uri
 
         Friend Sub New(text As String, uri As Uri)
             Me.Text = text

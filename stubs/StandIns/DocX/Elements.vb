@@ -63,13 +63,12 @@ Namespace Xceed.Words.NET
 
     Public Class Border
 
-        Public Property Tcbs As BorderStyle
-        Public Property Size As BorderSize
-        Public Property Space As Integer
-        Public Property Color As Color
+        Private ReadOnly Size As BorderSize
+        Private ReadOnly Space As Integer
+        Private ReadOnly Color As Color
 
+        ''' <summary>A single line (the only style the callers use) of a size, distance and colour.</summary>
         Public Sub New(style As BorderStyle, size As BorderSize, space As Integer, color As Color)
-            Tcbs = style
             Me.Size = size
             Me.Space = space
             Me.Color = color
@@ -294,7 +293,7 @@ Namespace Xceed.Words.NET
             spacing.SetAttributeValue(W + If(spacingType = LineSpacingType.Before, "before", "after"), CInt(spacingFloat * 20))
         End Sub
 
-        Public Sub KeepWithNextParagraph(Optional keepWithNextParagraph As Boolean = True)
+        Public Sub KeepWithNextParagraph()
             SetChild(Props(Xml, "pPr"), New XElement(W + "keepNext"))
         End Sub
 

@@ -232,10 +232,8 @@ Namespace Microsoft.Reporting.WinForms
 
     End Class
 
+    ''' <summary>A rendering warning; the plain renderer gives none.</summary>
     Public Class Warning
-
-        Public ReadOnly Property Message As String
-
     End Class
 
     Public Delegate Sub SubreportProcessingEventHandler(sender As Object, e As SubreportProcessingEventArgs)
