@@ -534,7 +534,7 @@ Namespace Report
                 ' stays Nothing.
                 m_ConfigValues = New Dictionary(Of String, Object)
                 If values IsNot Nothing AndAlso values.Count > 0 Then
-                    For Each val In values
+                    For Each val As String In values
                         Dim parts() As String = val.Split("=")
                         ' Entries without exactly one "=" are skipped. For a repeated key, the
                         ' first value wins. Values are stored as strings.

@@ -605,7 +605,7 @@ Public Class Word
             ' rows with header, images and repeated headers gives 3+1+3+2+1 = 10. Rows that aren't
             ' used are removed at the end.
             tTable = doc.AddTable(tRows + tHeaderRows + tMaxImgRowColls + If(repeatHeaderperRow, tRows - 1, 0) + 1, tColums)
-            Dim tBorder As New Border(BorderStyle.Tcbs_single, BorderSize.one, 0, Drawing.Color.Black)
+            Dim tBorder As New Border(Xceed.Words.NET.BorderStyle.Tcbs_single, BorderSize.one, 0, Drawing.Color.Black)
 
 
             tTable.SetBorder(TableBorderType.Top, tBorder)
