@@ -4662,13 +4662,17 @@ WITH tree AS (
 SELECT au.*, tree.GrandParentId, tree.Depth FROM tree INNER JOIN [dbo].[ATV_Auftrag] au ON au.ID = tree.ID
 GO
 -- Q_Auftrag_Pers: die Personen (PNR, auch Gruppen-/virtuelle PNR, die dbo.ResolvePNRs auflöst) eines Auftrags und seiner
--- Unteraufträge: Auftraggeber, Bearbeiter und Ausführende, je ';'-Liste ein Eintrag je PNR.
+-- Unteraufträge: Auftraggeber, Bearbeiter und Ausführende (';'-Listen), ein Eintrag je Auftrag und PNR.
 CREATE VIEW [dbo].[Q_Auftrag_Pers] AS
-SELECT ch.ID AS id, ch.GrandParentId, s.pnr AS PNR FROM [dbo].[Q_Auftrag_Childs] ch CROSS APPLY [dbo].[spSplitString](ch.Auftraggeber, ';') s
-UNION
-SELECT ch.ID, ch.GrandParentId, s.pnr FROM [dbo].[Q_Auftrag_Childs] ch CROSS APPLY [dbo].[spSplitString](ch.Bearbeiter, ';') s
-UNION
-SELECT ch.ID, ch.GrandParentId, s.pnr FROM [dbo].[Q_Auftrag_Childs] ch CROSS APPLY [dbo].[spSplitString](ch.Ausfuehrende, ';') s
+WITH split AS (
+	SELECT ch.ID, ch.GrandParentId, CAST(N'' AS NVARCHAR(MAX)) AS PNR,
+		CAST(ISNULL(ch.Auftraggeber, N'') + N';' + ISNULL(ch.Bearbeiter, N'') + N';' + ISNULL(ch.Ausfuehrende, N'') + N';' AS NVARCHAR(MAX)) AS Rest
+	FROM [dbo].[Q_Auftrag_Childs] ch
+	UNION ALL
+	SELECT ID, GrandParentId, CAST(LEFT(Rest, CHARINDEX(N';', Rest) - 1) AS NVARCHAR(MAX)), CAST(SUBSTRING(Rest, CHARINDEX(N';', Rest) + 1, LEN(Rest)) AS NVARCHAR(MAX))
+	FROM split WHERE CHARINDEX(N';', Rest) > 0
+)
+SELECT DISTINCT ID AS id, GrandParentId, PNR FROM split WHERE PNR <> N''
 GO
 -- Q_fmsProjectWebPlan: Web-Pläne mit ihrem Projekt (fmsProject).
 CREATE VIEW [dbo].[Q_fmsProjectWebPlan] AS
