@@ -457,7 +457,7 @@ Public Class BelegDetail
 
         Dim groupedObjectTypes = From row As DataRow In e.Data.Rows
                                  Group By objekttyp = row("Objekttyp").ToString() Into Group
-                                 Select objekttyp, liegids = (From row2 In Group Select row2("liegid").ToString() Distinct)
+                                 Select objekttyp, liegids = (From row2 In Group Select liegid = row2("liegid").ToString() Distinct)
 
         Dim dv As DataTable = Nothing
 

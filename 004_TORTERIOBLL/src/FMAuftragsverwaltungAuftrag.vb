@@ -211,4 +211,30 @@ Partial Public Class FMAuftragsverwaltung
         End Sub
     End Class
 
+    ''' <summary>
+    ''' Marks open orders whose end date (Endedatum) is reached: due today gives an orange note,
+    ''' a past end date a red one with the days of delay (STATUS_DELAY_TEXT/STATUS_DELAY_COLOR).
+    ''' Orders in a closed state (ATV_Status.ClosedState) and orders without end date get none.
+    ''' </summary>
+    Private Shared Sub ApplyEscalationLevel(ds As TORTERIODataSource, auftraege As DataRow())
+        Dim closed As New HashSet(Of Integer)
+        Dim states = ds.RunQuery("SELECT StatusNum FROM ATV_Status WHERE ClosedState=1")
+        If states IsNot Nothing Then
+            For Each st As DataRow In states.Rows
+                If Not IsDBNull(st("StatusNum")) Then closed.Add(CInt(st("StatusNum")))
+            Next
+        End If
+        For Each row As DataRow In auftraege
+            If IsDBNull(row("Endedatum")) OrElse (Not IsDBNull(row("StatusNum")) AndAlso closed.Contains(CInt(row("StatusNum")))) Then Continue For
+            Dim tage = (Date.Today - CDate(row("Endedatum")).Date).Days
+            If tage = 0 Then
+                row("STATUS_DELAY_TEXT") = "heute fällig"
+                row("STATUS_DELAY_COLOR") = "#FFA500"
+            ElseIf tage > 0 Then
+                row("STATUS_DELAY_TEXT") = "überfällig seit " & tage & If(tage = 1, " Tag", " Tagen")
+                row("STATUS_DELAY_COLOR") = "#FF0000"
+            End If
+        Next
+    End Sub
+
 End Class

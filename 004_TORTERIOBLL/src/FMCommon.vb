@@ -2112,8 +2112,8 @@ Partial Public Class FMCommon
             Return Nothing
         End If
         Dim ret As DataTable = dt.Clone
-        Dim distinctKeys As List(Of String) = (From dr In dt.Rows Select CType(dr, DataRow)(KeyColumn).ToString).Distinct.ToList
-        Dim distinctNames As List(Of String) = (From dr In dt.Rows Select CType(dr, DataRow)(NamesColumn).ToString).Distinct.ToList
+        Dim distinctKeys As List(Of String) = (From dr In dt.Rows Select k = CType(dr, DataRow)(KeyColumn).ToString).Distinct.ToList
+        Dim distinctNames As List(Of String) = (From dr In dt.Rows Select n = CType(dr, DataRow)(NamesColumn).ToString).Distinct.ToList
 
         ret.Columns.Remove(NamesColumn)
         ret.Columns.Remove(ValuesColumn)

@@ -153,7 +153,7 @@ Public Class FMVersionManager
             LastConnectionState = m_DataSource.Connection.State
 
             m_DataSource.OpenConnection()
-            dt = FMLiegenschaftsLayer.GetAlleLiegenschaftenCombined(m_DataSource)
+            dt = FMLiegenschaftsLayer.GetAlleLiegenschaftenCombined(m_DataSource, Nothing)
 
             ' A connection that was open on entry stays open for the caller's later work.
             If LastConnectionState <> ConnectionState.Open Then
@@ -183,7 +183,7 @@ Public Class FMVersionManager
             LastConnectionState = m_DataSource.Connection.State
 
             m_DataSource.OpenConnection()
-            dt = FMObjektLayer.GetAlleObjekteZuEinerLiegenschaftCombined(m_DataSource, LiegId)
+            dt = FMObjektLayer.GetAlleObjekteZuEinerLiegenschaftCombined(m_DataSource, LiegId, Nothing)
 
             ' Closes only when this method opened the connection.
             If LastConnectionState <> ConnectionState.Open Then

@@ -2381,7 +2381,7 @@ Public Class FMWebLayer
 	Public Shared Function BuildParamListSQL(ds As TORTERIODataSource, paramList As List(Of DbParameter), data As List(Of String), paramName As String) As String
 		Dim counter As Integer = 0
 		Dim paramsSqlString As String = ""
-		For Each str In data
+		For Each str As String In data
 			Dim paramStr As String = "@" & paramName & counter.ToString()
 			paramsSqlString &= paramStr & ","
 			paramList.Add(ds.GetNewParameter(paramStr, str))

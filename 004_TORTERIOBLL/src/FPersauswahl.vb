@@ -366,7 +366,7 @@ Public Class FPersauswahl
                     Call FMCommon.AddTextboxColumnToDG(dgAllePersonen, "colLiegenschaft", "Liegenschaftszuweisung", "wirtschaftskoerper", 100, 200, , True, True)
                 End If
             End If
-            FMCommon.AddImageColumnToDG(dgAllePersonen, "colAdd", My.Resources.add)
+            FMCommon.AddImageColumnToDG(dgAllePersonen, "colAdd", My.Resources.add, 25)
             ' Sorting the name column uses the sortIdent field instead of the displayed ident
             ' text.
             dgAllePersonen.SortDescription.Add("colident".ToLower, "sortIdent")

@@ -35,7 +35,7 @@ Public Class CalendarColumn
 
     Private Sub Grid_CellEnter(sender As Object, e As DataGridViewCellEventArgs)
         Dim grid = CType(sender, DataGridView)
-        If EditOnEnter AndAlso e.ColumnIndex = Index AndAlso Not ReadOnly Then grid.BeginEdit(False)
+        If EditOnEnter AndAlso e.ColumnIndex = Index AndAlso Not Me.ReadOnly Then grid.BeginEdit(False)
     End Sub
 End Class
 
@@ -58,15 +58,6 @@ Public Class CalendarCell
         Get
             Return GetType(CalendarEditingControl)
         End Get
-    End Property
-
-    Public Overrides Property ValueType As Type
-        Get
-            Return If(MyBase.ValueType, GetType(Date))
-        End Get
-        Set(value As Type)
-            MyBase.ValueType = value
-        End Set
     End Property
 
     Public Overrides ReadOnly Property DefaultNewRowValue As Object

@@ -20,6 +20,18 @@ Public Class AbfallEingabe
 End Class
 
 ''' <summary>
+''' Parameter of the PM event "ImmoReports"/"Submission": the quarterly submission of the
+''' property inventory (LIG-Inventar) of an RKV ID.
+''' </summary>
+<Serializable(), System.Xml.Serialization.XmlRoot()>
+Public Class LIGInvEingabe
+    <Attributes.ELDATIAId()>
+    Public Property RKVId As String
+    Public Property Year As Integer
+    Public Property Quartal As Integer
+End Class
+
+''' <summary>
 ''' A column of the order mask that must be filled in a status: NullValues are the values that
 ''' count as empty (ATV_Bereich_Assign "ValidateColumn").
 ''' </summary>

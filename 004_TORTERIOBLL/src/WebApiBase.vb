@@ -4,7 +4,7 @@ Namespace WebApiBase
     ''' Marks a class or enum that web functions hand to the web client, so the web server exports
     ''' its shape together with the functions.
     ''' </summary>
-    <AttributeUsage(AttributeTargets.Class Or AttributeTargets.Enum Or AttributeTargets.Structure)>
+    <AttributeUsage(AttributeTargets.Class Or AttributeTargets.Enum Or AttributeTargets.Struct)>
     Public Class WebDataType
         Inherits Attribute
     End Class

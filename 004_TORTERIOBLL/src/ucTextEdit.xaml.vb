@@ -21,7 +21,7 @@ Partial Public Class ucTextEdit
             Dim frm As New TextEdit(EditText)
             ' TextEdit is a Windows Forms dialog; only OK writes back, which the binding pushes to
             ' tbText.
-            If frm.ShowDialog = Forms.DialogResult.OK Then
+            If frm.ShowDialog = System.Windows.Forms.DialogResult.OK Then
                 EditText = frm.EditText
             End If
         Catch ex As Exception

@@ -258,7 +258,7 @@ Namespace Report
                             Auftrag(Nothing, e)
 
                         Case ReportPrefix.BAUDOKU.ToLower
-                            UpdateReportDataSet.Baudoku(Nothing, e)
+                            Report.UpdateReportDataSet.Baudoku(Nothing, e)
 
                     End Select
                 End If

@@ -1,12 +1,10 @@
-Namespace Report
+Namespace WebReports
     Public Enum ReportFormats
         PDF
         Excel
         Word
         Image
     End Enum
-End Namespace
-Namespace WebReports
     ''' <summary>
     ''' Carries the inputs of one report run and receives its results: RunReport fills Bytes and
     ''' DocId on this object.
