@@ -44,7 +44,9 @@ Public Class CalendarCell
 
     Public Overrides Sub InitializeEditingControl(rowIndex As Integer, initialFormattedValue As Object, dataGridViewCellStyle As DataGridViewCellStyle)
         MyBase.InitializeEditingControl(rowIndex, initialFormattedValue, dataGridViewCellStyle)
-        Dim ctl = CType(DataGridView.EditingControl, CalendarEditingControl)
+        ' Mono's grid edits text box cells with its own text box; then the date is typed as text.
+        Dim ctl = TryCast(DataGridView.EditingControl, CalendarEditingControl)
+        If ctl Is Nothing Then Return
         Dim value = Me.GetValue(rowIndex)
         Dim d As Date
         Dim hasDate = TypeOf value Is Date OrElse (value IsNot Nothing AndAlso Not IsDBNull(value) AndAlso Date.TryParse(value.ToString, d))
