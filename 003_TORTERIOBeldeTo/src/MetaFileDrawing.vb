@@ -208,11 +208,9 @@ Public Class MetaFileDrawing
                 End If
 
 
-                If createExtendedBuffer Then
                     bufferSize = New Byte(dwSize - 1) {}
                     fstr.Position = intOffset
                     fstr.Read(bufferSize, 0, dwSize)
-                End If
 
                 m_Records.Add(New EmfRecord(DirectCast(dwType, Integer), buffer, bufferSize, intOffset))
                 bufferSize = Nothing

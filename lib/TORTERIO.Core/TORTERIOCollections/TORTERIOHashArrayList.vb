@@ -12,8 +12,12 @@ Namespace TORTERIO.TORTERIOCollections
         Private pKeys As New Dictionary(Of String, Object)
         Private pSorted As Boolean
 
-        ''' <summary>Fügt den Wert am Ende an; ein schon vorhandener Schlüssel löst eine ArgumentException aus.</summary>
+        ''' <summary>Fügt den Wert am Ende an; unter einem schon vorhandenen Schlüssel ersetzt er den Eintrag an seiner Stelle.</summary>
         Public Overloads Sub Add(ByVal value As Object, ByVal key As String)
+            If ContainsKey(key) Then
+                Item(key) = value
+                Return
+            End If
             pKeys.Add(key, value)
             MyBase.Add(value)
             pSorted = False
