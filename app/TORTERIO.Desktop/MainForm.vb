@@ -5,6 +5,8 @@ Public Class MainForm
     Inherits Form
 
     Friend WithEvents mnuMain As New MenuStrip()
+    ''' <summary>Die Plandarstellung (Teil 003) mit ihrem Menü "Plan".</summary>
+    Friend WithEvents Plan As New PlanView() With {.Dock = DockStyle.Fill}
 
     Public Sub New()
         Text = "TORTERIO"
@@ -12,6 +14,8 @@ Public Class MainForm
         Dim mnuDatei As New ToolStripMenuItem("Datei")
         mnuDatei.DropDownItems.Add("Beenden", Nothing, Sub() Close())
         mnuMain.Items.Add(mnuDatei)
+        mnuMain.Items.Add(Plan.PlanMenu)
+        Controls.Add(Plan)
         Controls.Add(mnuMain)
         MainMenuStrip = mnuMain
     End Sub

@@ -136,20 +136,21 @@ Public Class BeldeToTests
     End Sub
 
     <Fact>
-    Public Sub Move_SelectedBeforeCommand()
+    Public Sub Move_SelectedCircle()
         Dim h As New Host()
-        Dim area = h.Doc.AddPolyLine("A", {New TORTERIOPoint(10, 10), New TORTERIOPoint(20, 10), New TORTERIOPoint(20, 20)})
-        area.Closed = True
-        h.Click(18, 12)
+        h.Run(Cmd.Circle, 20, 20, 25, 20)
+        Dim c As ISHGCircle = h.Elements(Of ISHGCircle)().Single()
+        h.Click(22, 22)
         h.Doc.ExcecuteCmd(Cmd.Move)
         h.Doc.ExcecuteCmd(Cmd.Commit)
-        h.Click(20, 20)
-        h.Move(25, 30)
-        h.Click(25, 30)
+        h.Click(20, 20)                      ' base point (snaps to the centre)
+        h.Move(35, 30)
+        h.Click(35, 30)
 
-        Assert.Single(h.Elements(Of ISHGPolyLine)())
-        Assert.Equal(15.0, area.Points(0).X, 6)
-        Assert.Equal(20.0, area.Points(0).Y, 6)
+        Assert.Single(h.Elements(Of ISHGCircle)())
+        Assert.Equal(35.0, c.X, 6)
+        Assert.Equal(30.0, c.Center.Y, 6)
+        Assert.False(h.Doc.CMDActive)
     End Sub
 
     <Fact>

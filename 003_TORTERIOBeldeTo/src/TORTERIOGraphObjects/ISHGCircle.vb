@@ -118,9 +118,10 @@ Namespace TORTERIOGraphObjects
                 ' radius 2.6 at zoom 10 gives 26 px, so w = h = 52.
                 Dim radHelp As Integer = pDocument.TransformDist2d(pRadius)
                 Dim ptHelp As PointF
-                ' pt starts as the circle's own X/Y. It is replaced by the converted pCenter only
-                ' when a non-identity Matrix applies.
+                ' pt starts as the circle's own X/Y, shifted by a pending move offset. It is replaced
+                ' by the converted pCenter only when a non-identity Matrix applies.
                 Dim pt As TORTERIOPoint = Me
+                If pMoveDelta IsNot Nothing Then pt = New TORTERIOPoint(X + pMoveDelta.X, Y + pMoveDelta.Y)
                 Dim w As Double = radHelp * 2
                 Dim h As Double = radHelp * 2
                 Dim rot As Double = pRot
@@ -288,13 +289,14 @@ Namespace TORTERIOGraphObjects
 
 
     Public Overrides Sub MoveDelta(Point As TORTERIOPoint)
-        ' The offset is only recorded for drawing, and X/Y stay unchanged. MoveEnd clears it.
+        ' The offset is only recorded for drawing, and X/Y stay unchanged. MoveEnd applies it.
         pMoveDelta = Point
         Document.NotifySubscribers()
     End Sub
 
 
     Public Overrides Sub MoveEnd()
+        Center = New TORTERIOPoint(X + pMoveDelta.X, Y + pMoveDelta.Y)
         pMoveDelta = Nothing
     End Sub
 
