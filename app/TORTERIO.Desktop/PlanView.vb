@@ -1,5 +1,4 @@
 Imports System.IO
-Imports System.Runtime.Serialization.Formatters.Binary
 Imports TORTERIO.BeldeTo
 Imports TORTERIO.BeldeTo.TORTERIODocuments
 Imports TORTERIO.BeldeTo.TORTERIOGraphObjects
@@ -87,6 +86,7 @@ Public Class PlanView
         AddHandler m_Canvas.MouseUp, AddressOf Canvas_MouseUp
         AddHandler m_Canvas.MouseDoubleClick, Sub(s, e) m_Doc.MouseDblClick(ToCad(e.Location))
         AddHandler m_Canvas.MouseWheel, AddressOf Canvas_MouseWheel
+        AddHandler m_Canvas.MouseEnter, Sub() m_Canvas.Focus()
         AddHandler m_Canvas.KeyDown, AddressOf Canvas_KeyDown
         AddHandler m_Layers.AfterSelect, Sub(s, e) If e.Node.Tag IsNot Nothing Then m_Doc.LayerManager.SetCurrentLayer(CType(e.Node.Tag, TORTERIOLayer).Name) : ShowState()
         AddHandler m_Layers.AfterCheck, Sub(s, e) If e.Node.Tag IsNot Nothing Then CType(e.Node.Tag, TORTERIOLayer).Frozen = Not e.Node.Checked : m_Canvas.Invalidate()
@@ -113,29 +113,22 @@ Public Class PlanView
         m_Doc.AddEventHandler("PlanView.Command", New ISHGDocument.CommandCommitAbort(AddressOf Doc_CommandCommitAbort))
         m_Doc.SetExternalDrawObjectsDelegate("DRAW_UNDER_Plan", AddressOf DrawPlan)
         m_Buffer = Nothing
+        m_StatusInfo.Text = ""
         FitScreen()
+        ' Der erste Draw gibt geladenen Grafikobjekten ihr Dokument (vor jeder Mausabfrage).
+        m_Doc.Draw(True, True)
         FillLayerTree()
     End Sub
 
     Private Sub OpenDrawing()
-        Using dlg As New OpenFileDialog With {.Filter = "Zeichnung (*.tgz)|*.tgz|Alle Dateien|*.*"}
-            If dlg.ShowDialog(Me) <> DialogResult.OK Then Return
-            Dim doc As ISHGDocument
-            Using fs As New FileStream(dlg.FileName, FileMode.Open, FileAccess.Read)
-                doc = CType(New BinaryFormatter().Deserialize(fs), ISHGDocument)
-            End Using
-            doc.InitAfterDeserialize()
-            Attach(doc)
+        Using dlg As New OpenFileDialog With {.Filter = "Zeichnung (*.plan)|*.plan|Alle Dateien|*.*"}
+            If dlg.ShowDialog(Me) = DialogResult.OK Then Attach(PlanFile.Open(dlg.FileName))
         End Using
     End Sub
 
     Private Sub SaveDrawing()
-        Using dlg As New SaveFileDialog With {.Filter = "Zeichnung (*.tgz)|*.tgz", .DefaultExt = "tgz"}
-            If dlg.ShowDialog(Me) <> DialogResult.OK Then Return
-            Using fs As New FileStream(dlg.FileName, FileMode.Create)
-                Dim bf As New BinaryFormatter()
-                bf.Serialize(fs, m_Doc)
-            End Using
+        Using dlg As New SaveFileDialog With {.Filter = "Zeichnung (*.plan)|*.plan", .DefaultExt = "plan"}
+            If dlg.ShowDialog(Me) = DialogResult.OK Then PlanFile.Save(m_Doc, dlg.FileName)
         End Using
     End Sub
 
@@ -295,7 +288,7 @@ Public Class PlanView
 
     Private Sub ShowState()
         m_StatusCmd.Text = If(m_Doc.CMDActive, "Befehl: " & m_Doc.ActiveText, "Auswahl") & " | Ebene: " & m_Doc.LayerManager.CurrentLayer.Name
-        m_StatusSel.Text = "| gewählt: " & String.Join(", ", m_Doc.SelectedObjects.Cast(Of ISHGBase)().Select(Function(o) o.GetType.Name.Replace("ISHG", "")).ToArray())
+        m_StatusSel.Text = If(m_Doc.SelectedObjects.Count = 0, "", "| gewählt: ") & String.Join(", ", m_Doc.SelectedObjects.Cast(Of ISHGBase)().Select(Function(o) o.GetType.Name.Replace("ISHG", "")).ToArray())
     End Sub
 
 #End Region

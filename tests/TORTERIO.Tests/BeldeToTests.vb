@@ -117,21 +117,22 @@ Public Class BeldeToTests
     End Sub
 
     <Fact>
-    Public Sub Copy_SelectCommitBaseTarget()
+    Public Sub Copy_TextToTarget()
         Dim h As New Host()
-        Dim area = h.Doc.AddPolyLine("A", {New TORTERIOPoint(10, 10), New TORTERIOPoint(20, 10), New TORTERIOPoint(20, 20), New TORTERIOPoint(10, 20)})
-        area.Closed = True
-        h.Run(Cmd.Copy, 15, 15)             ' the click selects the area
-        h.Doc.ExcecuteCmd(Cmd.Commit)        ' selection done: next click is the base point
-        h.Click(10, 10)
-        h.Move(40, 50)
-        h.Click(40, 50)
+        h.Run(Cmd.Text, 30, 40)
+        h.Click(30.5, 39.5)                  ' select the text
+        h.Doc.ExcecuteCmd(Cmd.Copy)
+        h.Doc.ExcecuteCmd(Cmd.Commit)        ' selection taken: next click is the base point
+        h.Click(30, 40)
+        h.Move(50, 20)
+        h.Click(50, 20)
 
-        Dim lines = h.Elements(Of ISHGPolyLine)()
-        Assert.Equal(2, lines.Count)
-        Assert.Equal(10.0, lines(0).Points(0).X, 6)
-        Assert.Equal(40.0, lines(1).Points(0).X, 6)
-        Assert.Equal(60.0, lines(1).Points(2).Y, 6)
+        Dim texts = h.Doc.GraphObjects.OfType(Of ISHGSingleText)().OrderBy(Function(t) t.X).ToList()
+        Assert.Equal(2, texts.Count)
+        Assert.Equal(30.0, texts(0).X, 6)
+        Assert.Equal(50.0, texts(1).X, 6)
+        Assert.Equal(20.0, texts(1).Y, 6)
+        Assert.Equal("Text123", texts(1).Text)
         Assert.False(h.Doc.CMDActive)
     End Sub
 

@@ -686,7 +686,7 @@ Namespace TORTERIOGraphObjects
             Obj.pAlignmentPoint = pAlignmentPoint
             Obj.pAcadBound = pAcadBound
 
-            Obj.pAttachedObjects = DirectCast(pAttachedObjects, ICopyAble).Copy
+            If pAttachedObjects IsNot Nothing Then Obj.pAttachedObjects = DirectCast(pAttachedObjects, ICopyAble).Copy
             Return Obj
         End Function
 

@@ -16,6 +16,8 @@ Namespace TORTERIOGraphObjects
             pText = Text
             Me.X = Point.X
             Me.Y = Point.Y
+            ' Schrift wie bei einem geladenen Text ohne gespeicherte Schrift (Arial 12).
+            pFont = Str2Font()
         End Sub
 
         Public Sub New(info As SerializationInfo, context As StreamingContext)
