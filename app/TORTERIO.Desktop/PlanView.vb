@@ -11,7 +11,7 @@ Imports Cmd = TORTERIO.BeldeTo.TORTERIODocuments.ISHGDocument.DrawCommands
 ''' Befehlsleiste und Statuszeile. Maus und Tasten gehen an das Dokument, wie es sein Host bedienen
 ''' soll: Bewegung in Bildschirmpunkten, Klick/Down/Doppelklick in CAD-Koordinaten, Fenster als
 ''' CAD-Rechteck; Rechtsklick oder Enter schließt den Befehl ab, Esc bricht ab, Entf löscht, das
-''' Mausrad zoomt. Gespeichert wird das Dokument mit dem BinaryFormatter (ISerializable).
+''' Mausrad zoomt. Gespeichert und geladen wird über PlanFile.
 ''' </summary>
 Public Class PlanView
     Inherits UserControl
@@ -49,12 +49,6 @@ Public Class PlanView
 
     ''' <summary>Menü "Plan" für das Hauptfenster: Zeichnung neu, öffnen, speichern, EMF-Plan.</summary>
     Public ReadOnly Property PlanMenu As New ToolStripMenuItem("Plan")
-
-    Public ReadOnly Property Document As ISHGDocument
-        Get
-            Return m_Doc
-        End Get
-    End Property
 
     Public Sub New()
         PlanMenu.DropDownItems.Add("Neue Zeichnung", Nothing, Sub() NewDrawing())
@@ -96,7 +90,7 @@ Public Class PlanView
 
 #Region "Dokument"
 
-    Public Sub NewDrawing()
+    Private Sub NewDrawing()
         Dim doc As New ISHGDocument()
         doc.LayerManager.SetCurrentLayer(TORTERIOLayerManager.RootLayer)
         doc.SetViewPortCAD(0, 0, 40, 30)
@@ -257,7 +251,7 @@ Public Class PlanView
     ''' Startet einen Befehl des Dokuments mit seinen Argumenten. Kopieren, Verschieben und Löschen
     ''' arbeiten auf der Auswahl: ist schon etwas gewählt, wird die Auswahl gleich übernommen.
     ''' </summary>
-    Public Sub RunCommand(command As String)
+    Private Sub RunCommand(command As String)
         Select Case command
             Case Cmd.Symbol
                 m_Doc.ExcecuteCmd(command, {SystemIcons.Information})
@@ -281,7 +275,7 @@ Public Class PlanView
     ''' <summary>Nach Abschluss einer Messung zeigt die Statuszeile Länge und Fläche, wie das Dokument sie rechnet.</summary>
     Private Sub Doc_CommandCommitAbort(sender As Object, e As CommandCommitAbortEventArgs)
         Dim pl As ISHGPolyLine = TryCast(e.ActiveObject, ISHGPolyLine)
-        If Not e.Aborted AndAlso pl IsNot Nothing AndAlso e.ActiveCommand IsNot Nothing AndAlso e.ActiveCommand.StartsWith("Me_") Then
+        If Not e.Aborted AndAlso pl IsNot Nothing AndAlso {Cmd.Mea_PolyLine, Cmd.Mea_Area, Cmd.Mea_AreaFilled}.Contains(e.ActiveCommand) Then
             m_StatusInfo.Text = String.Format("Länge {0:0.00} m   Fläche {1:0.00} m²", pl.Perimeter, pl.Area)
         End If
     End Sub
