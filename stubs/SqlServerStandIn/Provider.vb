@@ -49,7 +49,7 @@ Public Class SqlStandInConnection
 
     Private Const Catalog As String =
         "CREATE TABLE IF NOT EXISTS __tsql_objects (name TEXT PRIMARY KEY COLLATE NOCASE, kind TEXT, definition TEXT);" &
-        "CREATE TEMP VIEW IF NOT EXISTS __split AS SELECT value AS PNR, json AS __src FROM json_each;" &
+        "CREATE VIEW IF NOT EXISTS main.__split AS SELECT value AS PNR, json AS __src FROM json_each;" &
         "CREATE TEMP VIEW IF NOT EXISTS __names AS SELECT rowid AS object_id, type, name AS full," &
         " CASE WHEN instr(name, '.') > 0 THEN substr(name, 1, instr(name, '.') - 1) ELSE 'dbo' END COLLATE NOCASE AS schema_name," &
         " CASE WHEN instr(name, '.') > 0 THEN substr(name, instr(name, '.') + 1) ELSE name END COLLATE NOCASE AS name" &

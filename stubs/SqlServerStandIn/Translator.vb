@@ -619,6 +619,9 @@ Friend Class Translator
 
     Private Function ItemType(it As List(Of Tok)) As String
         If it.Count = 1 AndAlso it(0).Kind = TK.Var Then Return R.VarType(it(0).Text)
+        If it.Count = 1 AndAlso it(0).Kind = TK.Num Then Return If(it(0).Text.Contains("."), "decimal", "int")
+        If it.Count = 1 AndAlso it(0).Kind = TK.Str AndAlso Not it(0).Text.StartsWith("x") Then Return "varchar"
+        If it.Count = 4 AndAlso it(0).Kind = TK.Word AndAlso it(2).IsWord("OVER") Then Return If(it(0).IsWord("ROW_NUMBER", "RANK", "DENSE_RANK", "NTILE", "COUNT"), "int", Nothing)
         If it.Count <> 2 OrElse it(0).Kind <> TK.Word OrElse it(1).Kind <> TK.Group Then Return Nothing
         Dim args = SplitArgs(it(1).Kids)
         Select Case it(0).U
@@ -629,6 +632,10 @@ Friend Class Translator
             Case "ISNULL", "COALESCE" : Return ItemType(args(0))
             Case "GETDATE", "SYSDATETIME", "GETUTCDATE", "DATEADD", "EOMONTH", "DATEFROMPARTS" : Return "datetime"
             Case "NEWID" : Return "uniqueidentifier"
+            Case "COUNT", "LEN", "CHARINDEX", "PATINDEX", "DATEDIFF", "DATEPART", "YEAR", "MONTH", "DAY", "ISNUMERIC", "ISDATE", "DATALENGTH" : Return "int"
+            Case "COUNT_BIG" : Return "bigint"
+            Case "LEFT", "RIGHT", "SUBSTRING", "REPLACE", "UPPER", "LOWER", "LTRIM", "RTRIM", "TRIM", "STUFF", "CONCAT", "FORMAT", "DATENAME", "REPLICATE", "REVERSE", "STRING_AGG"
+                Return "nvarchar"
         End Select
         Return Nothing
     End Function
