@@ -288,6 +288,17 @@ Friend Class CollNoCase : Inherits SqliteFunction
     End Function
 End Class
 
+' DATETIME columns compare as dates, so '20240305', '05.03.2024' or '2024-03-05' match the stored text.
+<SqliteFunction(Name:="TSQLDATE", FuncType:=FunctionType.Collation)>
+Friend Class CollDate : Inherits SqliteFunction
+    Public Overrides Function Compare(param1 As String, param2 As String) As Integer
+        If param1.Length = 23 AndAlso param2.Length = 23 Then Return String.CompareOrdinal(param1, param2)
+        Dim a, b As Date
+        If TryParseDate(param1, a) AndAlso TryParseDate(param2, b) Then Return a.CompareTo(b)
+        Return String.CompareOrdinal(param1, param2)
+    End Function
+End Class
+
 <SqliteFunction(Name:="tsql_datepart", Arguments:=2, FuncType:=FunctionType.Scalar)>
 Friend Class FnDatePart : Inherits TFn
     Protected Overrides Function F(a As Object()) As Object

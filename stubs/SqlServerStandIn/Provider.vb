@@ -61,6 +61,8 @@ Public Class SqlStandInConnection
         "CREATE TEMP VIEW IF NOT EXISTS [sys.objects] AS SELECT name, object_id, CASE type WHEN 'table' THEN 'U' ELSE 'V' END AS type FROM __names" &
         " UNION ALL SELECT CASE WHEN instr(name, '.') > 0 THEN substr(name, instr(name, '.') + 1) ELSE name END COLLATE NOCASE, -rowid," &
         " CASE kind WHEN 'PROCEDURE' THEN 'P' ELSE 'FN' END FROM main.__tsql_objects WHERE kind <> 'SCHEMA';" &
+        "CREATE TEMP VIEW IF NOT EXISTS [sys.all_objects] AS SELECT * FROM [sys.objects];" &
+        "CREATE TEMP VIEW IF NOT EXISTS [sys.all_columns] AS SELECT p.name COLLATE NOCASE AS name, n.object_id, p.cid + 1 AS column_id FROM __names n JOIN pragma_table_info(n.full) p;" &
         "CREATE TEMP VIEW IF NOT EXISTS [INFORMATION_SCHEMA.TABLES] AS SELECT 'main' AS TABLE_CATALOG, schema_name AS TABLE_SCHEMA, name AS TABLE_NAME," &
         " CASE type WHEN 'table' THEN 'BASE TABLE' ELSE 'VIEW' END AS TABLE_TYPE FROM __names;" &
         "CREATE TEMP VIEW IF NOT EXISTS [INFORMATION_SCHEMA.COLUMNS] AS SELECT 'main' AS TABLE_CATALOG, n.schema_name AS TABLE_SCHEMA, n.name AS TABLE_NAME," &

@@ -462,6 +462,8 @@ Friend Class Translator
         Dim decl = TypeText(typeToks).ToUpperInvariant().Replace("(MAX)", "").Replace("(-1)", "")
         If decl = "" Then decl = "SQL_VARIANT"
         Dim collate = If(TextTypes.Contains(BaseType(decl)), " COLLATE NOCASE", "")
+        ' dates are text: "DATETIME TEXT" keeps '20240305' from turning into a number; they compare as dates
+        If NetType(decl) Is GetType(Date) Then decl = BaseType(decl) & " TEXT" : collate = " COLLATE TSQLDATE"
         If FindTop(it, "IDENTITY") > 0 Then
             Return sb.Append(If(identityPk, " INTEGER PRIMARY KEY AUTOINCREMENT", " INTEGER")).ToString()
         End If

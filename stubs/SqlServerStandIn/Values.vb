@@ -173,7 +173,9 @@ Friend Module Values
                         If s.Equals("false", StringComparison.OrdinalIgnoreCase) Then Return False
                     End If
                     Return ToDbl(v) <> 0
-                Case t Is GetType(Date) : Return AsDate(v)
+                Case t Is GetType(Date)
+                    If TypeOf v Is String AndAlso CStr(v).Trim() = "" Then Return New Date(1900, 1, 1)
+                    Return AsDate(v)
                 Case t Is GetType(Guid)
                     If TypeOf v Is Byte() AndAlso CType(v, Byte()).Length = 16 Then Return New Guid(CType(v, Byte()))
                     Return New Guid(AsText(v))
