@@ -431,9 +431,7 @@ Friend Class Translator
     End Function
 
     Private Function Constraint(it As List(Of Tok), table As String, identityPk As Boolean) As String
-        Dim i = 0
-        Dim cname = table & "." & CStr(applyN)
-        If it(0).IsWord("CONSTRAINT") Then cname = table & "." & it(1).Text : i = 2
+        Dim i = If(it(0).IsWord("CONSTRAINT"), 2, 0)
         Dim cols = it.Skip(i).FirstOrDefault(Function(t) t.Kind = TK.Group)
         Select Case it(i).U
             Case "PRIMARY"
@@ -461,6 +459,7 @@ Friend Class Translator
         End While
         Dim decl = TypeText(typeToks).ToUpperInvariant().Replace("(MAX)", "").Replace("(-1)", "")
         If decl = "" Then decl = "SQL_VARIANT"
+        If decl = "TIMESTAMP" OrElse decl = "ROWVERSION" Then Return sb.Append(" BLOB DEFAULT (randomblob(8))").ToString()
         Dim collate = If(TextTypes.Contains(BaseType(decl)), " COLLATE NOCASE", "")
         ' dates are text: "DATETIME TEXT" keeps '20240305' from turning into a number; they compare as dates
         If NetType(decl) Is GetType(Date) Then decl = BaseType(decl) & " TEXT" : collate = " COLLATE TSQLDATE"
