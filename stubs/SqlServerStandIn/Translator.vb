@@ -606,6 +606,7 @@ Friend Class Translator
         Dim a, b As Integer
         ItemsRange(n, s, a, b)
         Dim r As New List(Of String)
+        Dim literals = n.FindIndex(Function(t) t.IsWord("UNION", "EXCEPT", "INTERSECT")) < 0
         For Each it In SplitArgs(Slice(n, a, b))
             If it.Count = 0 OrElse it.Last().IsOp("*") Then Exit For
             If it.Count >= 3 AndAlso it(it.Count - 2).IsWord("AS") Then
@@ -613,15 +614,15 @@ Friend Class Translator
             ElseIf it.Count >= 2 AndAlso IsAliasTok(it.Last()) AndAlso it(it.Count - 2).Kind <> TK.Op Then
                 it = Slice(it, 0, it.Count - 1)
             End If
-            r.Add(ItemType(it))
+            r.Add(ItemType(it, literals))
         Next
         Return r.ToArray()
     End Function
 
-    Private Function ItemType(it As List(Of Tok)) As String
+    Private Function ItemType(it As List(Of Tok), literals As Boolean) As String
         If it.Count = 1 AndAlso it(0).Kind = TK.Var Then Return R.VarType(it(0).Text)
-        If it.Count = 1 AndAlso it(0).Kind = TK.Num Then Return If(it(0).Text.Contains("."), "decimal", "int")
-        If it.Count = 1 AndAlso it(0).Kind = TK.Str AndAlso Not it(0).Text.StartsWith("x") Then Return "varchar"
+        If it.Count = 1 AndAlso it(0).Kind = TK.Num AndAlso literals Then Return If(it(0).Text.Contains(".") OrElse it(0).Text.Contains("e") OrElse it(0).Text.Contains("E"), "float", If(it(0).Text.Length > 9, "bigint", "int"))
+        If it.Count = 1 AndAlso it(0).Kind = TK.Str AndAlso Not it(0).Text.StartsWith("x") AndAlso literals Then Return "varchar"
         If it.Count = 4 AndAlso it(0).Kind = TK.Word AndAlso it(2).IsWord("OVER") Then Return If(it(0).IsWord("ROW_NUMBER", "RANK", "DENSE_RANK", "NTILE", "COUNT"), "int", Nothing)
         If it.Count <> 2 OrElse it(0).Kind <> TK.Word OrElse it(1).Kind <> TK.Group Then Return Nothing
         Dim args = SplitArgs(it(1).Kids)
@@ -630,7 +631,7 @@ Friend Class Translator
             Case "CAST", "TRY_CAST"
                 Dim k = it(1).Kids.FindLastIndex(Function(t) t.IsWord("AS"))
                 Return If(k < 0, Nothing, TypeText(Slice(it(1).Kids, k + 1, it(1).Kids.Count)))
-            Case "ISNULL", "COALESCE" : Return ItemType(args(0))
+            Case "ISNULL", "COALESCE" : Return ItemType(args(0), literals)
             Case "GETDATE", "SYSDATETIME", "GETUTCDATE", "DATEADD", "EOMONTH", "DATEFROMPARTS" : Return "datetime"
             Case "NEWID" : Return "uniqueidentifier"
             Case "COUNT", "LEN", "CHARINDEX", "PATINDEX", "DATEDIFF", "DATEPART", "YEAR", "MONTH", "DAY", "ISNUMERIC", "ISDATE", "DATALENGTH" : Return "int"
