@@ -43,10 +43,6 @@ Friend Class Tok
             Return If(Kind = TK.Word OrElse Kind = TK.Ident OrElse Kind = TK.Temp, Text, Nothing)
         End Get
     End Property
-
-    Public Overrides Function ToString() As String
-        Return Lexer.Render(New List(Of Tok) From {Me})
-    End Function
 End Class
 
 Friend Module Lexer

@@ -500,14 +500,6 @@ Public Class SqlStandInCommand
     Private _tran As DbTransaction
     Private ReadOnly _params As New SqlStandInParameterCollection
 
-    Public Sub New()
-    End Sub
-
-    Public Sub New(commandText As String, Optional connection As SqlStandInConnection = Nothing)
-        Me.CommandText = commandText
-        _conn = connection
-    End Sub
-
     Public Overrides Property CommandText As String = ""
     Public Overrides Property CommandTimeout As Integer = 30
     Public Overrides Property CommandType As CommandType = CommandType.Text
