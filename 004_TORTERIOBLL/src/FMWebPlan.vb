@@ -43,7 +43,7 @@ Public Class FMWebPlan
     ''' The current web plan of the project (DWG_NAME, DWF_NAME, PLAN_ID); Nothing without one.
     ''' </summary>
     Public Shared Function SelectWebPlanByProjectId(ds As TORTERIODataSource, projectId As Integer) As DataRow
-        Dim dt = ds.RunQuery("SELECT * FROM fmsProjectWebPlan WHERE PROJECT_ID=@id AND END_DATE IS NULL ORDER BY CHDAT DESC", ds.GetNewParameter("@id", projectId))
+        Dim dt = ds.RunQuery("SELECT * FROM fmsProjectWebPlan WHERE PROJECT_ID=@id AND END_DATE IS NULL", ds.GetNewParameter("@id", projectId))
         Return If(dt?.Rows.Count > 0, dt.Rows(0), Nothing)
     End Function
 
