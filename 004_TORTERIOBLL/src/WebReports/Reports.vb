@@ -82,7 +82,7 @@ Namespace WebReports
                     ' Extension is a read-only property, so Render writes its extension result
                     ' into a temporary copy and that value is discarded.
                     param.SetBytes(report.Render(param.ReportFormat.ToString(), Nothing, mimeType, encoding, param.Extension, streamIds, warnings))
-                Case DRARALIO.UpdateReportDataSetEventArgs.ReportTypes.UniverseWord
+                Case DRARALIO.UpdateReportDataSetEventArgs.ReportTypes.Word, DRARALIO.UpdateReportDataSetEventArgs.ReportTypes.UniverseWord
 
                     ' UniverseHelper für Überschriften aufrufen
                     UniversHelper.GetColumnDisplayNames(ds, data)
