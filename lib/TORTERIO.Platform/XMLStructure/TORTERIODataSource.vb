@@ -69,10 +69,11 @@ Namespace TORTERIO.XMLStructure
             End Get
         End Property
 
-        Public Sub BeginTransaction()
+        Public Function BeginTransaction() As DbTransaction
             OpenConnection()
             m_Transaction = Connection.BeginTransaction()
-        End Sub
+            Return m_Transaction
+        End Function
 
         Public Sub CommitTransaction()
             If m_Transaction Is Nothing Then Return
