@@ -332,6 +332,7 @@ Friend Class Runner
         Dim tr As New Translator(Me)
         Dim sql = tr.StatementNodes(q)
         Dim ch As Integer
+        Dim before = names.Select(Function(nm) ParamValue(nm)).ToList()
         Dim rs = Execute(sql, tr.Used, Nothing, True, ch)
         RowCount = rs.Rows.Count
         If rs.Rows.Count > 0 Then
@@ -340,7 +341,25 @@ Friend Class Runner
                 Assign(names(k), last(k))
             Next
         End If
+        ' SELECT @s = @s + x FROM ...: a variable read by the items goes through the rows one by one
+        If RowCount > 1 AndAlso items.Any(Function(it) ReadsVar(it, names)) Then
+            Dim count = RowCount
+            For k = 0 To names.Count - 1
+                Assign(names(k), before(k))
+            Next
+            For Each k In Enumerable.Range(0, CInt(count))
+                Dim row = Execute("SELECT * FROM (" & sql & ") LIMIT 1 OFFSET " & k, tr.Used, Nothing, True, ch).Rows(0)
+                For j = 0 To names.Count - 1
+                    Assign(names(j), row(j))
+                Next
+            Next
+            RowCount = count
+        End If
         Return True
+    End Function
+
+    Private Shared Function ReadsVar(toks As IEnumerable(Of Tok), names As List(Of String)) As Boolean
+        Return toks.Any(Function(t) (t.Kind = TK.Var AndAlso names.Contains(t.Text.Substring(1), StringComparer.OrdinalIgnoreCase)) OrElse (t.Kids IsNot Nothing AndAlso ReadsVar(t.Kids, names)))
     End Function
 
     Private Sub Assign(name As String, value As Object)
