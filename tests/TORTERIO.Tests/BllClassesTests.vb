@@ -86,4 +86,56 @@ Public Class BllClassesTests
         Assert.Single(PMClient.GetEvents(ds, "Auftragsverwaltung_1", "AuftragSaved", CStr(id)))
     End Sub
 
+    ''' <summary>A report goes into the database compressed and comes back as it was.</summary>
+    <Fact>
+    Public Sub Document_ReportStoredInDatabaseAndLoaded()
+        Dim ds = TestDatabase.Create()
+        Dim file = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".pdf")
+        IO.File.WriteAllText(file, "Bericht Inhalt")
+        Assert.True(Report.Functions.AddReportToDocuments(file, ds, "20", "3", "000001"))
+        Dim row = Assert.Single(FMDocuments.GetAlleDokumente(ds, "000001", 20, 3).Rows)
+        Dim doc = Documents.DocumentHelper.GetDocumentWeb(CInt(row("DocID")), ds, True)
+        Assert.Equal(IO.File.ReadAllBytes(file), doc.Data)
+        Assert.Equal(IO.Path.GetFileNameWithoutExtension(file), doc.Bezeichnung)
+        Assert.Equal(Documents.DocumentHelper.DocumentDataType.Database, doc.DataType)
+        Assert.Equal(Documents.DocumentHelper.GetMD5Hash(doc.Data), doc.MD5Hash)
+        Assert.False(Report.Functions.AddReportToDocuments(file & ".fehlt", ds, "20", "3", "000001"))
+    End Sub
+
+    ''' <summary>A file document stays a file in its folder; contract dates, assignments and the clipboard go with it; removing drops rows and file.</summary>
+    <Fact>
+    Public Sub Document_FileWithDatesAndAssignsRemovedWithItsFile()
+        Dim ds = TestDatabase.Create()
+        Dim folder = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString("N"))
+        Dim src = IO.Path.Combine(IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString("N"))).FullName, "Vertrag.txt")
+        IO.File.WriteAllText(src, "Vertrag")
+        Dim mangel = Guid.NewGuid()
+        Dim doc As New Documents.Document With {
+            .KeyType = Documents.DocumentHelper.DocumentKeyType.RKV, .Key = "00000100", .SourceFile = src,
+            .DestFile = IO.Path.Combine(folder, "Vertrag.txt"), .DataType = Documents.DocumentHelper.DocumentDataType.File,
+            .Category = 5, .Word = 1, .DatumVertrag = New Date(2024, 3, 5), .DatumEnde = New Date(2025, 12, 31), .Firma = 0,
+            .DocumentAssigns = {New Documents.DocumentAssign With {.AssignType = Documents.DocumentAssignType.Mangel, .AssignKeyUid = mangel}}}
+        Dim id = Documents.DocumentHelper.AddDocument(doc, ds, Nothing, 1)
+        FMDocuments.InsertDocumentToClipboard(ds, id, 1)
+
+        Dim loaded = Documents.DocumentHelper.LoadDocument(id, ds)
+        Assert.Equal(IO.Path.Combine(folder, "Vertrag.txt"), loaded.DestFile)
+        Assert.Equal(New Date(2024, 3, 5), loaded.DatumVertrag.Value)
+        Assert.Equal(New Date(2025, 12, 31), loaded.DatumEnde.Value)
+        Assert.Null(loaded.DatumBegin)
+        Assert.Equal(-1, loaded.Firma)
+        Assert.Null(loaded.Data)
+        Assert.Equal("Vertrag", IO.File.ReadAllText(Documents.DocumentHelper.TempDownloadDocument(id, ds, True, folder, True, False)))
+        Dim assign = Assert.Single(FMDocuments.SelectDocumentAssigns(ds, Documents.DocumentAssignType.Mangel, Nothing, Nothing, mangel))
+        Assert.Equal(id, assign.DocId)
+        Assert.Equal(1, FMDocuments.ExistsDocumentAssign(ds, assign))
+        Assert.Equal(1, FMDocuments.ExistsDocumentInClipboard(ds, id, 1))
+
+        Assert.True(Documents.DocumentHelper.RemoveDocument(ds, id, Nothing))
+        Assert.Null(Documents.DocumentHelper.LoadDocument(id, ds))
+        Assert.False(IO.File.Exists(IO.Path.Combine(folder, "Vertrag.txt")))
+        Assert.Empty(FMDocuments.SelectDocumentAssigns(ds, Documents.DocumentAssignType.Mangel, Nothing, Nothing, mangel))
+        Assert.Equal(0, FMDocuments.ExistsDocumentInClipboard(ds, id, 1))
+    End Sub
+
 End Class
