@@ -118,17 +118,71 @@ BEGIN
 END
 GO
 -- ResolveVirtFirmaId(@firmaId, @datum, @assignId): die Firma, die die virtuelle Firma @firmaId an @datum vertritt
--- (T_FIRMENVERWALTUNG_VIRT_ZUW_SCHL: FIRMA_ID im Zeitraum DATE_FROM..DATE_TO), sonst @firmaId.
+-- (T_FIRMENVERWALTUNG_VIRT_ZUW_SCHL: Zeitraum DATE_FROM..DATE_TO der virtuellen Firma FIRMA_ID; T_FIRMENVERWALTUNG_VIRT_ZUW
+-- ohne ANSPR_ID: die zugewiesene Firma ZUW_ID), sonst @firmaId.
 CREATE FUNCTION [dbo].[ResolveVirtFirmaId] (@firmaId INT, @datum DATETIME, @assignId INT)
 RETURNS INT
 AS
 BEGIN
 	DECLARE @result INT
-	SELECT TOP 1 @result = s.FIRMA_ID FROM [dbo].[T_FIRMENVERWALTUNG_VIRT_ZUW] z
-	INNER JOIN [dbo].[T_FIRMENVERWALTUNG_VIRT_ZUW_SCHL] s ON s.ASSIGN_ID = z.ASSIGN_ID
-	WHERE z.ZUW_ID = @firmaId AND (@assignId IS NULL OR s.ASSIGN_ID = @assignId)
+	SELECT TOP 1 @result = z.ZUW_ID FROM [dbo].[T_FIRMENVERWALTUNG_VIRT_ZUW_SCHL] s
+	INNER JOIN [dbo].[T_FIRMENVERWALTUNG_VIRT_ZUW] z ON z.ASSIGN_ID = s.ASSIGN_ID AND z.ANSPR_ID IS NULL
+	WHERE s.FIRMA_ID = @firmaId AND (@assignId IS NULL OR s.ASSIGN_ID = @assignId)
 	AND (s.DATE_FROM IS NULL OR s.DATE_FROM <= @datum) AND (s.DATE_TO IS NULL OR s.DATE_TO >= @datum)
 	RETURN ISNULL(@result, @firmaId)
+END
+GO
+-- ResolveVirtFirmaName(@firmaId, @datum, @prefix): der Name der Firma; vertritt an @datum eine andere Firma die virtuelle
+-- Firma, folgt deren Name in Klammern nach @prefix: 'Hausverwaltung (zugew. Muster GmbH)'.
+CREATE FUNCTION [dbo].[ResolveVirtFirmaName] (@firmaId INT, @datum DATETIME, @prefix NVARCHAR(50))
+RETURNS NVARCHAR(MAX)
+AS
+BEGIN
+	DECLARE @real INT = [dbo].[ResolveVirtFirmaId](@firmaId, @datum, NULL)
+	DECLARE @name NVARCHAR(MAX) = (SELECT Firma FROM [dbo].[T_FIRMENVERWALTUNG] WHERE AutoID = @firmaId)
+	IF @real = @firmaId RETURN @name
+	RETURN @name + ' (' + @prefix + ' ' + ISNULL((SELECT Firma FROM [dbo].[T_FIRMENVERWALTUNG] WHERE AutoID = @real), '') + ')'
+END
+GO
+-- ResolveVirtFirmaAnsprName(@ansprId, @datum, @prefix): wie ResolveVirtFirmaName für einen Ansprechpartner der virtuellen
+-- Firma (T_FIRMENVERWALTUNG_VIRT_ZUW.ANSPR_ID, ZUW_ID der zugewiesene Ansprechpartner).
+CREATE FUNCTION [dbo].[ResolveVirtFirmaAnsprName] (@ansprId INT, @datum DATETIME, @prefix NVARCHAR(50))
+RETURNS NVARCHAR(MAX)
+AS
+BEGIN
+	DECLARE @real INT
+	SELECT TOP 1 @real = z.ZUW_ID FROM [dbo].[T_FIRMENVERWALTUNG_VIRT_ZUW] z
+	INNER JOIN [dbo].[T_FIRMENVERWALTUNG_VIRT_ZUW_SCHL] s ON s.ASSIGN_ID = z.ASSIGN_ID
+	WHERE z.ANSPR_ID = @ansprId AND (s.DATE_FROM IS NULL OR s.DATE_FROM <= @datum) AND (s.DATE_TO IS NULL OR s.DATE_TO >= @datum)
+	DECLARE @name NVARCHAR(MAX) = (SELECT Ansprechperson FROM [dbo].[T_FIRMENVERWALTUNG_ANSPRECHPARTNER] WHERE AutoID = @ansprId)
+	IF @real IS NULL RETURN @name
+	RETURN @name + ' (' + @prefix + ' ' + ISNULL((SELECT Ansprechperson FROM [dbo].[T_FIRMENVERWALTUNG_ANSPRECHPARTNER] WHERE AutoID = @real), '') + ')'
+END
+GO
+-- RKV.IsPointInArea(@areaId, @x, @y): 1, wenn der Punkt in der Fläche RKV.T_ITEMS_AREA.ID liegt (Umriss POINTS
+-- 'x y;x y;...', Strahlverfahren über die Kanten), sonst 0.
+CREATE FUNCTION [RKV].[IsPointInArea] (@areaId INT, @x FLOAT, @y FLOAT)
+RETURNS INT
+AS
+BEGIN
+	DECLARE @pts NVARCHAR(MAX) = (SELECT POINTS FROM [RKV].[T_ITEMS_AREA] WHERE ID = @areaId) + ';'
+	DECLARE @pos INT, @p NVARCHAR(100), @x0 FLOAT, @y0 FLOAT, @x1 FLOAT, @y1 FLOAT, @xf FLOAT, @yf FLOAT, @c INT = 0, @first BIT = 1
+	WHILE LEN(@pts) > 0
+	BEGIN
+		SET @pos = CHARINDEX(';', @pts)
+		SET @p = LTRIM(RTRIM(LEFT(@pts, @pos - 1)))
+		SET @pts = SUBSTRING(@pts, @pos + 1, LEN(@pts))
+		IF CHARINDEX(' ', @p) > 0
+		BEGIN
+			SET @x1 = CONVERT(FLOAT, LEFT(@p, CHARINDEX(' ', @p) - 1))
+			SET @y1 = CONVERT(FLOAT, SUBSTRING(@p, CHARINDEX(' ', @p) + 1, 100))
+			IF @first = 1 SELECT @xf = @x1, @yf = @y1, @first = 0
+			ELSE IF ((@y0 > @y AND @y1 <= @y) OR (@y0 <= @y AND @y1 > @y)) AND @x < (@x1 - @x0) * (@y - @y0) / (@y1 - @y0) + @x0 SET @c = @c + 1
+			SELECT @x0 = @x1, @y0 = @y1
+		END
+	END
+	IF @first = 0 AND ((@y0 > @y AND @yf <= @y) OR (@y0 <= @y AND @yf > @y)) AND @x < (@xf - @x0) * (@y - @y0) / (@yf - @y0) + @x0 SET @c = @c + 1
+	RETURN @c % 2
 END
 GO
 -- TORTERIO_DOX.GetHIDPart(@hid, @from, @to): Teile @from..@to (0-basiert) der Element-HID (Teile mit '.' getrennt).

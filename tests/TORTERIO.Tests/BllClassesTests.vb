@@ -138,4 +138,41 @@ Public Class BllClassesTests
         Assert.Equal(0, FMDocuments.ExistsDocumentInClipboard(ds, id, 1))
     End Sub
 
+    ''' <summary>The current plan of a project, its rooms, the smallest room at a point, the view from the rooms and the photos.</summary>
+    <Fact>
+    Public Sub WebPlan_ProjectRoomsPointAndView()
+        Dim ds = TestDatabase.Create()
+        ds.ExcecuteNonQuery("insert into T_LIEGENSCHAFT (LIEGID, Wirtschaftskoerper) values ('000001', 'Amtshaus')")
+        ds.ExcecuteNonQuery("insert into T_OBJEKT (LIEGID, OBJID, BEZ) values ('000001', '001', 'Haus A')")
+        ds.ExcecuteNonQuery("insert into fmsProject (Name, RKV_KEY) values ('Umbau', '000001.001'), ('Neubau', '000002.001')")
+        Dim planId = Guid.NewGuid()
+        ds.ExcecuteNonQuery("insert into fmsProjectWebPlan (PLAN_ID, PROJECT_ID, DWG_NAME, END_DATE) values (@old, 1, 'alt.dwg', @end), (@id, 1, 'eg.dwg', NULL)",
+                            ds.GetNewParameter("@old", Guid.NewGuid()), ds.GetNewParameter("@end", Date.Today), ds.GetNewParameter("@id", planId))
+        ds.ExcecuteNonQuery("insert into rkv.T_ITEMS_AREA (DWG_NAME, GEWERK_ID, RKV_ID, AREA, POINTS) values " &
+                            "('eg.dwg', 49, 'HALLE', 400, '0 0;20 0;20 20;0 20'), ('eg.dwg', 49, 'WC', 16, '2 2;6 2;6 6;2 6'), " &
+                            "('eg.dwg', 49, 'ALT', 1, '0 0;20 0;20 20;0 20'), ('alt.dwg', 49, 'X', 1, '0 0;30 0;30 30;0 30')")
+        ds.ExcecuteNonQuery("update rkv.T_ITEMS_AREA set END_DATE = @d where RKV_ID = 'ALT'", ds.GetNewParameter("@d", Date.Today))
+
+        Assert.Equal("Amtshaus - Haus A - Umbau", FMWebPlan.GetProjectWithName(ds, 1, False)("Fullname"))
+        Assert.Equal("Umbau", FMWebPlan.GetProjectWithName(ds, 1, True)("Fullname"))
+        Assert.Equal("Neubau", FMWebPlan.GetProjectWithName(ds, 2, False)("Fullname"))
+        Assert.Equal(planId, FMWebPlan.SelectWebPlanByProjectId(ds, 1)("PLAN_ID"))
+        Dim rooms = FMWebPlan.GetAreas(ds, 1, 49, Nothing)
+        Assert.Equal({"HALLE", "WC"}, rooms.Select(Function(r) r.RkvId).OrderBy(Function(k) k))
+        Assert.Equal(4, rooms.First(Function(r) r.RkvId = "WC").Points.Count)
+        Assert.Single(FMWebPlan.GetAreas(ds, 1, 49, {"WC"}))
+        Assert.Empty(FMWebPlan.GetAreas(ds, 2, 49, Nothing))
+        Assert.Equal("WC", FMWebPlan.GetRoomIdFromPoint(ds, "eg.dwg", 3, 3, 0))
+        Assert.Equal("HALLE", FMWebPlan.GetRoomIdFromPoint(ds, "eg.dwg", 10, 10, 0))
+        Assert.Equal("", FMWebPlan.GetRoomIdFromPoint(ds, "eg.dwg", 25, 10, 0))
+        Dim vi = FMWebPlan.GetViewInfo(ds, planId)
+        Assert.Equal({0.0, 0.0, 20.0, 20.0}, {vi.viewLeft, vi.viewBottom, vi.viewRight, vi.viewTop})
+
+        Dim photo = FMDocuments.InsertDocument(ds, New Documents.Document With {.Key = "CAM1", .Name = "f", .Ext = "jpg", .DatumVertrag = New Date(2024, 3, 5)}, 1, New Date(2024, 1, 2))
+        Dim other = FMDocuments.InsertDocument(ds, New Documents.Document With {.Key = "CAM1", .Name = "g", .Ext = "jpg"}, 1, New Date(2024, 1, 2))
+        Dim photos = FMWebPlan.GetDokumente(ds, New List(Of String) From {"CAM1"}, New List(Of Integer) From {other})
+        Assert.Equal("05.03.2024", Assert.Single(photos.Rows)("DisplayDate"))
+        Assert.Equal("02.01.2024", FMWebPlan.GetDokumente(ds, New List(Of String) From {"CAM1"}, New List(Of Integer) From {photo}).Rows(0)("DisplayDate"))
+    End Sub
+
 End Class
