@@ -175,4 +175,70 @@ Public Class BllClassesTests
         Assert.Equal("02.01.2024", FMWebPlan.GetDokumente(ds, New List(Of String) From {"CAM1"}, New List(Of Integer) From {photo}).Rows(0)("DisplayDate"))
     End Sub
 
+    ''' <summary>The selection dialog's filter box filters its grid by the typed text (after its delay), combined with the area filter; % is a plain character.</summary>
+    <Fact>
+    Public Sub FilterBox_FiltersSelectionGridWithAreaFilter()
+        Dim dt As New DataTable
+        dt.Columns.Add("Name") : dt.Columns.Add("Bereich") : dt.Columns.Add("Nr", GetType(Integer))
+        dt.Rows.Add("Müller", "Nord", 1) : dt.Rows.Add("Maier", "Süd", 2) : dt.Rows.Add("Müllner", "Süd", 3) : dt.Rows.Add("50% Rabatt", "Nord", 4)
+        Dim sp As New dtSpalten
+        sp.AddNeueSpalte("colName", "Name", "Name", 100, DataGridViewAutoSizeColumnMode.None)
+        Dim areas As New DataTable
+        areas.Columns.Add("ID") : areas.Columns.Add("Text")
+        areas.Rows.Add("-1", "Alle") : areas.Rows.Add("S", "Süd")
+        Using f As New FAuswahl(TestDatabase.Create(), "Auswahl", New Bitmap(16, 16), "Test", dt, sp, "Nr") With {.dtFilter1 = areas, .dtFilter1DisplayMember = "Text", .dtFilter1ValueMember = "ID"}
+            f.Show()
+            Dim box = CType(f.Controls.Find("DataGridFilterBox1", True)(0), DataGridFilterBox)
+            box.FilterDelay = 20
+            Dim count = CType(f.Controls.Find("lbAnzahl", True)(0), Label)
+            Dim area = CType(f.Controls.Find("cmbFilter1", True)(0), ComboBox)
+            Dim type = Sub(text As String)
+                           box.SetFiltertext = text
+                           Dim until = Now.AddMilliseconds(box.FilterDelay + 200)
+                           While Now < until : Application.DoEvents() : End While
+                       End Sub
+            type("ll")
+            Assert.Equal("2 von 4 Datensätzen", count.Text)
+            area.SelectedIndex = 1
+            type("Mü")
+            Assert.Equal("Müllner", Assert.Single(dt.DefaultView.Cast(Of DataRowView))("Name"))
+            type("50%")
+            Assert.Equal("keine Daten gefunden!", count.Text)
+            area.SelectedIndex = 0
+            type("0%")
+            Assert.Equal("50% Rabatt", Assert.Single(dt.DefaultView.Cast(Of DataRowView))("Name"))
+            type("")
+            Assert.Equal(4, dt.DefaultView.Count)
+        End Using
+    End Sub
+
+    ''' <summary>The additional data of the defect forms: lookups, states (enum descriptions), the project's companies, report texts and users, order states.</summary>
+    <Fact>
+    Public Sub MangelAdditionalInfo_LoadsFormData()
+        Dim ds = TestDatabase.Create()
+        ds.ExcecuteNonQuery("update ixUser set PNR = 'P1' where Id = 1")
+        ds.ExcecuteNonQuery("insert into T_BAUP_PROJEKTDATEN (Projektnr, Projektname, Projektleiter) values ('B-7', 'Schule', 'P1;'), ('B-8', 'Bad', 'P2;')")
+        Dim sec As New TORTERIO.SecurityService.SecurityProvider(ds, 1)
+        Dim gewerk = Guid.NewGuid()
+        ds.ExcecuteNonQuery("insert into BGH.RG_LOOKUP (ID, Bereich, Subbereich, VALUE_STR, CONFIG, IsDeleted, SORT) values (@id, 'BauDokuMangel', 'Gewerke', 'Elektro', 'Farbe;rot', 0, 1)", ds.GetNewParameter("@id", gewerk))
+        ds.ExcecuteNonQuery("insert into T_FIRMENVERWALTUNG (Firma, Gewerk, geloescht) values ('Elektro Huber', 'Elektro', 0), ('Bau AG', '', 0), ('Alt GmbH', 'Bau', 1)")
+        ds.ExcecuteNonQuery("insert into T_BAUP_FIRMENZUW (ProjektID, FirmenID) values (7, 1)")
+        ds.ExcecuteNonQuery("insert into T_FM_BAUDOKU_MANGEL (ProjektID, MANGEL_TEXT, FIRMA_TEXT, Status, CRUID) values (7, 'Riss', 'Huber', 10, 1), (7, 'Riss', 'Huber', 20, 1), (7, 'weg', 'x', 30, 1), (8, 'anders', 'y', 10, 1)")
+        AddStatus(ds, 10, "Offen", False)
+        ds.ExcecuteNonQuery("insert into ATV_Bereich_Assign (BereichId, TypeName, AssignedKeyType, AssignedKey) values (1, 'Status', 'StatusNum', 10)")
+
+        Dim info = FMBauDoku.GetJsonMangelAdditionalInfo(ds, sec, 1, 7)
+        Assert.Equal("Elektro", info.Gewerk(gewerk))
+        Assert.Equal("rot", info.LookupConfigs(gewerk)("farbe"))
+        Assert.Equal({"10:Offen", "20:Geschlossen", "30:Gelöscht"}, info.Status.Select(Function(kv) kv.Key & ":" & kv.Value))
+        Assert.Equal({"1:Elektro Huber"}, info.Firmen.Select(Function(kv) kv.Key & ":" & kv.Value))
+        Assert.Equal({"1:Elektro"}, info.FirmenGewerke.Select(Function(kv) kv.Key & ":" & kv.Value))
+        Assert.Equal({"Riss"}, info.ReportMangelTexte)
+        Assert.Equal({"Huber"}, info.ReportFirmaTexte)
+        Assert.Equal("Administrator", info.ReportUsers(1))
+        Assert.Equal("Offen", info.ATVStatus(10))
+        Assert.Equal("Schule (B-7)", Assert.Single(info.Projects).Value)
+        Assert.Equal(2, FMBauDoku.GetJsonMangelAdditionalInfo(ds, Nothing, -1, -1).Firmen.Count)
+    End Sub
+
 End Class
