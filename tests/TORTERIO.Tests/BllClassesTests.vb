@@ -86,6 +86,33 @@ Public Class BllClassesTests
         Assert.Single(PMClient.GetEvents(ds, "Auftragsverwaltung_1", "AuftragSaved", CStr(id)))
     End Sub
 
+    ''' <summary>A copied order gets new numbers below it, the new status, the suffix on its own title, its sub-orders and positions, and drops the excluded columns.</summary>
+    <Fact>
+    Public Sub Auftrag_CopiedWithSubOrdersAndPositions()
+        Dim ds = TestDatabase.Create()
+        Dim top = NewAuftrag(ds, "Dach", 10, Date.Today)
+        ds.ExcecuteNonQuery("update ATV_Auftrag set Anlage = 'A1' where ID = @id", ds.GetNewParameter("@id", top))
+        Dim subRow = FMAuftragsverwaltung.NewSubAuftrag(ds, New TORTERIO.SecurityService.SecurityProvider(ds, 1), top)
+        subRow("Bereich") = 1
+        Dim subId = FMAuftragsverwaltung.SaveAuftrag(ds, subRow, 1)
+        FMAuftragsverwaltung.InsertPosition(ds, "1", "Ziegel", "", "", "", 10, "Offen", 1, Nothing, "", "", 3, subId)
+        FMAuftragsverwaltung.InsertPosition(ds, "2", "Rinne", "", "", "", 10, "Offen", 1, Nothing, "", "", 1, subId)
+
+        Dim copy = FMAuftragsverwaltung.CopyAuftrag(ds, top, 20, 1, 1, New List(Of String) From {"Anlage"}, " (Kopie)")
+        Dim c = FMAuftragsverwaltung.GetAuftragFromID(ds, copy)
+        Dim topNr = FMAuftragsverwaltung.GetAuftragFromID(ds, top)("Auftragsnummer").ToString
+        Assert.NotEqual(topNr, c("Auftragsnummer").ToString)
+        Assert.Equal("Dach (Kopie)", c("Kurztitel"))
+        Assert.Equal(20, CInt(c("StatusNum")))
+        Assert.Equal(Date.Today, CDate(c("Endedatum")))
+        Assert.True(IsDBNull(c("Anlage")))
+        Dim subCopy = CInt(ds.GetValue("select ID from ATV_Auftrag where ParentID = @p", ds.GetNewParameter("@p", copy)))
+        Assert.Equal(c("Auftragsnummer").ToString & ".1", FMAuftragsverwaltung.GetAuftragsNummerFromID(ds, subCopy))
+        Assert.Equal(copy, FMAuftragsverwaltung.GetAuftragGrandParentId(ds, subCopy))
+        Dim positions = ds.RunQuery("select Auftragsnummer, Kurztitel, StatusNum from ATV_Auftrag where ParentID = @p order by Auftragsnummer", ds.GetNewParameter("@p", subCopy))
+        Assert.Equal({"1 Ziegel 20", "2 Rinne 20"}, positions.Rows.Cast(Of DataRow).Select(Function(r) String.Join(" ", r.ItemArray)))
+    End Sub
+
     ''' <summary>A report goes into the database compressed and comes back as it was.</summary>
     <Fact>
     Public Sub Document_ReportStoredInDatabaseAndLoaded()
