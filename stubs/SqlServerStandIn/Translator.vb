@@ -931,7 +931,11 @@ Friend Class Translator
         Dim a = SplitArgs(g.Kids)
         Dim lower = u.ToLowerInvariant()
         Select Case u
-            Case "ISNULL" : Return Fn("ifnull", a.Select(AddressOf Tr))
+            Case "ISNULL"
+                ' ISNULL(x, 'text') compares as SQL Server's text (no case, no trailing blanks), as the column would
+                Dim r = Fn("ifnull", a.Select(AddressOf Tr))
+                If a.Count = 2 AndAlso a(1).Count = 1 AndAlso a(1)(0).Kind = TK.Str Then r = New List(Of Tok) From {Grp(r.Concat({Raw("COLLATE NOCASE")}))}
+                Return r
             Case "LEN", "LEFT", "RIGHT", "CHARINDEX", "PATINDEX", "REPLACE", "REPLICATE", "REVERSE", "SPACE", "STR", "STUFF", "CONCAT",
                  "CONCAT_WS", "QUOTENAME", "FORMAT", "ISNUMERIC", "ISDATE", "CHOOSE", "DATALENGTH", "SQUARE", "EOMONTH", "DATEFROMPARTS", "ROUND"
                 Return Fn("tsql_" & lower, a.Select(AddressOf Tr))

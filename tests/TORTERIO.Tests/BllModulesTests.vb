@@ -1,0 +1,129 @@
+Imports TORTERIO.BLL
+Imports TORTERIO.SecurityService
+Imports TORTERIO.XMLStructure
+
+''' <summary>
+''' Per FM module a job that saves through the module's own methods and loads again, on the SQL
+''' Server stand-in with the shipped schema. Documents, orders and the web plan are in BllClassesTests.
+''' </summary>
+Public Class BllModulesTests
+
+    Private Shared Function Admin(ds As TORTERIODataSource) As SecurityProvider
+        Return New SecurityProvider(ds, 1)
+    End Function
+
+    <Fact>
+    Public Sub Tickets_InsertedAndLoaded()
+        Dim ds = TestDatabase.Create()
+        Dim type = Guid.NewGuid()
+        Dim id = FMTicketLayer.InsertTicket(ds, Admin(ds), "Heizung kalt", type, 1)
+        Dim row = FMTicketLayer.GetTicketByID(ds, id)
+        Assert.Equal("Heizung kalt", row("Ticket"))
+        Assert.Equal("Neu", row("Status"))
+        Assert.Equal(type, FMTicketLayer.GetTicketType(ds, id))
+    End Sub
+
+    ''' <summary>Companies: inserted, changed, listed; a virtual company shows the company assigned to it for today.</summary>
+    <Fact>
+    Public Sub Firmen_SavedAndListedWithVirtualAssignment()
+        Dim ds = TestDatabase.Create()
+        Dim id = FMFirmen.UpdateInsertFirma(ds, 1, 0, "000001", "Elektro", "Huber", "Wien", "Gasse 1", "1010", "01", "0664", "h@x.at", "", "", "")
+        Assert.Equal(id, FMFirmen.UpdateInsertFirma(ds, 1, id, "000001", "Elektro", "Huber GmbH", "Wien", "Gasse 2", "1010", "01", "0664", "h@x.at", "", "", ""))
+        Dim row = FMFirmen.GetFirmaForEdit(ds, id).Rows(0)
+        Assert.Equal("Huber GmbH", row("Firma"))
+        Assert.Equal("Gasse 2", row("Adresse"))
+        Dim virt = FMFirmen.NewFirma(ds, "Hausdienst", "")
+        FMFirmen.CreateVirtuelleFirmaAssignmentTimeRange(ds, virt, id, Date.Today.AddDays(-1), Date.Today.AddDays(1), 1)
+        Dim names = FMFirmen.SelectFirmen(ds, New List(Of Integer) From {id, virt}).Rows.Cast(Of DataRow).ToDictionary(Function(r) CInt(r("AutoId")), Function(r) r("Firma").ToString)
+        Assert.Equal("Huber GmbH", names(id))
+        Assert.Equal("Hausdienst (zugew. Huber GmbH)", names(virt))
+        Dim ranges = FMFirmen.GetVirtuelleFirmaAssignedTimeRanges(ds, virt)
+        Assert.Equal(Date.Today.AddDays(-1).ToString("dd.MM.yyyy") & " - " & Date.Today.AddDays(1).ToString("dd.MM.yyyy"), ranges.Rows(0)("DisplayName"))
+    End Sub
+
+    ''' <summary>Persons: inserted and read by PNR; a leaving date (dd.MM.yyyy) in the past makes the person expired.</summary>
+    <Fact>
+    Public Sub Personen_InsertedAndExpiredByLeavingDate()
+        Dim ds = TestDatabase.Create()
+        Assert.True(FMPerson.InsertPerson(ds, "4711", "Anna", "Berger", "01", False, 10))
+        Dim row = FMPerson.GetPersonByPNR(ds, "4711").Rows(0)
+        Assert.Equal("Berger Anna", row("ident"))
+        Assert.Equal(10, CInt(row("PersType")))
+        Assert.False(FMPerson.GetPersonAbgelaufen(ds, "4711"))
+        FMPerson.UpdatePersonAusDat(ds, "4711", "01", Date.Today.AddDays(5))
+        Assert.False(FMPerson.GetPersonAbgelaufen(ds, "4711"))
+        FMPerson.UpdatePersonAusDat(ds, "4711", "01", Date.Today.AddDays(-5))
+        Assert.True(FMPerson.GetPersonAbgelaufen(ds, "4711"))
+    End Sub
+
+    <Fact>
+    Public Sub Veranstaltungen_CourseInsertedAndLoaded()
+        Dim ds = TestDatabase.Create()
+        Dim autoId As Integer
+        Assert.True(FMEventmanagement.InsertKurs(ds, "EH", "Erste Hilfe", "G1", "K1", autoId, True, "4711", 12.5, "Grundkurs", "1;2"))
+        Dim row = FMEventmanagement.GetKursByKursAutoid(ds, autoId)
+        Assert.Equal("Erste Hilfe", row("langbez"))
+        Assert.Equal("G1:K1", row("grpid"))
+        Assert.Equal(autoId, CInt(row("kursAutoID")))
+    End Sub
+
+    <Fact>
+    Public Sub Umwelt_CatalogInsertedAndLoaded()
+        Dim ds = TestDatabase.Create()
+        ds.OpenConnection()
+        Dim id = FMUmweltLayer.InsertCatalog("Rechtsregister", "Gesetze", "000001", True, ds)
+        Dim row = FMUmweltLayer.SelectCatalog(id, ds)
+        Assert.Equal("Rechtsregister", row("Name"))
+        Assert.Equal("Gesetze", row("description"))
+        Assert.True(CBool(row("public")))
+    End Sub
+
+    <Fact>
+    Public Sub Abfall_PurchaserSavedAndListed()
+        Dim ds = TestDatabase.Create()
+        Dim id = FMAbfallLayer.SavePurchaser(ds, Nothing, "Recycling AG")
+        FMAbfallLayer.SavePurchaser(ds, id, "Recycling GmbH")
+        Assert.Equal("Recycling GmbH", Assert.Single(FMAbfallLayer.GetPurchasers(ds).Rows)("Name"))
+    End Sub
+
+    <Fact>
+    Public Sub Parkplatz_TypeAddedAndListed()
+        Dim ds = TestDatabase.Create()
+        FMParkplatzLayer.AddParkplatztyp(ds, "E-Auto", "000001")
+        Dim typ = Assert.Single(FMParkplatzLayer.GetParkplatztypenByRkvId(ds, "000001").Rows)
+        Assert.Equal("E-Auto", typ("BEZ"))
+        Assert.Equal("000001", typ("RKV_ID"))
+        Assert.Single(FMParkplatzLayer.GetParkplatztypen(ds).Rows)
+    End Sub
+
+    <Fact>
+    Public Sub Reinigung_CategoryInsertedAndListed()
+        Dim ds = TestDatabase.Create()
+        Reinigung.FMReinigungLayer.InsertReinKat(ds, "Büro", "wöchentlich")
+        Reinigung.FMReinigungLayer.InsertReinKat(ds, "Gang", "täglich")
+        Reinigung.FMReinigungLayer.UpdateReinKat(ds, "2", "Gang", "täglich", "", "120")
+        Dim rows = Reinigung.FMReinigungLayer.GetReinCategories(ds).Rows.Cast(Of DataRow).ToList
+        Assert.Equal({"Büro", "Gang (120 m2/h)"}, rows.Select(Function(r) r("NAME").ToString))
+        Assert.Equal({"1", "2"}, rows.Select(Function(r) r("REINKAT_ID").ToString))
+    End Sub
+
+    <Fact>
+    Public Sub Versionen_NewVersionListedForArea()
+        Dim ds = TestDatabase.Create()
+        Dim vm As New FMVersionManager(ds, 1)
+        Dim id = vm.NewVersion(3, "Plan 2025", "Umbau", "000001", 1)
+        Dim row = vm.GetVersionsByBerID(3).Rows.Cast(Of DataRow).Single(Function(r) CInt(r("ID")) = id)
+        Assert.Equal("Plan 2025", row("Name"))
+    End Sub
+
+    <Fact>
+    Public Sub ProzessDokumente_ContractAssignedToElement()
+        Dim ds = TestDatabase.Create()
+        ds.ExcecuteNonQuery("insert into T_PM_DOC (NrExtern) values ('V-1')")
+        FMProzessDokumente.AssignPMDocToHID(ds, 1, "A.B.C", "u1")
+        FMProzessDokumente.AssignPMDocToHID(ds, 1, "A.B.C", "u1")
+        Assert.Equal("V-1", Assert.Single(FMProzessDokumente.GetAssignedPMDocFromHID(ds, "A.B.C")).Value)
+        Assert.Equal(1, FMProzessDokumente.GetVertragIDFromNrExtern(ds, "V-1"))
+    End Sub
+
+End Class
