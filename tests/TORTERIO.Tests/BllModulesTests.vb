@@ -117,6 +117,69 @@ Public Class BllModulesTests
     End Sub
 
     <Fact>
+    Public Sub Liegenschaften_SavedAndLoadedWithDetails()
+        Dim ds = TestDatabase.Create()
+        ds.ExcecuteNonQuery("insert into T_LIEGENSCHAFT (LIEGID) values ('000001')")
+        Dim lieg As New FMLiegenschaftsLayer.Liegenschaftsmanagement_Liegenschaft With {
+            .Wirtschaftskoerper = "Amtshaus", .PLZ = "1010", .Ort = "Wien", .Verkehrswert = 1250000.5, .Datum_erinnerung = New Date(2025, 6, 30)}
+        Assert.True(FMLiegenschaftsLayer.SaveLiegenschaft(ds, Admin(ds), "000001", lieg))
+        Dim details = FMLiegenschaftsLayer.GetLiegDetails(ds, Admin(ds), "000001")
+        Assert.Equal("Amtshaus", details.Liegenschaft.Wirtschaftskoerper)
+        Assert.Equal(1250000.5, details.Liegenschaft.Verkehrswert)
+        Assert.Equal(New Date(2025, 6, 30), details.Liegenschaft.Datum_erinnerung.Value)
+        Assert.Equal("Wien", FMLiegenschaftsLayer.GetLiegDatenByLIEGID(ds, "000001").Rows(0)("Ort"))
+    End Sub
+
+    <Fact>
+    Public Sub Flaechen_RentalStateSavedAndLoaded()
+        Dim ds = TestDatabase.Create()
+        FMFlaechenLayer.SaveMietflaechen(ds, "000001.001.EG.001", True, "an Firma X", "1", 2, 1)
+        FMFlaechenLayer.SaveMietflaechen(ds, "000001.001.EG.001", False, "", "0", 2, 1)
+        FMFlaechenLayer.SaveMietflaechen(ds, "000001.001.EG.002", False, "", "1", 2, 1)
+        Dim rows = FMFlaechenLayer.SelectMietflaechen(ds, New List(Of String) From {"000001.001.EG.001", "000001.001.EG.002"}, 2, 1).Rows.Cast(Of DataRow).OrderBy(Function(r) r("RKV_ID").ToString).ToList
+        Assert.Equal({"False an Firma X", "True "}, rows.Select(Function(r) r("VERMIETET").ToString & " " & r("VERMIETET_KOMMENTAR").ToString))
+        Assert.Empty(FMFlaechenLayer.SelectMietflaechen(ds, New List(Of String) From {"000001.001.EG.001"}, 3, 1).Rows)
+    End Sub
+
+    <Fact>
+    Public Sub Belegung_DepartmentInsertedAndLoaded()
+        Dim ds = TestDatabase.Create()
+        Dim id = FMBelegungLayer.InsertAbteilung(ds, "IT", "IT", "Informationstechnik", 5, "000001", "", "", "D1")
+        Dim row = FMBelegungLayer.GetAbteilungByID(ds, id).Rows(0)
+        Assert.Equal("Informationstechnik", row("NAME_LANG"))
+        Assert.Equal(5, CInt(row("KOPF")))
+    End Sub
+
+    <Fact>
+    Public Sub Energie_ReadingAddedAndLastReadingLoaded()
+        Dim ds = TestDatabase.Create()
+        ds.ExcecuteNonQuery("insert into T_EM_ZAEHLER (ZAEHLER_ID, ZAEHLER_NR, EBB_ID) values (7, 'Z-7', 3)")
+        Assert.Equal(3, CInt(FMEnergiemanagement.AddNewDataRowToZaehler(ds, Admin(ds), 7, 120.5, "2024.01.01", "2024.01.31").Rows(0)("EBB_ID")))
+        FMEnergiemanagement.AddNewDataRowToZaehler(ds, Admin(ds), 7, 99, "2024.02.01", "2024.02.29")
+        Dim last As DataRow = FMEnergiemanagement.GetLetzteAblesungDatum(ds, 7)
+        Assert.Equal("20240229", last("Zeit_bis"))
+        Assert.Equal(99.0, CDbl(last("Verbrauchswert")))
+    End Sub
+
+    ''' <summary>Delivery note: header and positions saved, an emptied position deleted, both loaded for the report.</summary>
+    <Fact>
+    Public Sub Lieferscheine_SavedAndLoadedForReport()
+        Dim ds = TestDatabase.Create()
+        ds.ExcecuteNonQuery("insert into T_LF (T_LF_ScheinNR) values ('AB0001')")
+        Dim pos = Function(json As String) New Dictionary(Of String, Object) From {{"data", Newtonsoft.Json.Linq.JArray.Parse(json)}}
+        FMLieferscheine.SaveLieferschein(ds, Admin(ds), "AB0001", "Stadt", "K1", "Wien", New Date(2024, 3, 5), "Huber", "", "A-1", "", True, "", False, "",
+            pos("[{t_lf_bes_anzahl:'2', t_lf_bes_einheit:'Stk', t_lf_bes_beschreibung:'Kabel', t_lf_bes_servicenr:'S1'}, {t_lf_bes_anzahl:'1', t_lf_bes_einheit:'h', t_lf_bes_beschreibung:'Montage', t_lf_bes_servicenr:''}]"))
+        Dim head = Assert.Single(FMLieferscheine.GetLfvUniverseData(ds, "AB", "2024.01.01", "2024.12.31").Rows)
+        Assert.Equal("Stadt", head("lfv_txt_T_LF_Kunde"))
+        Assert.Equal("Kabel", head("lfv_txt_T_LF_BES_BESCHREIBUNG"))
+        Dim kabel = FMLieferscheine.GetLfpUniverseData(ds, "AB0001").Rows.Cast(Of DataRow).First(Function(r) r("Beschreibung").ToString = "Kabel")
+        FMLieferscheine.SaveLieferschein(ds, Admin(ds), "AB0001", "Stadt", "K1", "Wien", New Date(2024, 3, 5), "Huber", "R-9", "A-1", "", True, "", False, "",
+            pos("[{t_lf_bes_id:'" & kabel("lfp_num_T_LF_BES_ID").ToString & "', t_lf_bes_beschreibung:''}]"))
+        Assert.Equal("Montage", Assert.Single(FMLieferscheine.GetLfpUniverseData(ds, "AB0001").Rows)("Beschreibung"))
+        Assert.Empty(FMLieferscheine.GetLfvUniverseData(ds, "AB", "2025.01.01", "2025.12.31").Rows)
+    End Sub
+
+    <Fact>
     Public Sub ProzessDokumente_ContractAssignedToElement()
         Dim ds = TestDatabase.Create()
         ds.ExcecuteNonQuery("insert into T_PM_DOC (NrExtern) values ('V-1')")
