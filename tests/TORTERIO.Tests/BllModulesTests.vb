@@ -179,6 +179,25 @@ Public Class BllModulesTests
         Assert.Empty(FMLieferscheine.GetLfvUniverseData(ds, "AB", "2025.01.01", "2025.12.31").Rows)
     End Sub
 
+    ''' <summary>Construction documentation: a defect inserted with a new UID, changed, listed; deleted ones only on request.</summary>
+    <Fact>
+    Public Sub Baudoku_DefectSavedAndLoaded()
+        Dim ds = TestDatabase.Create()
+        Dim row = FMBauDoku.SelectMaengel(ds, Guid.Empty.ToString, True).NewRow()
+        row("MANGEL_TEXT") = "Riss in Wand"
+        row("STATUS") = 10
+        row("RKV_ID") = ""
+        row("ProjektID") = 7
+        Dim uid = CType(FMBauDoku.InsertUpdateMaengel(ds, row, 1)("MANGEL_UID"), Guid)
+        Dim saved = Assert.Single(FMBauDoku.SelectMaengel(ds, uid.ToString).Rows)
+        Assert.Equal("Riss in Wand", saved("MANGEL_TEXT"))
+        Assert.True(IsDBNull(saved("RKV_ID")))
+        Assert.Equal(100, CInt(saved("VisibilityLevel")))
+        saved("STATUS") = 30
+        FMBauDoku.InsertUpdateMaengel(ds, saved, 1)
+        Assert.Equal(30, CInt(Assert.Single(FMBauDoku.SelectMaengel(ds, uid.ToString, True).Rows)("STATUS")))
+    End Sub
+
     <Fact>
     Public Sub ProzessDokumente_ContractAssignedToElement()
         Dim ds = TestDatabase.Create()
