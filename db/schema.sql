@@ -1825,6 +1825,7 @@ GO
 CREATE TABLE [dbo].[t_objekt_verantwortliche] (
 	[pnr] NVARCHAR(255) NULL,
 	[Kategorie] NVARCHAR(255) NULL,
+	[Beschreibung] NVARCHAR(MAX) NULL,
 	[rkvid] NVARCHAR(255) NULL
 )
 GO
