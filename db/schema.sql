@@ -293,6 +293,7 @@ GO
 -- ===== Gebäude, Räume und Planelemente (RKV/CAD, QRR-Sichten als Tabellen) =====
 
 CREATE TABLE [dbo].[QRR_360CAMS] (
+	[metadata] NVARCHAR(MAX) NULL,
 	[X] FLOAT NULL,
 	[Y] FLOAT NULL,
 	[GEWERK_ID] INT NULL,
@@ -959,6 +960,7 @@ CREATE TABLE [dbo].[ATV_Bereich] (
 GO
 
 CREATE TABLE [dbo].[ATV_Bereich_Assign] (
+	[DBRoundtrip] BIT NULL,
 	[ID] INT IDENTITY(1,1) NOT NULL PRIMARY KEY,
 	[TypeName] NVARCHAR(255) NULL,
 	[AssignedKeyType] NVARCHAR(255) NULL,
@@ -1015,6 +1017,7 @@ CREATE TABLE [dbo].[ATV_Einheit] (
 GO
 
 CREATE TABLE [dbo].[ATV_Filter] (
+	[Column] NVARCHAR(255) NULL,
 	[ID] INT IDENTITY(1,1) NOT NULL PRIMARY KEY,
 	[UserID] INT NULL,
 	[BereichID] INT NULL,
@@ -3475,6 +3478,7 @@ CREATE TABLE [dbo].[T_UM_INV_VERS] (
 GO
 
 CREATE TABLE [dbo].[T_UM_INVENTAR_SAP] (
+	[Bezeichnung 2] NVARCHAR(255) NULL,
 	[Anlagennummer] NVARCHAR(255) NULL,
 	[Anlagenunternummer] NVARCHAR(255) NULL,
 	[Kostenstelle] NVARCHAR(255) NULL,

@@ -198,6 +198,16 @@ Public Class BllModulesTests
         Assert.Equal(30, CInt(Assert.Single(FMBauDoku.SelectMaengel(ds, uid.ToString, True).Rows)("STATUS")))
     End Sub
 
+    ''' <summary>Inventory: the SAP assets (written by the import, outside 004) read for the report with their room's property and building.</summary>
+    <Fact>
+    Public Sub Inventar_AssetsLoadedForReport()
+        Dim ds = TestDatabase.Create()
+        ds.ExcecuteNonQuery("insert into T_UM_INVENTAR_SAP (Anlagennummer, Bezeichnung, [Bezeichnung 2], IXFMS_RKVID, AWERT) values ('A-1', 'Tisch', 'Eiche', '000001.001.EG.001', 250.5)")
+        Dim row = Assert.Single(FMInventar.GetInventarData(ds).Rows)
+        Assert.Equal("Eiche", row("inv_txt_Bezeichnung 2"))
+        Assert.Equal(250.5, CDbl(row("inv_dez_AWERT")))
+    End Sub
+
     <Fact>
     Public Sub ProzessDokumente_ContractAssignedToElement()
         Dim ds = TestDatabase.Create()
