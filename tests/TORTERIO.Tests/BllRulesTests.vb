@@ -71,6 +71,19 @@ Public Class BllRulesTests
         Assert.False(FMWebPlan.IsAllowedProject(ds, reader, 999))
     End Sub
 
+    ''' <summary>Writing a property: the write right of a group assigned to it, or the module-wide write right at level 100 or below.</summary>
+    <Theory>
+    <InlineData(300, True, True, "000001", True)>
+    <InlineData(300, True, True, "000002", False)>
+    <InlineData(300, True, False, "000001", False)>
+    <InlineData(100, True, True, "000002", True)>
+    <InlineData(100, True, False, "000002", False)>
+    Public Sub Policy_WriteRightPerPropertyOrModuleAdministrator(level As Integer, read As Boolean, write As Boolean, liegId As String, allowed As Boolean)
+        Dim ds = TestDatabase.Create()
+        Dim user = New SecurityProvider(ds, AddUser(ds, "u", "P1", FMLiegenschaftsLayer.ProvidedName, level, read, write, "000001"))
+        Assert.Equal(allowed, FMLiegenschaftsLayer.IsLiegenschaftWriteAllowed(ds, user, liegId))
+    End Sub
+
     ''' <summary>
     ''' The order list of a user below administrator level: an order stays where the user created it,
     ''' may read its site (project dependent, the order right inherited from the general one) or is
