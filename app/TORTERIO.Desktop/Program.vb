@@ -1,13 +1,39 @@
+Imports TORTERIO.PlugInLib
+Imports TORTERIO.XMLStructure
+
 ''' <summary>
-''' Start of the desktop program: reads its settings (App.config), sets up the parts and shows the main window.
+''' Start of the desktop program: reads its settings (App.config), opens the project's data sources
+''' (XMLProject.ActiveProject), logs a user in through the security provider, sets PlugInManager.Instance
+''' and shows the main window.
+''' "--setup-db &lt;password&gt;" creates the database of the default data source from the scripts in db/
+''' and gives the first login user (admin) that password.
 ''' </summary>
 Public Module Program
 
     <STAThread>
-    Public Sub Main()
+    Public Sub Main(args As String())
+        Dim ds As TORTERIODataSource = XMLProject.ActiveProject.DefaultDataSource
+        If args.Length = 2 AndAlso args(0) = "--setup-db" Then
+            SetupDatabase(ds, args(1))
+            Return
+        End If
         Application.EnableVisualStyles()
         Application.SetCompatibleTextRenderingDefault(False)
+        Using login As New LoginForm(ds)
+            If login.ShowDialog() <> DialogResult.OK Then Return
+            PlugInManager.Instance = New PlugInManager() With {.SecurityProvider = login.SecurityProvider}
+        End Using
         Application.Run(New MainForm())
+    End Sub
+
+    ''' <summary>Runs db/schema.sql, functions.sql and firstlogin.sql, then sets the password of the first user.</summary>
+    Public Sub SetupDatabase(ds As TORTERIODataSource, adminPassword As String)
+        Dim folder = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "db")
+        For Each script In {"schema.sql", "functions.sql", "firstlogin.sql"}
+            ds.ExcecuteNonQuery(IO.File.ReadAllText(IO.Path.Combine(folder, script)))
+        Next
+        TORTERIO.BLL.FMWebLayer.SetPassword(ds, 1, adminPassword)
+        Console.WriteLine("Datenbank angelegt; Benutzer admin")
     End Sub
 
 End Module
