@@ -1,7 +1,7 @@
 ''' <summary>
 ''' Main window: a menu that opens the program's screens, and the plan drawing.
 ''' </summary>
-Public Class MainForm
+Partial Public Class MainForm
     Inherits Form
 
     Friend WithEvents mnuMain As New MenuStrip()
@@ -15,6 +15,8 @@ Public Class MainForm
         mnuDatei.DropDownItems.Add("Beenden", Nothing, Sub() Close())
         mnuMain.Items.Add(mnuDatei)
         mnuMain.Items.Add(Plan.PlanMenu)
+        mnuMain.Items.Add(CreateDocumentsMenu())
+        mnuMain.Items.Add(CreateFacilityMenu())
         Controls.Add(Plan)
         Controls.Add(mnuMain)
         MainMenuStrip = mnuMain
