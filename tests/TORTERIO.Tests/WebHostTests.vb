@@ -8,8 +8,10 @@ Imports TORTERIO.XMLStructure
 
 ''' <summary>
 ''' The web server stand-in (stubs/WebHost) over HTTP on a free localhost port, on a fresh database from db/: login,
-''' a refused call, the cloud API as 001's CloudServices sends it, and one web function job of 004 per area.
+''' a refused call, the cloud API as 001's CloudServices sends it, and one web function job of 004 per area. Alone (collection
+''' WebHost), since the host sets the process-wide PlugInManager per request.
 ''' </summary>
+<Collection("WebHost")>
 Public Class WebHostTests
     Implements IDisposable
 
