@@ -313,16 +313,20 @@ Public Class DataGridViewServiceProvider
                     ' used to read values.
                     If col.Visible AndAlso Not col.DataPropertyName = String.Empty AndAlso Not col.HeaderText = String.Empty Then
                         Dim clm As System.Data.DataColumn = Nothing
+                        ' Repeated headers (such as three "ABW %" columns) get a number, since a DataTable needs unique names.
+                        Dim strHeader As String = col.HeaderText
+                        Dim n As Integer = 1
+                        While cls_Table.Columns.Contains(strHeader) : n += 1 : strHeader = col.HeaderText & " " & n : End While
                         If TypeOf col Is System.Windows.Forms.DataGridViewTextBoxColumn OrElse _
                         TypeOf col Is System.Windows.Forms.DataGridViewLinkColumn Then
-                            clm = cls_Table.Columns.Add(col.HeaderText)
+                            clm = cls_Table.Columns.Add(strHeader)
                         ElseIf TypeOf col Is System.Windows.Forms.DataGridViewCheckBoxColumn Then
-                            clm = cls_Table.Columns.Add(col.HeaderText)
+                            clm = cls_Table.Columns.Add(strHeader)
                             ' Columns added by name alone are String, so check box values are
                             ' written as text and default to "nein".
                             clm.DefaultValue = "nein"
                         ElseIf TypeOf col Is CalendarColumn Then
-                            clm = cls_Table.Columns.Add(col.HeaderText, GetType(Date))
+                            clm = cls_Table.Columns.Add(strHeader, GetType(Date))
                         End If
                         If Not clm Is Nothing Then
                             clm.Caption = col.DataPropertyName
