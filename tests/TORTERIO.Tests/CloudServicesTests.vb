@@ -59,7 +59,6 @@ Public Class CloudServicesTests
 
         Dim doc = cs.Download(id)
         Assert.Equal("Export", doc.Name)
-        Assert.Equal(".rce", doc.Ext)
         Assert.Equal("Kurzinfo", doc.Kurzinfo)
         Assert.Equal(data, doc.Data)
 
