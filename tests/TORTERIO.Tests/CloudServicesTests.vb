@@ -56,6 +56,7 @@ Public Class CloudServicesTests
         Dim list = cs.GetDokumentInfosForHID("HID.1", 4224, 12)
         Assert.Equal(id, CInt(list.Rows.Cast(Of DataRow).Single()("ID")))
         Assert.Equal(0, cs.GetDokumentInfosForHID("HID.2", 4224, 12).Rows.Count)
+        Assert.NotNull(cs.GetHIDsForCurrentUser())
 
         Dim doc = cs.Download(id)
         Assert.Equal("Export", doc.Name)
