@@ -46,11 +46,12 @@ BEGIN
 	RETURN CONVERT(NVARCHAR(8), @d, 112) + REPLACE(CONVERT(NVARCHAR(8), @d, 108), ':', '')
 END
 GO
--- FromX8Date_DDMMYYYY(@x): Datum aus 'ddMMyyyy' (Personendaten), sonst NULL.
-CREATE FUNCTION [dbo].[FromX8Date_DDMMYYYY] (@x NVARCHAR(8))
+-- FromX8Date_DDMMYYYY(@x): Datum aus 'ddMMyyyy' oder 'dd.MM.yyyy' (Personendaten), sonst NULL.
+CREATE FUNCTION [dbo].[FromX8Date_DDMMYYYY] (@x NVARCHAR(10))
 RETURNS DATETIME
 AS
 BEGIN
+	SET @x = REPLACE(@x, '.', '')
 	IF @x IS NULL OR LEN(@x) <> 8 RETURN NULL
 	RETURN CONVERT(DATETIME, SUBSTRING(@x, 5, 4) + SUBSTRING(@x, 3, 2) + SUBSTRING(@x, 1, 2), 112)
 END
