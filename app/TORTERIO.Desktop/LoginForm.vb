@@ -33,6 +33,8 @@ Public Class LoginForm
             lblError.Text = "Benutzer oder Passwort ist falsch."
             Return
         End If
+        ' The document cloud (part 001) uses the same login, at the URL of the settings.
+        CloudServices.CloudServices.Register(Configuration.ConfigurationManager.AppSettings("CloudServices.Url"), txtUser.Text, txtPassword.Text)
         DialogResult = DialogResult.OK
     End Sub
 
