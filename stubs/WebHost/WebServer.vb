@@ -199,9 +199,11 @@ Public Class WebServer
                 doc.Data = CType(ConvertValue(Arg(args, "file"), GetType(Byte())), Byte())
                 Send(ctx, HttpStatusCode.OK, "text/plain", DocumentHelper.AddDocument(doc, m_Ds, PlugInManager.Instance, user.ID).ToString())
             Case "download"
-                Using data = DocumentHelper.OpenDocumentAsStream(docId, m_Ds, True)
+                ' As stored (gzip or plain); CloudServices unpacks gzip itself.
+                Using data = DocumentHelper.OpenDocumentAsStream(docId, m_Ds, True), ms As New MemoryStream
                     If data Is Nothing Then Throw New WebError(HttpStatusCode.NotFound, "Kein Dokument " & docId)
-                    Send(ctx, HttpStatusCode.OK, "application/octet-stream", CType(data, MemoryStream).ToArray())
+                    data.CopyTo(ms)
+                    Send(ctx, HttpStatusCode.OK, "application/octet-stream", ms.ToArray())
                 End Using
             Case "documentnodata"
                 Dim doc = DocumentHelper.LoadDocumentWithoutData(docId, m_Ds)
