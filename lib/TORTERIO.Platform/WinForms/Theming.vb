@@ -65,12 +65,14 @@ Namespace TORTERIO.TORTERIO_Theming
     Public Class TORTERIO_LinkColumn
         Inherits DataGridViewLinkColumn
 
+        ''' <summary>Setzt die Vorlagenzelle (Monos Spalten-Setter greifen vor dem Einfügen auf die Zeilen des Grids zu).</summary>
         Public Sub New()
-            LinkColor = Theming.CurrentTheme.AccentColor
-            ActiveLinkColor = ControlPaint.Dark(Theming.CurrentTheme.AccentColor)
-            VisitedLinkColor = Theming.CurrentTheme.AccentColor
-            LinkBehavior = LinkBehavior.HoverUnderline
-            TrackVisitedState = False
+            Dim t As DataGridViewLinkCell = CType(CellTemplate, DataGridViewLinkCell)
+            t.LinkColor = Theming.CurrentTheme.AccentColor
+            t.ActiveLinkColor = ControlPaint.Dark(Theming.CurrentTheme.AccentColor)
+            t.VisitedLinkColor = Theming.CurrentTheme.AccentColor
+            t.LinkBehavior = LinkBehavior.HoverUnderline
+            t.TrackVisitedState = False
         End Sub
     End Class
 

@@ -1,0 +1,59 @@
+Imports System.Reflection
+
+''' <summary>
+''' Drives the screens of the menu "Liegenschaften" in tests: shows a form or a user control (so its Load runs),
+''' finds its controls by name and answers the message boxes its code shows.
+''' </summary>
+Friend Module Screens2Helpers
+
+    ''' <summary>Shows the form (or the control in a plain host form) so that its Load handler runs.</summary>
+    Public Function Shown(Of T As Control)(ctl As T) As T
+        Dim frm = TryCast(ctl, Form)
+        If frm Is Nothing Then
+            frm = New Form()
+            ctl.Dock = DockStyle.Fill
+            frm.Controls.Add(ctl)
+        End If
+        frm.ShowInTaskbar = False
+        frm.Show()
+        Application.DoEvents()
+        Return ctl
+    End Function
+
+    Public Function Ctl(Of T As Control)(parent As Control, name As String) As T
+        Return CType(parent.Controls.Find(name, True)(0), T)
+    End Function
+
+    ''' <summary>
+    ''' Runs the action and answers every message box shown meanwhile with the given result; returns the
+    ''' texts of those message boxes.
+    ''' </summary>
+    Public Function Answer(result As DialogResult, action As Action) As List(Of String)
+        Dim texts As New List(Of String)
+        Dim t As New Timer With {.Interval = 50}
+        AddHandler t.Tick, Sub()
+                               For Each f In Application.OpenForms.Cast(Of Form)().ToList()
+                                   If f.GetType().Name = "MessageBoxForm" AndAlso f.Visible Then
+                                       texts.Add(CStr(f.GetType().GetField("msgbox_text", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(f)))
+                                       f.DialogResult = result
+                                   End If
+                               Next
+                           End Sub
+        t.Start()
+        Try
+            action()
+            Application.DoEvents()
+        Finally
+            t.Stop()
+            t.Dispose()
+        End Try
+        Return texts
+    End Function
+
+    ''' <summary>Clicks the cell's content as a user does (raises CellContentClick).</summary>
+    Public Sub ClickCell(dg As DataGridView, row As Integer, column As String)
+        Dim m = GetType(DataGridView).GetMethod("OnCellContentClick", BindingFlags.Instance Or BindingFlags.NonPublic)
+        m.Invoke(dg, {New DataGridViewCellEventArgs(dg.Columns(column).Index, row)})
+    End Sub
+
+End Module

@@ -1,0 +1,46 @@
+Imports TORTERIO.BLL
+Imports TORTERIO.XMLStructure
+
+''' <summary>Screens of the menu "Liegenschaften": inventory reports, reference sizes, pickers.</summary>
+Public Class Screens2PropertyTests
+
+    Private Shared Function WithProperty() As TORTERIODataSource
+        Dim ds = TestDatabase.Create()
+        ds.ExcecuteNonQuery("insert into T_LIEGENSCHAFT (LIEGID, Wirtschaftskoerper, Strasse, Hausnr, PLZ, Ort, Objekttyp) values ('100001', 'Amtsgebäude', 'Hauptstraße', '1', '1010', 'Wien', 'Büro')")
+        ds.ExcecuteNonQuery("insert into T_OBJEKT (LIEGID, OBJID, BEZ) values ('100001', '001', 'Haus A')")
+        Return ds
+    End Function
+
+    <Fact>
+    Public Sub InventarUebersicht_AddsNumberedReportsOfTheQuarter()
+        Dim ds = WithProperty()
+        Dim f = Shown(New FInventarUebersicht(ds, "100001", 1, "Administrator", True))
+        Ctl(Of ComboBox)(f, "cbJahr").Text = "2024"
+        Ctl(Of Button)(f, "cmdAdd").PerformClick()
+        Ctl(Of Button)(f, "cmdAdd").PerformClick()
+        Dim dg = Ctl(Of DataGridView)(f, "dgInventar")
+        Assert.Equal(2, dg.Rows.Count)
+        Assert.Equal({"2024-1. Quartal-1", "2024-1. Quartal-2"}, ds.RunQuery("select name from t_liegenschaft_inventarisierung where liegid = '100001' order by id").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))))
+        f.Close()
+    End Sub
+
+    <Fact>
+    Public Sub Inventar_SavesMeasuresAndInfoAndRejectsSameName()
+        Dim ds = WithProperty()
+        ds.ExcecuteNonQuery("insert into t_liegenschaft_inventarisierung (name, liegid, abschluss, nameid) values ('2024-1. Quartal-1', '100001', 0, 1)")
+        Dim f = Shown(New FInventar(ds, 1, "100001", "2024-1. Quartal-1", 1, "Administrator", True))
+        Ctl(Of TextBox)(f, "tbMassnahme").Text = "Dach saniert"
+        Ctl(Of CheckBox)(f, "chkinBau").Checked = True
+        Ctl(Of Button)(f, "cmdAdd").PerformClick()
+        Dim msgs = Answer(DialogResult.OK, Sub() Ctl(Of Button)(f, "cmdAdd").PerformClick())
+        Assert.Equal({"Maßnahme bereits vorhanden. Bitte wählen Sie einen Anderen Namen aus."}, msgs)
+        Dim dg = Ctl(Of DataGridView)(f, "dgMassnahmen")
+        Assert.Equal(1, dg.Rows.Count)
+        Assert.Equal(True, dg.Rows(0).Cells("colBau").Value)
+        Ctl(Of TextBox)(f, "tbBetriebsInfo").Text = "Neue Heizung"
+        Ctl(Of Button)(f, "cmdSave").PerformClick()
+        Assert.Equal("Neue Heizung", CStr(ds.GetValue("select betriebsinfo from t_liegenschaft_inventarisierung where id = 1")))
+        Assert.Equal(1, CInt(ds.GetValue("select count(*) from t_liegenschaft_inventar_massnahme where inventarid = 1 and name = 'Dach saniert' and inbau = 1")))
+    End Sub
+
+End Class
