@@ -82,8 +82,8 @@ Public Class LookupBearbeiten
                 If antwort = MsgBoxResult.Yes Then
                     Try
                         ' This only marks the bound row as deleted. The database row is removed on
-                        ' save.
-                        dgLookup.Rows.Remove(row)
+                        ' save. (Deleted through the bound row: Mono's Rows.Remove leaves a bound row in place.)
+                        CType(row.DataBoundItem, DataRowView).Delete()
                     Catch ex As Exception
                         MsgBox("Fehler beim Löschen des Lookupwertes", MsgBoxStyle.Critical)
                     Finally

@@ -50,6 +50,13 @@ Friend Module Screens2Helpers
         Return texts
     End Function
 
+    ''' <summary>Types a value into a cell and leaves the row, as a user does (the bound row takes the edit).</summary>
+    Public Sub Edit(dg As DataGridView, row As Integer, column As String, value As Object)
+        dg.CurrentCell = dg.Rows(row).Cells(column)
+        dg.CurrentCell.Value = value
+        CType(dg.BindingContext(dg.DataSource, dg.DataMember), CurrencyManager).EndCurrentEdit()
+    End Sub
+
     ''' <summary>Clicks the cell's content as a user does (raises CellContentClick).</summary>
     Public Sub ClickCell(dg As DataGridView, row As Integer, column As String)
         Dim m = GetType(DataGridView).GetMethod("OnCellContentClick", BindingFlags.Instance Or BindingFlags.NonPublic)
