@@ -43,4 +43,31 @@ Public Class Screens2PropertyTests
         Assert.Equal(1, CInt(ds.GetValue("select count(*) from t_liegenschaft_inventar_massnahme where inventarid = 1 and name = 'Dach saniert' and inbau = 1")))
     End Sub
 
+    <Fact>
+    Public Sub Groups_PreticksGivenGroupsAndReturnsTicked()
+        Dim ds = TestDatabase.Create()
+        ds.ExcecuteNonQuery("insert into ixGroup (Name, Remark) values ('Planer', 'Planung')")
+        Dim f = Shown(New FGroups("1", ds))
+        Dim dg = Ctl(Of DataGridView)(f, "dgvGroups")
+        Dim planer = dg.Rows.Cast(Of DataGridViewRow).First(Function(r) CStr(r.Cells("colName").Value) = "Planung")
+        Edit(dg, planer.Index, "colSelected", True)
+        Ctl(Of Button)(f, "OK_Button").PerformClick()
+        Assert.Equal(DialogResult.OK, f.DialogResult)
+        Assert.Equal("1;2", String.Join(";", f.SelectedGroups.Split(";"c).OrderBy(Function(x) x)))
+    End Sub
+
+    <Fact>
+    Public Sub TreeAuswahl_TicksParentsAndReturnsTickedNodes()
+        Dim ds = TestDatabase.Create()
+        ds.ExcecuteNonQuery("insert into fmsProject (Name, RKV_KEY, ParentId, ClassId, NameSort) values ('Liegenschaften', '000000', 0, 1, '0'), ('Amtsgebäude', '100001', 1, 2, '1'), ('Haus A', '100001-001', 2, 3, '2')")
+        Dim f = Shown(New FormTreeAuswahl(ds, "", True, New List(Of String) From {"2"}))
+        Dim tree = Ctl(Of TreeView)(f, "trvFMS")
+        Dim root = tree.Nodes(0)
+        Assert.Equal("Liegenschaften", root.Text)
+        Assert.True(root.Checked)
+        root.Nodes(0).Nodes(0).Checked = True
+        Ctl(Of Button)(f, "cmdClose").PerformClick()
+        Assert.Equal({"1", "2", "3"}, f.SelNodes.OrderBy(Function(x) x))
+    End Sub
+
 End Class
