@@ -1662,8 +1662,7 @@ CREATE TABLE [dbo].[T_LIEGENSCHAFT] (
 	[x_Koord] NVARCHAR(255) NULL,
 	[y_Koord] NVARCHAR(255) NULL,
 	[Liegenschaft] NVARCHAR(255) NULL,
-	[Sort] INT NULL,
-	[BEZ] NVARCHAR(255) NULL
+	[Sort] INT NULL
 )
 GO
 
@@ -3014,7 +3013,7 @@ CREATE TABLE [dbo].[T_ABM_EINGABEHILFE] (
 	[DetailId] NVARCHAR(255) NULL,
 	[jahr] INT NULL,
 	[Art] NVARCHAR(255) NULL,
-	[valuefloat] NVARCHAR(MAX) NULL,
+	[valuefloat] FLOAT NULL,
 	[Anmerkung] NVARCHAR(MAX) NULL,
 	[colautoid] INT NULL
 )

@@ -1,0 +1,51 @@
+Imports TORTERIO.BLL
+
+''' <summary>Waste, environment and energy screens of the menu "Liegenschaften".</summary>
+Public Class Screens2ModuleTests
+
+    <Fact>
+    Public Sub AbfallEingabe_AddsDeletesAndSumsValues()
+        Dim ds = TestDatabase.Create()
+        Dim f = Shown(New FAbfallEingabe(ds, "Abfallmanagement", "100001", "Papier 2024", "2024", "Gewicht"))
+        For Each wert In {"2,5", "4", "10"}
+            Ctl(Of TextBox)(f, "tbWert").Text = wert
+            Assert.Equal({"Speichern erfolgreich "}, Answer(DialogResult.OK, Sub() Ctl(Of Button)(f, "cmdAdd").PerformClick()))
+        Next
+        Dim dg = Ctl(Of DataGridView)(f, "dgEingabe")
+        Assert.Equal(3, dg.Rows.Count)
+        Answer(DialogResult.Yes, Sub() ClickCell(dg, 2, "colDelete"))
+        Assert.Equal(2, dg.Rows.Count)
+        Ctl(Of Button)(f, "Button1").PerformClick()
+        Assert.Equal(6.5, FAbfallEingabe.PSumme)
+        Assert.Equal(6.5, CDbl(ds.GetValue("select sum(valuefloat) from T_ABM_EINGABEHILFE where detailid = '100001' and jahr = 2024 and art = 'Gewicht'")))
+    End Sub
+
+    <Fact>
+    Public Sub LiegItemZuw_SavesTickedPropertiesAndTemplates()
+        Dim ds = TestDatabase.Create()
+        ds.ExcecuteNonQuery("insert into T_LIEGENSCHAFT (LIEGID, Wirtschaftskoerper, Objekttyp) values ('100001', 'Amtsgebäude', 'Büro'), ('100002', 'Schule', 'Schule')")
+        ds.ExcecuteNonQuery("insert into T_OBJEKT (LIEGID, OBJID, BEZ) values ('100001', '001', 'Haus A')")
+        ds.ExcecuteNonQuery("insert into t_umw_items (berid, nr, massnahmen, liegid, objekttyp) values (4, '1', 'Abfallkonzept', '100002,', 'Schule,')")
+        Dim item As New Uwm.CatalogItemRightsRef() With {.Id = 1, .DbId = 1}
+        Dim f = Shown(New FLiegItemZuw(ds, item, Nothing, FLiegItemZuw.TableModes.UmwItems))
+        Dim tree = Ctl(Of TreeView)(f, "trv1")
+        Assert.Equal({"Büro", "Schule"}, tree.Nodes.Cast(Of TreeNode).Select(Function(n) n.Text))
+        Assert.True(tree.Nodes("Schule").Checked)
+        Assert.True(tree.Nodes("Schule").Nodes("100002").Checked)
+        Dim buero = tree.Nodes("Büro")
+        buero.Checked = True
+        buero.Nodes("100001").Checked = True
+        buero.Nodes("100001").Nodes("100001-001").Checked = True
+        Assert.Equal({"Zuweisung erfolgreich gespeichert."}, Answer(DialogResult.OK, Sub() Ctl(Of Button)(f, "cmdSave").PerformClick()))
+        Dim row = ds.RunQuery("select liegid, objekttyp from t_umw_items where autoid = 1").Rows(0)
+        Assert.Equal("100001,100001-001,100002,", CStr(row("liegid")))
+        Assert.Equal("Büro,Schule,", CStr(row("objekttyp")))
+        Ctl(Of TextBox)(f, "tbVorlage").Text = "Alle Schulen"
+        Assert.Equal({"Vorlage angelegt"}, Answer(DialogResult.OK, Sub() Ctl(Of Button)(f, "cmdVorlageAdd").PerformClick()))
+        Dim cmb = Ctl(Of ComboBox)(f, "cmbVorlage")
+        Assert.Equal(2, cmb.Items.Count)
+        Assert.Equal("100001,100001-001,100002,", CStr(ds.GetValue("select liegids from T_UMW_FILTER_VORLAGEN where bezeichung = 'Alle Schulen'")))
+        f.Close()
+    End Sub
+
+End Class
