@@ -48,4 +48,25 @@ Public Class Screens2ModuleTests
         f.Close()
     End Sub
 
+    <Fact>
+    Public Sub Verbrauchsreport_ComparesYearsAndOpensFunctionPanel()
+        Dim ds = TestDatabase.Create()
+        ds.ExcecuteNonQuery("insert into T_EM_EBB (BEZEICHNUNG, LIEGID) values ('Amtsgebäude', '100001')")
+        ds.ExcecuteNonQuery("insert into T_EM_ENERGIE (ENT_ID, EN_ART) values (1, 'E')")
+        ds.ExcecuteNonQuery("insert into T_EM_TARIF (ME_VERGLEICH, FO_VERGLEICH) values ('kWh', 1)")
+        ds.ExcecuteNonQuery("insert into T_EM_ZAEHLER (ZAEHLER_NAME, EBB_ID, ENERGIETRAEGER, TARIF_ID) values ('Strom', 1, '1', 1)")
+        ds.ExcecuteNonQuery("insert into Q_SU_VB (ZAEHLER_ID, EBB_ID, JAHR, GMEH, GMKO, GMKONETTO, Tage, T) values (1, 1, 2023, 1000, 200, 180, 365, 1), (1, 1, 2024, 1200, 300, 270, 366, 1), (1, 1, 2019, 900, 100, 90, 365, 1)")
+        Dim uc = Shown(New ucVerbrauchsreport(ds, 1, "2020"))
+        Dim dg = Ctl(Of DataGridView)(uc, "dgReport")
+        Assert.Equal({"2023", "2024"}, dg.Rows.Cast(Of DataGridViewRow).Select(Function(r) CStr(r.Cells("colJahr").Value)))
+        Assert.Equal((20.0).ToString("N2"), dg.Rows(1).Cells("colAgmeh").Value)
+        Assert.Equal((50.0).ToString("N2"), dg.Rows(1).Cells("colAgmeh2").Value)
+        Assert.Equal((0.25).ToString("N6"), dg.Rows(1).Cells("colKosten").Value)
+        ' Ctrl+Shift on the grid opens the function panel of part 002 (Excel export, print).
+        GetType(Control).GetMethod("OnKeyDown", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(dg, {New KeyEventArgs(Keys.ShiftKey Or Keys.Control)})
+        Dim panel = dg.Controls.Cast(Of Control).Single(Function(c) c.Name = "ucDGVSPFunc")
+        Assert.True(Ctl(Of Button)(panel, "cmdExcel").Visible)
+        uc.ParentForm.Close()
+    End Sub
+
 End Class
