@@ -19,7 +19,7 @@ Partial Public Class MainForm
             .Add("Automatische Zuweisung Flächen ...", Nothing, Sub() ShowAutomZuweisung(True))
             .Add("Automatische Zuweisung Reinigung ...", Nothing, Sub() ShowAutomZuweisung(False))
             .Add(New ToolStripSeparator())
-            .Add("Versionsverwaltung", Nothing, Sub() ShowFacilityForm(New FVersionAdmin(FacilityDs, CurrentUserId)))
+            .Add("Versionsverwaltung ...", Nothing, Sub() ShowVersionAdmin())
             .Add("Versionsvergleich ...", Nothing, Sub() ShowVersionsvergleich())
             .Add(New ToolStripSeparator())
             .Add("Lookup-Werte ...", Nothing, Sub() ShowLookup(False))
@@ -105,6 +105,20 @@ Partial Public Class MainForm
         Dim liegId = LiegenschaftAuswahl()
         If liegId Is Nothing Then Return
         ShowFacilityForm(New FAutomZuweisung(FacilityDs, liegId, "", flaechenzuweisung, liegId))
+    End Sub
+
+    ''' <summary>Versionen der Flächen (Bereich 3) einer Liegenschaft; die Schaltflächen nach den Rechten der Versionsverwaltung.</summary>
+    Private Sub ShowVersionAdmin()
+        Dim liegId = LiegenschaftAuswahl()
+        If liegId Is Nothing Then Return
+        Dim f As New FVersionAdmin(FacilityDs, 3, liegId, CurrentUserId)
+        Dim sec = PlugInManager.Instance.SecurityProvider
+        Dim write = sec.GetInheritedSecPolicy("Flaechenmanagement_Versionsverwaltung").AllowWrite
+        With f.VersionAdmin
+            .AllowNew = write : .AllowCopy = write : .AllowEdit = write : .AllowDelete = write
+            .AllowBestand = sec.GetInheritedSecPolicy("Flaechenmanagement_Bestand").AllowWrite
+        End With
+        ShowFacilityForm(f)
     End Sub
 
     Private Sub ShowVersionsvergleich()
