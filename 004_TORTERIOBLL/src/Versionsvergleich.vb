@@ -69,6 +69,7 @@ Public Class Versionsvergleich
         Dim ReportsPath As String = PlugInLib.PlugInManager.ReportsPath
         m_tRepForm = New FReports(ReportsPath, m_BerichtName, floorids_arr, m_ds.Connection, rkvids, m_CurrentUser,
                                   ReportWindowStyle.Buttons, EnumReportAusgabe.Normal)
+        AddHandler m_tRepForm.UpdateReportDataSetEvent, AddressOf UpdateReportDataSet
 
         Dim ausgang As Object = cmbAusgangsversion.SelectedValue
         Dim ziel As Object = cmbZielversion.SelectedValue

@@ -60,4 +60,26 @@ Public Class Screens2VersionTests
         f.Close()
     End Sub
 
+    <Fact>
+    Public Sub Versionsvergleich_ReportListsPersonsWithOtherDoor()
+        Dim ds = TestDatabase.Create()
+        ds.ExcecuteNonQuery("insert into T_LIEGENSCHAFT (LIEGID, Wirtschaftskoerper) values ('100001', 'Amtsgebäude')")
+        ds.ExcecuteNonQuery("insert into T_FM_VERSION (NAME, VERSION, BER_ID, Bestand, RKV_ID, REF_ID) values ('Bestand', 1, 3, 1, '100001', 1), ('Planung', 2, 3, 0, '100001', 2)")
+        ds.ExcecuteNonQuery("insert into QRR_RAUM (RKV_ID, TUERSNR) values ('100001-001-01-001', '1.04'), ('100001-001-02-001', '2.10')")
+        ds.ExcecuteNonQuery("insert into T_FM_BELEGPERS_RAUM (RAUMNR, VERSION_ID, RKV_ID) values ('1', 1, '100001-001-01-001'), ('2', 2, '100001-001-02-001')")
+        ds.ExcecuteNonQuery("insert into T_FM_BELEGPERS (IPA_PNR, IDENT, RAUMNR, VERSION_ID, ABT_ID, DESK, APFREI) values ('0000123', 'Muster', '1', 1, 5, 1, 0), ('0000123', 'Muster', '2', 2, 5, 1, 0)")
+        Dim f = Shown(New Versionsvergleich(ds, "100001", Nothing, "Administrator", "Flaechenmanagement", 3))
+        Assert.Equal({"Bestand", "Planung"}, Ctl(Of ComboBox)(f, "cmbZielversion").Items.Cast(Of DataRowView).Select(Function(r) CStr(r("name"))))
+        Ctl(Of ComboBox)(f, "cmbZielversion").SelectedIndex = 1
+        ' No plan is open and no report file is installed: the report window says so, then asks the screen for its data set.
+        Assert.Equal({"Keine Objekte in dem Plan vorhanden!!", "Berichtsdatei wurde nicht gefunden!"}, Answer(DialogResult.OK, Sub() Ctl(Of Button)(f, "cmdShowReport").PerformClick()))
+        Dim rep = Application.OpenForms.OfType(Of DRARALIO.FReports)().Single()
+        Dim e As New Reporting.UpdateReportDataSetEventArgs(ds, Nothing, "fm_beleg_belegversion_changesmodified", "versionsvergleich", ".rdlc", "")
+        rep.GetType().GetMethod("OnUpdateReportDataSetEvent", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(rep, {rep, e})
+        Dim row = e.UpdatedData.Rows.Cast(Of DataRow).Single()
+        Assert.Equal({"0000123", "1.04", "2.10", "Amtsgebäude"}, {row("PNR"), row("TSNR_Old"), row("TSNR"), row("LiegName")})
+        rep.Close()
+        f.Close()
+    End Sub
+
 End Class
