@@ -214,19 +214,19 @@ Public Class FAutomZuweisung
                 cmbObjekttyp.Visible = False
                 cmbLiegenschaft.Visible = False
                 ' colImg exists only in area mode, hence the guard before touching it.
-                If m_IsFlaechenzuweisung Then dgDaten.Columns.Item("colIMG").Visible = True
+                If m_IsFlaechenzuweisung Then dgDaten.Columns.Item("colImg").Visible = True
             ElseIf cmbZuweisung.SelectedValue = 2 Then
                 cmbObjekttypRefTabelle.Visible = False
                 cmbObjekttyp.Visible = True
                 cmbLiegenschaft.Visible = False
-                If m_IsFlaechenzuweisung Then dgDaten.Columns.Item("colIMG").Visible = False
+                If m_IsFlaechenzuweisung Then dgDaten.Columns.Item("colImg").Visible = False
                 LoadObjekt()
 
             ElseIf cmbZuweisung.SelectedValue = 3 Then
                 cmbObjekttypRefTabelle.Visible = False
                 cmbObjekttyp.Visible = False
                 cmbLiegenschaft.Visible = True
-                If m_IsFlaechenzuweisung Then dgDaten.Columns.Item("colIMG").Visible = False
+                If m_IsFlaechenzuweisung Then dgDaten.Columns.Item("colImg").Visible = False
             End If
         Catch ex As Exception
             LogHandler.ShowError(GetType(FAutomZuweisung), "Fehler " & ex.Message, ex)

@@ -70,4 +70,25 @@ Public Class Screens2PropertyTests
         Assert.Equal({"1", "2", "3"}, f.SelNodes.OrderBy(Function(x) x))
     End Sub
 
+    <Fact>
+    Public Sub AutomZuweisung_AssignsAreaUsageFromReferenceDataIntoNewVersion()
+        Dim ds = WithProperty()
+        ds.ExcecuteNonQuery("insert into T_FLNORM (FLNORM_TEXT) values ('DIN 277')")
+        ds.ExcecuteNonQuery("insert into T_FLNUTZ (FLNUTZ_ID, FLNORM_ID, FLNUTZ_TEXT, FLNUTZ_KAT) values (10, 1, 'Büroraum', '2'), (11, 1, 'Lager', '4')")
+        ds.ExcecuteNonQuery("insert into T_FM_FLMAN_REFDATA (objekttyp, nutzung, beleg_id, anzahl) values ('Büro', 'Büro', 10, 5), ('Büro', 'Büro', 11, 1)")
+        ds.ExcecuteNonQuery("insert into QRR_RAUM (RKV_ID, TUERSNR, NUTZUNG, FLAECHE) values ('100001-001-01-001', '1.01', 'Büro', 20), ('100001-001-01-002', '1.02', 'WC', 5)")
+        Dim f As FAutomZuweisung = Nothing
+        Assert.Empty(Answer(DialogResult.OK, Sub() f = Shown(New FAutomZuweisung(ds, "100001", "", True, "100001"))))
+        Assert.Equal("Referenzdaten", Ctl(Of ComboBox)(f, "cmbZuweisung").Text)
+        Ctl(Of ComboBox)(f, "cmbObjekttypRefTabelle").SelectedValue = "Büro"
+        Ctl(Of Button)(f, "cmdVorschau").PerformClick()
+        Dim dg = Ctl(Of DataGridView)(f, "dgDaten")
+        ' The most frequent reference usage of the object type goes to the office room; the WC has none.
+        Assert.Equal({"10", ""}, dg.Rows.Cast(Of DataGridViewRow).Select(Function(r) Convert.ToString(r.Cells("colcmb").Value)))
+        Assert.Equal({"Zuweisungen durchgeführt"}, Answer(DialogResult.OK, Sub() Ctl(Of Button)(f, "cmdSave").PerformClick()))
+        Assert.Equal(1, CInt(ds.GetValue("select count(*) from T_FM_VERSION where BER_ID = 3 and RKV_ID = '100001'")))
+        Assert.Equal(10, CInt(ds.GetValue("select beleg_id from T_FM_BELEGFLAECHE where rkv_id = '100001-001-01-001' and ber_id = 3")))
+        f.Close()
+    End Sub
+
 End Class
