@@ -1,5 +1,8 @@
 Imports System.Reflection
 
+' The screens share one WinForms message loop (message boxes answered by a timer): test classes run one after another.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' Drives the screens of the menu "Liegenschaften" in tests: shows a form or a user control (so its Load runs),
 ''' finds its controls by name and answers the message boxes its code shows.
