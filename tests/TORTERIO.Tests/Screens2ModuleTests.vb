@@ -69,4 +69,15 @@ Public Class Screens2ModuleTests
         uc.ParentForm.Close()
     End Sub
 
+    <Fact>
+    Public Sub AbfallLiegenschaften_ListPropertiesObjectsAndAreas()
+        Dim ds = TestDatabase.Create()
+        ds.ExcecuteNonQuery("insert into T_LIEGENSCHAFT (LIEGID, Wirtschaftskoerper, Strasse, Hausnr, PLZ, Ort, Eigentuemer) values ('100001', 'Amtsgebäude', 'Hauptstraße', '1', '1010', 'Wien', 'Bund')")
+        ds.ExcecuteNonQuery("insert into t_abm_bereichdef (bereichname) values ('Verwaltung')")
+        ds.ExcecuteNonQuery("insert into T_ABM_BereichLiegZuw (RKV_ID, bereichid) values ('100001', 1)")
+        Dim dt = FMAbfallLayer.GetAlleAbfallLiegenschaften(ds, False)
+        Dim row = dt.Rows.Cast(Of DataRow).Single()
+        Assert.Equal({"100001", "Verwaltung"}, {CStr(row("rkv_id")), CStr(row("bereichname"))})
+    End Sub
+
 End Class
