@@ -36,16 +36,7 @@ Public Class BllClassesTests
             {"morgen", NewAuftrag(ds, "morgen", 10, Date.Today.AddDays(1))},
             {"zu", NewAuftrag(ds, "zu", 90, Date.Today.AddDays(-3))},
             {"ohne", NewAuftrag(ds, "ohne", 10, Nothing)}}
-        ' GetAuftraege needs WPF (its converters) and can't run under Mono: its steps after the query, in its order
-        Dim dt = FMAuftragsverwaltung.GetAuftragFromID(ds, ids("heute")).Row.Table
-        For Each id In ids.Values.Skip(1)
-            dt.ImportRow(FMAuftragsverwaltung.GetAuftragFromID(ds, id).Row)
-        Next
-        For Each [step] In {"ExtendATVTableColumns", "ResolveVirtualPersonsFromAuftraege", "ApplyEscalationLevel"}
-            Dim m = GetType(FMAuftragsverwaltung).GetMethods(Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).
-                First(Function(x) x.Name = [step] AndAlso x.GetParameters().Last().ParameterType Is GetType(DataTable))
-            m.Invoke(Nothing, If(m.GetParameters().Length = 1, {CObj(dt)}, {CObj(ds), dt}))
-        Next
+        Dim dt = FMAuftragsverwaltung.GetAuftraege(ds, "", False, "", "", True, 1, False, "")
         Dim row = Function(k As String) dt.Select("ID = " & ids(k))(0)
         Assert.Equal("heute fällig", row("heute")("STATUS_DELAY_TEXT"))
         Assert.Equal("überfällig seit 1 Tag", row("gestern")("STATUS_DELAY_TEXT"))

@@ -55,6 +55,20 @@ Public Class BllRulesTests
         Assert.Null(SecurityProvider.Login(ds, "hans", "geheim"))
     End Sub
 
+    ''' <summary>The web login: a first user without password is refused until the program sets one; wrong or unknown is refused; forms login can be switched off.</summary>
+    <Fact>
+    Public Sub WebLogin_RefusesUntilPasswordSetAndWhenFormsLoginDisabled()
+        Dim ds = TestDatabase.Create()
+        Assert.Null(FMWebLayer.GetUserRowFromLogin(ds, "admin", False, ""))
+        FMWebLayer.SetPassword(ds, 1, "Start#1")
+        Assert.Equal(1, CInt(FMWebLayer.GetUserRowFromLogin(ds, "admin", False, "Start#1")("Id")))
+        Assert.Null(FMWebLayer.GetUserRowFromLogin(ds, "admin", False, "start#1"))
+        Assert.Null(FMWebLayer.GetUserRowFromLogin(ds, "niemand", False, "Start#1"))
+        Assert.Equal(1, CInt(SecurityProvider.Login(ds, "admin", "Start#1").CurrentUser.ID))
+        ds.ExcecuteNonQuery("insert into WebConfig (NAME, VALUE) values ('RKVView_DisableFormsLogin', 'True')")
+        Assert.Null(FMWebLayer.GetUserRowFromLogin(ds, "admin", False, "Start#1"))
+    End Sub
+
     ''' <summary>A project's web functions: administrators always, others by the read right of the group assigned to the project's property.</summary>
     <Fact>
     Public Sub Policy_ProjectDependentReadDecidesProjectAccess()
