@@ -208,6 +208,27 @@ Public Class BllModulesTests
         Assert.Equal(250.5, CDbl(row("inv_dez_AWERT")))
     End Sub
 
+    ''' <summary>Library: the books (kept outside 004) listed and one read with its documents, its issue and its history.</summary>
+    <Fact>
+    Public Sub Buecher_ListedAndDetailsLoaded()
+        Dim ds = TestDatabase.Create()
+        Dim bib = Guid.NewGuid()
+        ds.ExcecuteNonQuery("insert into T_BU_BIBLIOTHEK (UID, NAME, LIEGID, ONLINE_FREIGABE) values (@b, 'Fachbibliothek', '000001', 1)", ds.GetNewParameter("@b", bib))
+        ds.ExcecuteNonQuery("insert into T_BU_INVENTAR (InvNr, Titel, BIBL_ID, standort, anzahl, del) values ('B-1', 'Baurecht', @b, '000001', 1, 0), ('B-2', 'Alt', @b, '000001', 1, 1)", ds.GetNewParameter("@b", bib))
+        ds.ExcecuteNonQuery("insert into T_DOC_EXT (DocID, CategoryID, WID, RKV_ID) values (5, 2085, 10, 'B-1'), (6, 2085, 10, 'B-1'), (7, 2085, 11, 'B-1')")
+        ds.ExcecuteNonQuery("insert into T_BU_AUSGABE (BuchID, VergebenAnPNR, VergebenAnText, AusgabeWann) values (1, NULL, 'Gast', @d)", ds.GetNewParameter("@d", New Date(2024, 3, 5)))
+        Dim list = FMBuecher.SelectBuecher(ds, New SecurityProvider(ds, 1), False, False, False, -1, Date.MinValue, Date.MaxValue)
+        Assert.Equal("Baurecht", Assert.Single(list.Rows)("Titel"))
+        Dim details = FMBuecher.GetBuchDetails(ds, 1)
+        Dim row = CType(details("row"), Dictionary(Of String, Object))
+        Assert.Equal("5;6;", row("docids"))
+        Assert.Equal("Fachbibliothek", row("bibliothekname"))
+        Dim ausgabe = Assert.Single(CType(details("ausgabe"), DataTable).Rows)
+        Assert.Equal("Freier Text: Gast", ausgabe("ausgegebenan"))
+        Assert.Equal("05.03.2024", ausgabe("ausgegebenwannformated"))
+        Assert.Empty(CType(details("historie"), DataTable).Rows)
+    End Sub
+
     <Fact>
     Public Sub ProzessDokumente_ContractAssignedToElement()
         Dim ds = TestDatabase.Create()
