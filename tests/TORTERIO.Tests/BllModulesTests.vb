@@ -32,6 +32,8 @@ Public Class BllModulesTests
         Dim row = FMFirmen.GetFirmaForEdit(ds, id).Rows(0)
         Assert.Equal("Huber GmbH", row("Firma"))
         Assert.Equal("Gasse 2", row("Adresse"))
+        Dim listed = Assert.Single(FMFirmen.SelectFirmen(ds, Admin(ds), "000001", False, False).Rows)
+        Assert.Equal("Administrator", listed("chuid"))
         Dim virt = FMFirmen.NewFirma(ds, "Hausdienst", "")
         FMFirmen.CreateVirtuelleFirmaAssignmentTimeRange(ds, virt, id, Date.Today.AddDays(-1), Date.Today.AddDays(1), 1)
         Dim names = FMFirmen.SelectFirmen(ds, New List(Of Integer) From {id, virt}).Rows.Cast(Of DataRow).ToDictionary(Function(r) CInt(r("AutoId")), Function(r) r("Firma").ToString)
