@@ -4674,3 +4674,7 @@ GO
 CREATE VIEW [dbo].[Q_BAUP_PROJECT_ASSIGN] AS
 SELECT PROJECT_ID, ASSIGN_TYPE, ASSIGN_VALUE, PROJECT_GROUP FROM [dbo].[T_BAUP_PROJECT_ASSIGN]
 GO
+
+-- Reference data: the version areas, with the ids of FMVersionLayer.FMVersionRangesEnum
+INSERT INTO [dbo].[T_FM_VERSION_BEREICH] ([NAME]) VALUES ('Grobbelegung'), ('Detailbelegung'), ('Flaechenmanagement'), ('Kostenstellenmanagement'), ('Reinigungsmanagement'), ('Parkplatzmanagement')
+GO

@@ -53,9 +53,10 @@ Public Class GridToolsTests
         Dim panel = h.Grid.Controls.OfType(Of ucDGVSPFunc).Single()
         ' "Möchten Sie den Export öffnen?" is answered No from its own message loop.
         Dim asked As Boolean = False
+        Dim open = Application.OpenForms.Cast(Of Form).ToList()
         Dim t As New Timer With {.Interval = 50}
         AddHandler t.Tick, Sub()
-                               Dim f = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(x) x IsNot h.Form)
+                               Dim f = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(x) Not open.Contains(x))
                                If f Is Nothing Then Return
                                t.Stop()
                                Dim no = f.Controls.OfType(Of Button).FirstOrDefault(Function(b) b.Text = "No" OrElse b.Text = "Nein")

@@ -6,7 +6,6 @@ Public Class Screens2VersionTests
 
     Private Shared Function OpenAdmin(ds As XMLStructure.TORTERIODataSource) As FVersionAdmin
         ds.ExcecuteNonQuery("insert into T_LIEGENSCHAFT (LIEGID, Wirtschaftskoerper, Objekttyp) values ('100001', 'Amtsgebäude', 'Büro')")
-        ds.ExcecuteNonQuery("insert into T_FM_VERSION_BEREICH (NAME) values ('Objekte'), ('Personal'), ('Flächen')")
         Dim f = Shown(New FVersionAdmin(ds, 3, "100001", 1))
         Dim va = f.VersionAdmin
         va.AllowNew = True : va.AllowEdit = True : va.AllowCopy = True : va.AllowDelete = True : va.AllowBestand = True
@@ -55,7 +54,7 @@ Public Class Screens2VersionTests
         Dim dest = Ctl(Of ListView)(rel, "lstDest")
         Dim data As New DataObject(GetType(Integer).FullName, 2)
         GetType(Control).GetMethod("OnDragDrop", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(dest, {New DragEventArgs(data, 0, 0, 0, DragDropEffects.Copy, DragDropEffects.Copy)})
-        Assert.Equal({"Personal - Personal 2025"}, dest.Items.Cast(Of ListViewItem).Select(Function(i) i.Text))
+        Assert.Equal({"Detailbelegung - Personal 2025"}, dest.Items.Cast(Of ListViewItem).Select(Function(i) i.Text))
         Assert.Equal(1, CInt(ds.GetValue("select count(*) from T_FM_VERSION_RELATION where SRC_VERS_ID = 1 and DEST_VERS_ID = 2")))
         f.Close()
     End Sub
