@@ -19,6 +19,8 @@ Public Module Program
         End If
         Application.EnableVisualStyles()
         Application.SetCompatibleTextRenderingDefault(False)
+        ' An error in a screen is shown and logged, as the product's LogHandler does, and the program goes on.
+        AddHandler Application.ThreadException, Sub(sender, e) LogHandler.ShowError(GetType(Program), e.Exception.Message, e.Exception)
         Using login As New LoginForm(ds)
             If login.ShowDialog() <> DialogResult.OK Then Return
             PlugInManager.Instance = New PlugInManager() With {.SecurityProvider = login.SecurityProvider}
