@@ -223,6 +223,17 @@ CREATE TABLE [dbo].[T_DOC_WORDTOCAT] (
 	[WORD] NVARCHAR(255) NULL
 )
 GO
+-- T_DOC_SCHLAGWORT: Schlagwortdefinitionen je Typ (Schlagwort, Schlagwort2; FMDocuments.GetAlleSchlagwortdefinitionen, FEintragAdd).
+CREATE TABLE [dbo].[T_DOC_SCHLAGWORT] (
+	[AutoID] INT IDENTITY(1,1) NOT NULL PRIMARY KEY,
+	[Schlagwort] NVARCHAR(255) NULL,
+	[Typ] NVARCHAR(50) NULL,
+	[CRUID] INT NULL,
+	[CRDAT] DATETIME NULL,
+	[CHUID] INT NULL,
+	[CHDAT] DATETIME NULL
+)
+GO
 
 -- ===== Prozessmanagement: Ereignisse (PMClient), Aufgaben, Zähler =====
 -- T_PM_EVROOT: ein Ereignis (PMClient.CreateEvent(ds, Bereich, SubBereich, Key, Param, Uid)); EventId ist PMEvent.EventId,
