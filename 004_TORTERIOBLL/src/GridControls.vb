@@ -175,14 +175,14 @@ Public Class DataGridFilterBox
     End Property
 
     ''' <summary>
-    ''' Puts a text into the box (and filters by it); "" shows the hint text.
+    ''' Puts a text into the box (and filters by it); "" or the hint text itself shows the hint text.
     ''' </summary>
     Public Property SetFiltertext As String
         Get
             Return If(m_Placeholder, "", txtFilter.Text)
         End Get
         Set(value As String)
-            If String.IsNullOrEmpty(value) Then
+            If String.IsNullOrEmpty(value) OrElse value = My.Resources.strFilterBox Then
                 ShowPlaceholder()
             Else
                 m_Placeholder = False
