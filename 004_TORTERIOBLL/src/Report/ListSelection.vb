@@ -51,8 +51,10 @@ Public Class ListSelection
         lMinSelection.Text += CType(minSelected, String)
         lInfo.Text = infoText
 
-        ' The designer marks the grid read-only; the tick boxes become editable here.
+        ' The designer marks the grid read-only; the tick boxes become editable here (Mono keeps
+        ' the column's own read-only flag, which .NET ignores in a read-only grid).
         dgvSelection.ReadOnly = False
+        colSelection.ReadOnly = False
         colSelection.DataPropertyName = selecteColumnName
         dgvSelection.DataSource = ItemSource
         If excludedColumns?.Count > 0 Then
