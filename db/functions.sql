@@ -130,6 +130,38 @@ BEGIN
 	RETURN ISNULL(@result, @firmaId)
 END
 GO
+-- ResolveVirtFirmaName(@firmaId, @datum, @zusatz): Name der Firma @firmaId; ist ihr als virtueller Firma an @datum eine
+-- Firma zugewiesen (T_FIRMENVERWALTUNG_VIRT_ZUW.ZUW_ID im Zeitraum aus T_FIRMENVERWALTUNG_VIRT_ZUW_SCHL), folgt
+-- " (@zusatz Name der zugewiesenen)".
+CREATE FUNCTION [dbo].[ResolveVirtFirmaName] (@firmaId INT, @datum DATETIME, @zusatz NVARCHAR(50))
+RETURNS NVARCHAR(MAX)
+AS
+BEGIN
+	DECLARE @zugew NVARCHAR(MAX)
+	SELECT TOP 1 @zugew = f.Firma FROM [dbo].[T_FIRMENVERWALTUNG_VIRT_ZUW] z
+	INNER JOIN [dbo].[T_FIRMENVERWALTUNG_VIRT_ZUW_SCHL] s ON s.ASSIGN_ID = z.ASSIGN_ID
+	INNER JOIN [dbo].[T_FIRMENVERWALTUNG] f ON f.AutoId = z.ZUW_ID
+	WHERE z.FIRMA_ID = @firmaId AND z.ANSPR_ID IS NULL
+	AND (s.DATE_FROM IS NULL OR s.DATE_FROM <= @datum) AND (s.DATE_TO IS NULL OR s.DATE_TO >= @datum)
+	RETURN (SELECT Firma FROM [dbo].[T_FIRMENVERWALTUNG] WHERE AutoId = @firmaId) + ISNULL(' (' + @zusatz + ' ' + @zugew + ')', '')
+END
+GO
+-- ResolveVirtFirmaAnsprName(@ansprId, @datum, @zusatz): Name des Ansprechpartners @ansprId; ist ihm als Ansprechpartner
+-- einer virtuellen Firma an @datum ein Ansprechpartner zugewiesen (T_FIRMENVERWALTUNG_VIRT_ZUW: ANSPR_ID, ZUW_ID), folgt
+-- " (@zusatz Name des zugewiesenen)".
+CREATE FUNCTION [dbo].[ResolveVirtFirmaAnsprName] (@ansprId INT, @datum DATETIME, @zusatz NVARCHAR(50))
+RETURNS NVARCHAR(MAX)
+AS
+BEGIN
+	DECLARE @zugew NVARCHAR(MAX)
+	SELECT TOP 1 @zugew = a.Ansprechperson FROM [dbo].[T_FIRMENVERWALTUNG_VIRT_ZUW] z
+	INNER JOIN [dbo].[T_FIRMENVERWALTUNG_VIRT_ZUW_SCHL] s ON s.ASSIGN_ID = z.ASSIGN_ID
+	INNER JOIN [dbo].[T_FIRMENVERWALTUNG_ANSPRECHPARTNER] a ON a.AutoID = z.ZUW_ID
+	WHERE z.ANSPR_ID = @ansprId
+	AND (s.DATE_FROM IS NULL OR s.DATE_FROM <= @datum) AND (s.DATE_TO IS NULL OR s.DATE_TO >= @datum)
+	RETURN (SELECT Ansprechperson FROM [dbo].[T_FIRMENVERWALTUNG_ANSPRECHPARTNER] WHERE AutoID = @ansprId) + ISNULL(' (' + @zusatz + ' ' + @zugew + ')', '')
+END
+GO
 -- TORTERIO_DOX.GetHIDPart(@hid, @from, @to): Teile @from..@to (0-basiert) der Element-HID (Teile mit '.' getrennt).
 CREATE FUNCTION [TORTERIO_DOX].[GetHIDPart] (@hid NVARCHAR(255), @from INT, @to INT)
 RETURNS NVARCHAR(255)

@@ -639,8 +639,7 @@ Public Class FDoc
 
                 FMCommon.InsertLeerzeileToDatatable(tbeFirmen, "FirmenID", "Firma", "Keine Auswahl")
 
-                ' Column lookup by name ignores case, so "colfirma" finds colFirma.
-                Dim col As DataGridViewComboBoxColumn = dgDoc.Columns("colfirma")
+                Dim col As DataGridViewComboBoxColumn = dgDoc.Columns("colFirma")
                 col.DisplayMember = "Firma"
                 col.ValueMember = "FirmenID"
                 col.DataSource = tbeFirmen

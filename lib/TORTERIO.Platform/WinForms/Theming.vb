@@ -61,11 +61,16 @@ Namespace TORTERIO.TORTERIO_Theming
         End Sub
     End Class
 
-    ''' <summary>Link-Spalte im Programmdesign.</summary>
+    ''' <summary>
+    ''' Link-Spalte im Programmdesign. Die Farben setzt sie, sobald sie in einem Grid steht (Monos Link-Spalte
+    ''' nimmt sie ohne Grid nicht an); was der Designer danach setzt, gilt.
+    ''' </summary>
     Public Class TORTERIO_LinkColumn
         Inherits DataGridViewLinkColumn
 
-        Public Sub New()
+        Protected Overrides Sub OnDataGridViewChanged()
+            MyBase.OnDataGridViewChanged()
+            If DataGridView Is Nothing Then Return
             LinkColor = Theming.CurrentTheme.AccentColor
             ActiveLinkColor = ControlPaint.Dark(Theming.CurrentTheme.AccentColor)
             VisitedLinkColor = Theming.CurrentTheme.AccentColor
