@@ -161,6 +161,8 @@ CREATE TABLE [dbo].[T_DOC_BIN] (
 	[FileSize] INT NULL,
 	[FileCreatedDate] DATETIME NULL,
 	[FileChangedDate] DATETIME NULL,
+	[CRUID] INT NULL,
+	[CRDAT] DATETIME NULL,
 	[CHUID] INT NULL,
 	[CHDAT] DATETIME NULL
 )
@@ -191,7 +193,9 @@ CREATE TABLE [dbo].[T_DOC_EXT] (
 	[Sub_Key_Type] NVARCHAR(255) NULL,
 	[Sub_Key_Value] NVARCHAR(255) NULL,
 	[ProvidedName] NVARCHAR(255) NULL,
-	[AppSpaceUid] NVARCHAR(255) NULL
+	[AppSpaceUid] NVARCHAR(255) NULL,
+	[CRUID] INT NULL,
+	[CRDAT] DATETIME NULL
 )
 GO
 -- T_DOC_ASSIGN: Zuordnungen eines Dokuments (Documents.DocumentAssign; FMDocuments.SelectDocumentAssigns).
