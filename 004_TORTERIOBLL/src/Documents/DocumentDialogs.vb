@@ -74,8 +74,28 @@ Namespace Documents
             Next
         End Sub
 
+        ''' <summary>
+        ''' For a stored document (FDoc): its keywords of that kind are read from T_DOC_EXT and
+        ''' written back there on OK.
+        ''' </summary>
+        Public Sub New(ds As TORTERIODataSource, docId As Integer, name As String, az As String, art As enumSchlagwort)
+            Me.New(ds, name, az, art, ds.GetValue("SELECT " & Spalte(art) & " FROM T_DOC_EXT WHERE DocID=@id", ds.GetNewParameter("@id", docId)) & "")
+            m_ds = ds
+            m_DocId = docId
+            m_Art = art
+        End Sub
+
+        Private m_ds As TORTERIODataSource
+        Private m_DocId As Integer = -1
+        Private m_Art As enumSchlagwort
+
+        Private Shared Function Spalte(art As enumSchlagwort) As String
+            Return If(art = enumSchlagwort.Schlagwort2, "Schlagwoerter2", "Schlagwoerter")
+        End Function
+
         Private Sub cmdOK_Click(sender As Object, e As EventArgs) Handles cmdOK.Click
             Schlagwort = String.Join(";", CheckedValues.Select(Function(v) CStr(v)))
+            If m_DocId >= 0 Then m_ds.ExcecuteNonQuery("UPDATE T_DOC_EXT SET " & Spalte(m_Art) & "=@s WHERE DocID=@id", m_ds.GetNewParameter("@s", Schlagwort), m_ds.GetNewParameter("@id", m_DocId))
         End Sub
     End Class
 
