@@ -24,6 +24,25 @@ Namespace TORTERIO.TORTERIO_Theming
             RowHeadersDefaultCellStyle = New TORTERIO_RowHeadersDefaultCellStyleDG
             AlternatingRowsDefaultCellStyle = New TORTERIO_AlternatingRowsDefaultCellStyleDG
         End Sub
+
+        ''' <summary>
+        ''' Monos Auswahlzellen zeigen den gespeicherten Wert; wie unter .NET wird hier der Text seines Eintrags
+        ''' (DisplayMember zum ValueMember aus der DataSource der Spalte) gezeigt.
+        ''' </summary>
+        Protected Overrides Sub OnCellFormatting(e As DataGridViewCellFormattingEventArgs)
+            MyBase.OnCellFormatting(e)
+            Dim col = TryCast(Me.Columns.Item(e.ColumnIndex), DataGridViewComboBoxColumn)
+            If Type.GetType("Mono.Runtime") Is Nothing OrElse col Is Nothing OrElse col.DataSource Is Nothing OrElse e.Value Is Nothing OrElse
+               String.IsNullOrEmpty(col.ValueMember) OrElse String.IsNullOrEmpty(col.DisplayMember) Then Return
+            For Each entry In ListBindingHelper.GetList(col.DataSource)
+                Dim props = ComponentModel.TypeDescriptor.GetProperties(entry)
+                If Equals(props.Find(col.ValueMember, True)?.GetValue(entry), e.Value) Then
+                    e.Value = props.Find(col.DisplayMember, True)?.GetValue(entry)
+                    e.FormattingApplied = True
+                    Return
+                End If
+            Next
+        End Sub
     End Class
 
     ''' <summary>Zellformat der Spaltenköpfe im Programmdesign.</summary>
