@@ -54,6 +54,10 @@ Partial Public Class MainForm
         End If
         Using sel As New ListSelection(table, 1, "Selected", False, infoText, hidden.ToList())
             If sel.ShowDialog(Me) <> DialogResult.OK Then Return Nothing
+            ' A tick in the row still being edited counts too.
+            For Each r As DataRow In table.Rows
+                r.EndEdit()
+            Next
             Return sel.GetSelectedRows().FirstOrDefault()
         End Using
     End Function
