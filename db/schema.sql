@@ -35,9 +35,7 @@ CREATE TABLE [dbo].[ixUser] (
 	[Password] NVARCHAR(MAX) NULL,
 	[MANDANT_ID] INT NULL,
 	[PasswordExpireDate] DATETIME NULL,
-	[Status] INT NULL,
-	[CHUID] INT NULL,
-	[CHDAT] DATETIME NULL
+	[Status] INT NULL
 )
 GO
 -- ixGroup: Benutzergruppen.
