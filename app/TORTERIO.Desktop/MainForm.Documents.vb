@@ -128,6 +128,8 @@ Partial Public Class MainForm
         m_Ansprechpartner.TryGetValue(firmaId, selected)
         Using frm As New FFirmaSelectAnsprechpartner(DocDataSource, firmaId, If(selected, ""))
             frm.ShowDialog(Me)
+            ' Closed without Zuweisen the list stays empty and the earlier choice is kept.
+            If frm.p_AnsprechpartnerIDs = "" Then Return
             m_Ansprechpartner(firmaId) = frm.p_AnsprechpartnerIDs
             MsgBox("Gewählte Ansprechpartner: " & frm.p_AnsprechpartnerIDs, MsgBoxStyle.Information)
         End Using
