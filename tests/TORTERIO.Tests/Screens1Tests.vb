@@ -38,9 +38,19 @@ Public Class Screens1Tests
         Return texts
     End Function
 
-    ''' <summary>Shows the form (its Load runs) and hands back the named control.</summary>
+    ''' <summary>
+    ''' Shows the form (its Load runs, and its timers, such as a filter box's first filtering, have
+    ''' their turn) and hands back the named control.
+    ''' </summary>
     Private Shared Function Find(Of T As Control)(frm As Form, name As String) As T
-        If Not frm.Visible AndAlso Not frm.Modal Then frm.Show() : Application.DoEvents()
+        If Not frm.Visible AndAlso Not frm.Modal Then
+            frm.Show()
+            Dim until = Now.AddMilliseconds(400)
+            While Now < until
+                Application.DoEvents()
+                Threading.Thread.Sleep(10)
+            End While
+        End If
         Return CType(frm.Controls.Find(name, True)(0), T)
     End Function
 
@@ -123,6 +133,27 @@ Public Class Screens1Tests
             Assert.Equal("Brandschutz;Wartung", grid.Rows(0).Cells("colSchlagwoerter").Value)
         End Using
         Assert.Equal("Brandschutz;Wartung", ds.GetValue("SELECT Schlagwoerter FROM T_DOC_EXT WHERE DocID = @id", ds.GetNewParameter("id", docId)))
+    End Sub
+
+    <Fact>
+    Public Sub Doc_ReminderWithoutMailAsksForPersonThroughIPASelect()
+        Dim ds = TestDatabase.Create()
+        AddCategory(ds)
+        ds.ExcecuteNonQuery("INSERT INTO T_FMS_Person (PNR, FNAM, VNAM, IDENT) VALUES ('0001001', 'Huber', 'Anna', 'Huber Anna')")
+        FMDocuments.InsertDocument(ds, New Document With {.Key = "100001", .Category = 10, .Word = 1, .Name = "Plan", .Bezeichnung = "Plan"}, 1, Nothing)
+        Dim shown As String = Nothing
+        Using frm As New FDoc(ds, PlugInManager.Instance, 10, 1, "100001", True)
+            Dim grid = Find(Of DataGridView)(frm, "dgDoc")
+            SetCell(grid, 0, "colDatErinner", "31.12.2026")
+            Dim texts = Answering(Sub() Find(Of Button)(frm, "cmdSave").PerformClick(), DialogResult.Yes,
+                                  Sub(dlg)
+                                      shown = dlg.GetType().Name
+                                      dlg.DialogResult = DialogResult.Cancel
+                                  End Sub)
+            Assert.Equal("Wenn ein Erinnerungsdatum ausgefüllt ist, muss auch eine Emailadresse eingetragen sein" & vbCrLf & "Wollen Sie eine Person hinzufügen?", texts(0))
+        End Using
+        Assert.Equal("FIPASelect", shown)
+        Assert.Equal("", ds.GetValue("SELECT Datum_Erinnerung FROM T_DOC_EXT") & "")
     End Sub
 
     <Fact>
