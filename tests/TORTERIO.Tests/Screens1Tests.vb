@@ -150,6 +150,7 @@ Public Class Screens1Tests
                                       shown = dlg.GetType().Name
                                       dlg.DialogResult = DialogResult.Cancel
                                   End Sub)
+            Assert.Single(texts)
             Assert.Equal("Wenn ein Erinnerungsdatum ausgefüllt ist, muss auch eine Emailadresse eingetragen sein" & vbCrLf & "Wollen Sie eine Person hinzufügen?", texts(0))
         End Using
         Assert.Equal("FIPASelect", shown)

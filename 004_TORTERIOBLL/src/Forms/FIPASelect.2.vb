@@ -10,8 +10,8 @@ Partial Public Class FIPASelect
 
     Private m_MaxNames As Integer = 0
     Private m_EnableEvents As Boolean = True
-    Private Shared m_TableName As String
-    Private Shared m_TypTableName As String
+    Private Shared m_TableName As String = FPersauswahl.TableNamePers
+    Private Shared m_TypTableName As String = FPersauswahl.TableNameTyp
 
     Public Sub New(ByVal PNRs As String, ByVal MaxNames As Integer, ByVal dataSource As TORTERIODataSource)
         InitializeComponent()
