@@ -35,6 +35,7 @@ Public Class FAddExternePerson
 
         Try
 
+            m_ds.OpenConnection()
             Dim tCmd As System.Data.Common.DbCommand = m_ds.Connection.CreateCommand()
             ' The same command is passed on to InsertIntoIPA. This works because GetNextFreeExtPNR
             ' sets only CommandText and adds no parameters.
@@ -94,6 +95,7 @@ Public Class FAddExternePerson
                 ' RTrim on the column lets the number in the text box match even if the stored
                 ' value is padded with trailing spaces.
                 Dim mSQLDel As String = "DELETE FROM T_FMS_PERSON WHERE RTrim(PNR)=@PNR"
+                m_ds.OpenConnection()
                 Dim tCmd As System.Data.Common.DbCommand = m_ds.Connection.CreateCommand()
                 tCmd.Parameters.Add(m_ds.GetNewParameter("PNR", txtPNREN.Text))
                 tCmd.CommandText = mSQLDel
@@ -420,6 +422,7 @@ Public Class FAddExternePerson
                     mORGBEZ = cmbORGBEZNewExt.Text.Trim
                 End If
 
+                m_ds.OpenConnection()
                 Dim tCmd As System.Data.Common.DbCommand = m_ds.Connection.CreateCommand
 
                 ' Built from the untrimmed text as "<Familienname> <Vorname>". It gets ", <Grad

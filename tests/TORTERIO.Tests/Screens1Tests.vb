@@ -251,6 +251,28 @@ Public Class Screens1Tests
     End Sub
 
     <Fact>
+    Public Sub Persauswahl_AddsExternalPersonWhoIsListedThen()
+        Dim ds = TestDatabase.Create()
+        ds.ExcecuteNonQuery("INSERT INTO T_FMS_Person (PNR, FNAM, VNAM, IDENT, PersType) VALUES ('0001001', 'Huber', 'Anna', 'Huber Anna', 10)")
+        Using frm As New FPersauswahl(ds, "", 10, FPersauswahl.ExternalActions.SelectAddRemove)
+            Dim grid = Find(Of DataGridView)(frm, "dgAllePersonen")
+            Assert.Equal(1, grid.Rows.Count)
+            Dim texts = Answering(Sub() Find(Of Button)(frm, "cmdAddExternePerson").PerformClick(),
+                                  dialog:=Sub(dlg)
+                                              Find(Of TextBox)(dlg, "txtFNAMEN").Text = "Extern"
+                                              Find(Of TextBox)(dlg, "txtVNAMEN").Text = "Eva"
+                                              Find(Of ComboBox)(dlg, "cmbDSTNRKNewEx").Text = "EXT"
+                                              Find(Of ComboBox)(dlg, "cmbORGBEZNewExt").Text = "Reinigung GmbH"
+                                              Find(Of Button)(dlg, "cmdOKEN").PerformClick()
+                                          End Sub)
+            Assert.Empty(texts)
+            Assert.Equal(2, grid.Rows.Count)
+        End Using
+        Dim person = ds.RunQuery("SELECT IDENT, ORGBEZ FROM T_FMS_Person WHERE FNAM = 'Extern'").Rows(0)
+        Assert.Equal({"Extern Eva", "Reinigung GmbH"}, person.ItemArray.Select(Function(v) v.ToString().Trim()))
+    End Sub
+
+    <Fact>
     Public Sub IPAFindPers_FindsPersonsByNameAndDepartment()
         Dim ds = TestDatabase.Create()
         ds.ExcecuteNonQuery("INSERT INTO T_FMS_Person (PNR, FNAM, VNAM, ORGBEZ, IDENT) VALUES ('0001001', 'Huber', 'Anna', 'Facility', 'Huber Anna'), ('0001002', 'Berger', 'Paul', 'Technik', 'Berger Paul'), ('0001003', 'Hubmann', 'Eva', 'Technik', 'Hubmann Eva')")
