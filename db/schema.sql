@@ -35,9 +35,7 @@ CREATE TABLE [dbo].[ixUser] (
 	[Password] NVARCHAR(MAX) NULL,
 	[MANDANT_ID] INT NULL,
 	[PasswordExpireDate] DATETIME NULL,
-	[Status] INT NULL,
-	[CHUID] INT NULL,
-	[CHDAT] DATETIME NULL
+	[Status] INT NULL
 )
 GO
 -- ixGroup: Benutzergruppen.
@@ -230,7 +228,7 @@ CREATE TABLE [dbo].[T_DOC_WORDTOCAT] (
 	[WORD] NVARCHAR(255) NULL
 )
 GO
--- T_DOC_CLIPBOARD: Dokument-Zwischenablage je Benutzer, T_DOC_SCHLAGWORT: Schlagwortdefinitionen je Typ (FMDocuments).
+-- T_DOC_CLIPBOARD: Dokument-Zwischenablage je Benutzer, T_DOC_SCHLAGWORT: Schlagwortdefinitionen je Typ (FMDocuments, FEintragAdd).
 CREATE TABLE [dbo].[T_DOC_CLIPBOARD] (
 	[DocID] INT NOT NULL,
 	[UID] INT NOT NULL,
@@ -240,7 +238,11 @@ GO
 CREATE TABLE [dbo].[T_DOC_SCHLAGWORT] (
 	[AutoID] INT IDENTITY(1,1) NOT NULL PRIMARY KEY,
 	[Schlagwort] NVARCHAR(255) NULL,
-	[Typ] NVARCHAR(50) NULL
+	[Typ] NVARCHAR(50) NULL,
+	[CRUID] INT NULL,
+	[CRDAT] DATETIME NULL,
+	[CHUID] INT NULL,
+	[CHDAT] DATETIME NULL
 )
 GO
 
@@ -4538,7 +4540,7 @@ CREATE TABLE [dbo].[T_FM_TERMINE] (
 	[ErinnerungsDT] NVARCHAR(14) NULL,
 	[Intervall1] INT NULL,
 	[Einheit1] NVARCHAR(255) NULL,
-	[ZuId] UNIQUEIDENTIFIER NULL,
+	[ZuId] INT NULL,
 	[ZuIdText] NVARCHAR(MAX) NULL,
 	[TerName] NVARCHAR(255) NULL,
 	[TerKategorie] NVARCHAR(255) NULL,
