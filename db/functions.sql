@@ -132,31 +132,36 @@ BEGIN
 	RETURN ISNULL(@result, @firmaId)
 END
 GO
--- ResolveVirtFirmaName(@firmaId, @datum, @prefix): der Name der Firma; vertritt an @datum eine andere Firma die virtuelle
--- Firma, folgt deren Name in Klammern nach @prefix: 'Hausverwaltung (zugew. Muster GmbH)'.
-CREATE FUNCTION [dbo].[ResolveVirtFirmaName] (@firmaId INT, @datum DATETIME, @prefix NVARCHAR(50))
+-- ResolveVirtFirmaName(@firmaId, @datum, @zusatz): Name der Firma @firmaId; ist ihr als virtueller Firma an @datum eine
+-- Firma zugewiesen (T_FIRMENVERWALTUNG_VIRT_ZUW.ZUW_ID im Zeitraum aus T_FIRMENVERWALTUNG_VIRT_ZUW_SCHL), folgt
+-- " (@zusatz Name der zugewiesenen)".
+CREATE FUNCTION [dbo].[ResolveVirtFirmaName] (@firmaId INT, @datum DATETIME, @zusatz NVARCHAR(50))
 RETURNS NVARCHAR(MAX)
 AS
 BEGIN
-	DECLARE @real INT = [dbo].[ResolveVirtFirmaId](@firmaId, @datum, NULL)
-	DECLARE @name NVARCHAR(MAX) = (SELECT Firma FROM [dbo].[T_FIRMENVERWALTUNG] WHERE AutoID = @firmaId)
-	IF @real = @firmaId RETURN @name
-	RETURN @name + ' (' + @prefix + ' ' + ISNULL((SELECT Firma FROM [dbo].[T_FIRMENVERWALTUNG] WHERE AutoID = @real), '') + ')'
+	DECLARE @zugew NVARCHAR(MAX)
+	SELECT TOP 1 @zugew = f.Firma FROM [dbo].[T_FIRMENVERWALTUNG_VIRT_ZUW] z
+	INNER JOIN [dbo].[T_FIRMENVERWALTUNG_VIRT_ZUW_SCHL] s ON s.ASSIGN_ID = z.ASSIGN_ID
+	INNER JOIN [dbo].[T_FIRMENVERWALTUNG] f ON f.AutoId = z.ZUW_ID
+	WHERE z.FIRMA_ID = @firmaId AND z.ANSPR_ID IS NULL
+	AND (s.DATE_FROM IS NULL OR s.DATE_FROM <= @datum) AND (s.DATE_TO IS NULL OR s.DATE_TO >= @datum)
+	RETURN (SELECT Firma FROM [dbo].[T_FIRMENVERWALTUNG] WHERE AutoId = @firmaId) + ISNULL(' (' + @zusatz + ' ' + @zugew + ')', '')
 END
 GO
--- ResolveVirtFirmaAnsprName(@ansprId, @datum, @prefix): wie ResolveVirtFirmaName für einen Ansprechpartner der virtuellen
--- Firma (T_FIRMENVERWALTUNG_VIRT_ZUW.ANSPR_ID, ZUW_ID der zugewiesene Ansprechpartner).
-CREATE FUNCTION [dbo].[ResolveVirtFirmaAnsprName] (@ansprId INT, @datum DATETIME, @prefix NVARCHAR(50))
+-- ResolveVirtFirmaAnsprName(@ansprId, @datum, @zusatz): Name des Ansprechpartners @ansprId; ist ihm als Ansprechpartner
+-- einer virtuellen Firma an @datum ein Ansprechpartner zugewiesen (T_FIRMENVERWALTUNG_VIRT_ZUW: ANSPR_ID, ZUW_ID), folgt
+-- " (@zusatz Name des zugewiesenen)".
+CREATE FUNCTION [dbo].[ResolveVirtFirmaAnsprName] (@ansprId INT, @datum DATETIME, @zusatz NVARCHAR(50))
 RETURNS NVARCHAR(MAX)
 AS
 BEGIN
-	DECLARE @real INT
-	SELECT TOP 1 @real = z.ZUW_ID FROM [dbo].[T_FIRMENVERWALTUNG_VIRT_ZUW] z
+	DECLARE @zugew NVARCHAR(MAX)
+	SELECT TOP 1 @zugew = a.Ansprechperson FROM [dbo].[T_FIRMENVERWALTUNG_VIRT_ZUW] z
 	INNER JOIN [dbo].[T_FIRMENVERWALTUNG_VIRT_ZUW_SCHL] s ON s.ASSIGN_ID = z.ASSIGN_ID
-	WHERE z.ANSPR_ID = @ansprId AND (s.DATE_FROM IS NULL OR s.DATE_FROM <= @datum) AND (s.DATE_TO IS NULL OR s.DATE_TO >= @datum)
-	DECLARE @name NVARCHAR(MAX) = (SELECT Ansprechperson FROM [dbo].[T_FIRMENVERWALTUNG_ANSPRECHPARTNER] WHERE AutoID = @ansprId)
-	IF @real IS NULL RETURN @name
-	RETURN @name + ' (' + @prefix + ' ' + ISNULL((SELECT Ansprechperson FROM [dbo].[T_FIRMENVERWALTUNG_ANSPRECHPARTNER] WHERE AutoID = @real), '') + ')'
+	INNER JOIN [dbo].[T_FIRMENVERWALTUNG_ANSPRECHPARTNER] a ON a.AutoID = z.ZUW_ID
+	WHERE z.ANSPR_ID = @ansprId
+	AND (s.DATE_FROM IS NULL OR s.DATE_FROM <= @datum) AND (s.DATE_TO IS NULL OR s.DATE_TO >= @datum)
+	RETURN (SELECT Ansprechperson FROM [dbo].[T_FIRMENVERWALTUNG_ANSPRECHPARTNER] WHERE AutoID = @ansprId) + ISNULL(' (' + @zusatz + ' ' + @zugew + ')', '')
 END
 GO
 -- RKV.IsPointInArea(@areaId, @x, @y): 1, wenn der Punkt in der Fläche RKV.T_ITEMS_AREA.ID liegt (Umriss POINTS

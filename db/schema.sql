@@ -228,7 +228,7 @@ CREATE TABLE [dbo].[T_DOC_WORDTOCAT] (
 	[WORD] NVARCHAR(255) NULL
 )
 GO
--- T_DOC_CLIPBOARD: Dokument-Zwischenablage je Benutzer, T_DOC_SCHLAGWORT: Schlagwortdefinitionen je Typ (FMDocuments).
+-- T_DOC_CLIPBOARD: Dokument-Zwischenablage je Benutzer, T_DOC_SCHLAGWORT: Schlagwortdefinitionen je Typ (FMDocuments, FEintragAdd).
 CREATE TABLE [dbo].[T_DOC_CLIPBOARD] (
 	[DocID] INT NOT NULL,
 	[UID] INT NOT NULL,
@@ -238,7 +238,11 @@ GO
 CREATE TABLE [dbo].[T_DOC_SCHLAGWORT] (
 	[AutoID] INT IDENTITY(1,1) NOT NULL PRIMARY KEY,
 	[Schlagwort] NVARCHAR(255) NULL,
-	[Typ] NVARCHAR(50) NULL
+	[Typ] NVARCHAR(50) NULL,
+	[CRUID] INT NULL,
+	[CRDAT] DATETIME NULL,
+	[CHUID] INT NULL,
+	[CHDAT] DATETIME NULL
 )
 GO
 
@@ -4557,7 +4561,7 @@ CREATE TABLE [dbo].[T_FM_TERMINE] (
 	[ErinnerungsDT] NVARCHAR(14) NULL,
 	[Intervall1] INT NULL,
 	[Einheit1] NVARCHAR(255) NULL,
-	[ZuId] UNIQUEIDENTIFIER NULL,
+	[ZuId] INT NULL,
 	[ZuIdText] NVARCHAR(MAX) NULL,
 	[TerName] NVARCHAR(255) NULL,
 	[TerKategorie] NVARCHAR(255) NULL,
@@ -4692,4 +4696,8 @@ GO
 -- Q_BAUP_PROJECT_ASSIGN: Zuordnungen der Bauprojekte (Benutzer, Gruppen).
 CREATE VIEW [dbo].[Q_BAUP_PROJECT_ASSIGN] AS
 SELECT PROJECT_ID, ASSIGN_TYPE, ASSIGN_VALUE, PROJECT_GROUP FROM [dbo].[T_BAUP_PROJECT_ASSIGN]
+GO
+
+-- Reference data: the version areas, with the ids of FMVersionLayer.FMVersionRangesEnum
+INSERT INTO [dbo].[T_FM_VERSION_BEREICH] ([NAME]) VALUES ('Grobbelegung'), ('Detailbelegung'), ('Flaechenmanagement'), ('Kostenstellenmanagement'), ('Reinigungsmanagement'), ('Parkplatzmanagement')
 GO
