@@ -113,7 +113,7 @@ Public Class FMEventmanagement
             ' Example: 3 keeps TerminVon from three months ago onward. Values below -1 add no
             ' filter, so no negative number reaches the DATEADD text.
             If pastMonths > -1 Then
-                strSQL = String.Concat(strSQL, " and TerminVon >= DATEADD(month,-", pastMonths, ",getdate())" & vbCrLf)
+                strSQL = String.Concat(strSQL, " and TerminVon >= DATEADD(month,-", pastMonths.ToString, ",getdate())" & vbCrLf)
             End If
 
             If Oeffentlich = True Then
@@ -192,7 +192,7 @@ Public Class FMEventmanagement
         ' Unlike GetTermineByKursID, this filter needs pastMonths above 0, so 0 applies no limit
         ' here.
         If pastMonths > 0 Then
-            strSQL = String.Concat(strSQL, " and t.TerminVon >= DATEADD(month,-", pastMonths, ",getdate())" & vbCrLf)
+            strSQL = String.Concat(strSQL, " and t.TerminVon >= DATEADD(month,-", pastMonths.ToString, ",getdate())" & vbCrLf)
         End If
 
         strSQL = strSQL & " order by t.terminvon desc,t.terminbeschreibung" & vbNewLine
