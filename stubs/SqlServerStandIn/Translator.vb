@@ -11,6 +11,7 @@ Friend Class Translator
     Public ReadOnly Used As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
     Public Hints As String()
     Private applyN As Integer
+    Private joinGroup As Boolean ' the next Tokens call is a parenthesized join in FROM: (a JOIN b ON ...)
 
     Private Const NowExpr As String = "strftime('%Y-%m-%d %H:%M:%f','now','localtime')"
     Private Const UtcExpr As String = "strftime('%Y-%m-%d %H:%M:%f','now')"
@@ -802,12 +803,13 @@ Friend Class Translator
 
     Private Function Tokens(n As List(Of Tok)) As List(Of Tok)
         Dim o As New List(Of Tok)
-        Dim clause = ""
+        Dim clause = If(joinGroup, "FROM", "")
+        joinGroup = False
         Dim i = 0
         While i < n.Count
             Dim t = n(i)
             Dim prev = If(i > 0, n(i - 1), Nothing)
-            Dim ctx = ""
+            Dim ctx = If(i = 0 AndAlso clause = "FROM", "FROM", "")
             If prev IsNot Nothing Then
                 If prev.IsWord("FROM", "JOIN", "APPLY") OrElse (prev.IsOp(",") AndAlso clause = "FROM") Then ctx = "FROM"
                 If prev.IsWord("INTO", "UPDATE", "TABLE", "DELETE") OrElse (clause = "WITH" AndAlso (prev.IsWord("WITH") OrElse prev.IsOp(","))) Then ctx = "TARGET"
@@ -849,6 +851,7 @@ Friend Class Translator
                         o.Add(W("AS")) : o.Add(New Tok(TK.Ident, n(j).Text))
                         i = j + 2 : Continue While
                     End If
+                    joinGroup = clause = "FROM" AndAlso t.Kids.Count > 0 AndAlso t.Kids(0).Name IsNot Nothing AndAlso Not t.Kids(0).IsWord("SELECT", "WITH")
                     o.Add(Grp(Level(t.Kids)))
                     If i + 3 < n.Count AndAlso n(i + 1).IsOp(".") AndAlso n(i + 2).IsWord("VALUE") AndAlso n(i + 3).Kind = TK.Group Then i += 3
                 Case TK.CaseBlk
@@ -905,7 +908,8 @@ Friend Class Translator
                 QualifiedCall(name, nx, ctx = "FROM", o)
                 Return j + 1
             End If
-            o.Add(New Tok(TK.Ident, name))
+            ' schema.table.column: the table under the name that FROM gives it (see below)
+            o.Add(New Tok(TK.Ident, If(objEnd < parts.Count AndAlso ctx = "", name.Substring(name.LastIndexOf("."c) + 1), name)))
             For Each p In parts.Skip(objEnd)
                 o.Add(New Tok(TK.Op, ".")) : o.Add(If(p.IsOp("*"), p, New Tok(TK.Ident, p.Text)))
             Next
