@@ -574,7 +574,8 @@ Friend Class Translator
         Return a <= b
     End Function
 
-    ' SELECT alias = expr -> SELECT expr AS alias
+    ' SELECT alias = expr -> SELECT expr AS alias; SELECT t.col -> SELECT t.col AS col (ORDER BY col then means this
+    ' output column, as in SQL Server, not an ambiguous column of the tables)
     Private Function SelectItems(src As List(Of Tok)) As List(Of Tok)
         Dim n = src
         Dim s = FindTop(n, "SELECT")
@@ -587,6 +588,9 @@ Friend Class Translator
                 Dim it = items(k)
                 If it.Count > 2 AndAlso it(1).IsOp("=") AndAlso IsAliasTok(it(0)) Then
                     items(k) = Slice(it, 2, it.Count).Concat({W("AS"), it(0)}).ToList()
+                    changed = True
+                ElseIf it.Count = 3 AndAlso it(0).Name IsNot Nothing AndAlso it(1).IsOp(".") AndAlso it(2).Name IsNot Nothing AndAlso Not R.IsSchema(it(0).Text) Then
+                    items(k) = it.Concat({W("AS"), New Tok(TK.Ident, it(2).Text)}).ToList()
                     changed = True
                 End If
             Next
@@ -1039,7 +1043,11 @@ Friend Class Translator
         End If
         o.Add(W("JOIN")) : o.Add(Raw("__split")) : o.Add(W("AS")) : o.Add(New Tok(TK.Ident, aliasName)) : o.Add(W("ON"))
         o.Add(New Tok(TK.Ident, aliasName)) : o.Add(New Tok(TK.Op, ".")) : o.Add(Raw("__src")) : o.Add(New Tok(TK.Op, "="))
-        o.AddRange(Fn("tsql_splitjson", SplitArgs(g.Kids).Select(AddressOf Tr)))
+        ' A bare pnr in the arguments is the left table's column (T-SQL), not the PNR of __split: qualify it
+        Dim leftName = o.LastOrDefault(Function(t) t.Kind = TK.Ident)
+        Dim args = SplitArgs(g.Kids).Select(Function(a) If(a.Count = 1 AndAlso a(0).Name IsNot Nothing AndAlso a(0).Text.Equals("PNR", StringComparison.OrdinalIgnoreCase) AndAlso leftName IsNot Nothing,
+                                                          New List(Of Tok) From {New Tok(TK.Ident, leftName.Text), New Tok(TK.Op, "."), New Tok(TK.Ident, a(0).Text)}, Tr(a)))
+        o.AddRange(Fn("tsql_splitjson", args))
         Return j
     End Function
 
