@@ -262,3 +262,20 @@ BEGIN
 	RETURN LTRIM(RTRIM(CASE WHEN @end = 0 THEN @rest ELSE LEFT(@rest, @end - 1) END))
 END
 GO
+-- fn_BAUP_PROJECT_USER_GROUPS(@projectId, @userId): die Gruppen (GRROUP_UID), in denen der Benutzer dem Bauprojekt
+-- zugeordnet ist (T_BAUP_PROJECT_ASSIGN, ASSIGN_TYPE 'Users'; NULL für eine Zuordnung ohne Gruppe; @projectId NULL: alle Projekte).
+CREATE FUNCTION [dbo].[fn_BAUP_PROJECT_USER_GROUPS] (@projectId INT, @userId INT)
+RETURNS TABLE
+AS
+RETURN (SELECT DISTINCT PROJECT_GROUP AS GRROUP_UID FROM [dbo].[T_BAUP_PROJECT_ASSIGN]
+	WHERE ASSIGN_TYPE = 'Users' AND ASSIGN_VALUE = CONVERT(NVARCHAR(255), @userId) AND (PROJECT_ID = @projectId OR @projectId IS NULL))
+GO
+-- fnREPORT_DATASET_COLUMNS_DISPLAYNAMES(@lang, @fall, @root): je Spalte der Berichtsdaten ihr Name im Bericht
+-- (datasource_datatype_column, wie FMAuftragsverwaltung.GetWordColumnDisplayNames) und ihr Anzeigename; die Datenbank hält
+-- einen Anzeigenamen je Spalte, die Sprachen wählen daher nichts aus.
+CREATE FUNCTION [dbo].[fnREPORT_DATASET_COLUMNS_DISPLAYNAMES] (@lang NVARCHAR(50), @fall NVARCHAR(50), @root NVARCHAR(50))
+RETURNS TABLE
+AS
+RETURN (SELECT c.ID AS COLUMN_ID, c.datasource_name + '_' + c.datatype + '_' + c.column_name AS REPORT_COLUMN_NAME,
+	c.display_name AS COLUMN_DISPLAY_NAME FROM [dbo].[T_REPORT_DATASET_COLUMNS] c)
+GO

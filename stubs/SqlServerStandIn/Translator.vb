@@ -901,6 +901,11 @@ Friend Class Translator
                 o.AddRange([Call](t, nx))
                 Return j + 1
             End If
+            ' FROM fn(args): a table function of the default schema
+            If isCall AndAlso ctx = "FROM" AndAlso R.Routine(t.Text) IsNot Nothing Then
+                QualifiedCall(t.Text, nx, True, o)
+                Return j + 1
+            End If
             If t.Kind = TK.Word AndAlso Keywords.Contains(t.Text) Then o.Add(t) Else o.Add(New Tok(TK.Ident, t.Text))
             Return j
         End If
