@@ -835,6 +835,8 @@ CREATE TABLE [dbo].[atb_projekte] (
 )
 GO
 
+-- ATV_Auftrag: AUFTRAGSNUMMER_JAHR/_NUMMER aus der Auftragsnummer (Jahr-Nummer); AUFTRAG_JAHR, AUFTRAG_STATUS, AUFTRAG_LIEGEID
+-- sind die Spalten, nach denen FMAuftragsverwaltung.GetAtvFilterString die Web-Auftragsliste filtert.
 CREATE TABLE [dbo].[ATV_Auftrag] (
 	[ID] INT IDENTITY(1,1) NOT NULL PRIMARY KEY,
 	[Auftragsnummer] NVARCHAR(255) NULL,
@@ -915,7 +917,9 @@ CREATE TABLE [dbo].[ATV_Auftrag] (
 	[ErinnerungsdatumAusfuehrende] DATETIME NULL,
 	[Schlagwoerter] NVARCHAR(MAX) NULL,
 	[atvnr] NVARCHAR(255) NULL,
-	[Jahr] INT NULL
+	[AUFTRAG_JAHR] AS (SUBSTRING([Auftragsnummer], 1, 4)),
+	[AUFTRAG_STATUS] AS ([StatusNum]),
+	[AUFTRAG_LIEGEID] AS (SUBSTRING([Standort], 1, 6))
 )
 GO
 
