@@ -1,6 +1,6 @@
 -- Funktionen und Prozeduren, die TORTERIO.BLL im SQL aufruft (T-SQL, SQL Server). Nach db/schema.sql ausführen.
--- Was jede tun muss, steht im Kommentar darüber. Die SQLite-Vertretung (stubs/SqlServerStandIn) führt diese Datei nicht
--- aus: sie braucht dieselben Funktionen in .NET (siehe db/README.md, Abschnitt Funktionen).
+-- Was jede tun muss, steht im Kommentar darüber. Die SQLite-Vertretung (stubs/SqlServerStandIn) führt diese Datei ebenso
+-- aus und die Funktionen beim Aufruf als T-SQL (siehe db/README.md, Abschnitt Funktionen).
 
 -- spSplitString(@string, @delimiter): Tabelle mit einer Spalte pnr, je Teil der Liste eine Zeile (leere Teile entfallen).
 CREATE FUNCTION [dbo].[spSplitString] (@string NVARCHAR(MAX), @delimiter NVARCHAR(10))
