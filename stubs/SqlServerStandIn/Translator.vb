@@ -11,6 +11,7 @@ Friend Class Translator
     Public ReadOnly Used As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
     Public Hints As String()
     Private applyN As Integer
+    Private joinGroup As Boolean ' the next Tokens call is a parenthesized join in FROM: (a JOIN b ON ...)
 
     Private Const NowExpr As String = "strftime('%Y-%m-%d %H:%M:%f','now','localtime')"
     Private Const UtcExpr As String = "strftime('%Y-%m-%d %H:%M:%f','now')"
@@ -573,7 +574,8 @@ Friend Class Translator
         Return a <= b
     End Function
 
-    ' SELECT alias = expr -> SELECT expr AS alias
+    ' SELECT alias = expr -> SELECT expr AS alias; SELECT t.col -> SELECT t.col AS col (ORDER BY col then means this
+    ' output column, as in SQL Server, not an ambiguous column of the tables)
     Private Function SelectItems(src As List(Of Tok)) As List(Of Tok)
         Dim n = src
         Dim s = FindTop(n, "SELECT")
@@ -586,6 +588,9 @@ Friend Class Translator
                 Dim it = items(k)
                 If it.Count > 2 AndAlso it(1).IsOp("=") AndAlso IsAliasTok(it(0)) Then
                     items(k) = Slice(it, 2, it.Count).Concat({W("AS"), it(0)}).ToList()
+                    changed = True
+                ElseIf it.Count = 3 AndAlso it(0).Name IsNot Nothing AndAlso it(1).IsOp(".") AndAlso it(2).Name IsNot Nothing AndAlso Not R.IsSchema(it(0).Text) Then
+                    items(k) = it.Concat({W("AS"), New Tok(TK.Ident, it(2).Text)}).ToList()
                     changed = True
                 End If
             Next
@@ -802,12 +807,13 @@ Friend Class Translator
 
     Private Function Tokens(n As List(Of Tok)) As List(Of Tok)
         Dim o As New List(Of Tok)
-        Dim clause = ""
+        Dim clause = If(joinGroup, "FROM", "")
+        joinGroup = False
         Dim i = 0
         While i < n.Count
             Dim t = n(i)
             Dim prev = If(i > 0, n(i - 1), Nothing)
-            Dim ctx = ""
+            Dim ctx = If(i = 0 AndAlso clause = "FROM", "FROM", "")
             If prev IsNot Nothing Then
                 If prev.IsWord("FROM", "JOIN", "APPLY") OrElse (prev.IsOp(",") AndAlso clause = "FROM") Then ctx = "FROM"
                 If prev.IsWord("INTO", "UPDATE", "TABLE", "DELETE") OrElse (clause = "WITH" AndAlso (prev.IsWord("WITH") OrElse prev.IsOp(","))) Then ctx = "TARGET"
@@ -849,6 +855,7 @@ Friend Class Translator
                         o.Add(W("AS")) : o.Add(New Tok(TK.Ident, n(j).Text))
                         i = j + 2 : Continue While
                     End If
+                    joinGroup = clause = "FROM" AndAlso t.Kids.Count > 0 AndAlso t.Kids(0).Name IsNot Nothing AndAlso Not t.Kids(0).IsWord("SELECT", "WITH")
                     o.Add(Grp(Level(t.Kids)))
                     If i + 3 < n.Count AndAlso n(i + 1).IsOp(".") AndAlso n(i + 2).IsWord("VALUE") AndAlso n(i + 3).Kind = TK.Group Then i += 3
                 Case TK.CaseBlk
@@ -894,6 +901,11 @@ Friend Class Translator
                 o.AddRange([Call](t, nx))
                 Return j + 1
             End If
+            ' FROM fn(args): a table function of the default schema
+            If isCall AndAlso ctx = "FROM" AndAlso R.Routine(t.Text) IsNot Nothing Then
+                QualifiedCall(t.Text, nx, True, o)
+                Return j + 1
+            End If
             If t.Kind = TK.Word AndAlso Keywords.Contains(t.Text) Then o.Add(t) Else o.Add(New Tok(TK.Ident, t.Text))
             Return j
         End If
@@ -905,7 +917,8 @@ Friend Class Translator
                 QualifiedCall(name, nx, ctx = "FROM", o)
                 Return j + 1
             End If
-            o.Add(New Tok(TK.Ident, name))
+            ' schema.table.column: the table under the name that FROM gives it (see below)
+            o.Add(New Tok(TK.Ident, If(objEnd < parts.Count AndAlso ctx = "", name.Substring(name.LastIndexOf("."c) + 1), name)))
             For Each p In parts.Skip(objEnd)
                 o.Add(New Tok(TK.Op, ".")) : o.Add(If(p.IsOp("*"), p, New Tok(TK.Ident, p.Text)))
             Next
@@ -1035,7 +1048,11 @@ Friend Class Translator
         End If
         o.Add(W("JOIN")) : o.Add(Raw("__split")) : o.Add(W("AS")) : o.Add(New Tok(TK.Ident, aliasName)) : o.Add(W("ON"))
         o.Add(New Tok(TK.Ident, aliasName)) : o.Add(New Tok(TK.Op, ".")) : o.Add(Raw("__src")) : o.Add(New Tok(TK.Op, "="))
-        o.AddRange(Fn("tsql_splitjson", SplitArgs(g.Kids).Select(AddressOf Tr)))
+        ' A bare pnr in the arguments is the left table's column (T-SQL), not the PNR of __split: qualify it
+        Dim leftName = o.LastOrDefault(Function(t) t.Kind = TK.Ident)
+        Dim args = SplitArgs(g.Kids).Select(Function(a) If(a.Count = 1 AndAlso a(0).Name IsNot Nothing AndAlso a(0).Text.Equals("PNR", StringComparison.OrdinalIgnoreCase) AndAlso leftName IsNot Nothing,
+                                                          New List(Of Tok) From {New Tok(TK.Ident, leftName.Text), New Tok(TK.Op, "."), New Tok(TK.Ident, a(0).Text)}, Tr(a)))
+        o.AddRange(Fn("tsql_splitjson", args))
         Return j
     End Function
 
