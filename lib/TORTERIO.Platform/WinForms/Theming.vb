@@ -17,6 +17,8 @@ Namespace TORTERIO.TORTERIO_Theming
     Public Class TORTERIO_DataGridView
         Inherits DataGridView
 
+        Private Shared ReadOnly m_OnMono As Boolean = Type.GetType("Mono.Runtime") IsNot Nothing
+
         Public Sub New()
             DoubleBuffered = True
             EnableHeadersVisualStyles = False
@@ -32,7 +34,7 @@ Namespace TORTERIO.TORTERIO_Theming
         Protected Overrides Sub OnCellFormatting(e As DataGridViewCellFormattingEventArgs)
             MyBase.OnCellFormatting(e)
             Dim col = TryCast(Me.Columns.Item(e.ColumnIndex), DataGridViewComboBoxColumn)
-            If Type.GetType("Mono.Runtime") Is Nothing OrElse col Is Nothing OrElse col.DataSource Is Nothing OrElse e.Value Is Nothing OrElse
+            If Not m_OnMono OrElse col Is Nothing OrElse col.DataSource Is Nothing OrElse e.Value Is Nothing OrElse
                String.IsNullOrEmpty(col.ValueMember) OrElse String.IsNullOrEmpty(col.DisplayMember) Then Return
             For Each entry In ListBindingHelper.GetList(col.DataSource)
                 Dim props = ComponentModel.TypeDescriptor.GetProperties(entry)
