@@ -61,8 +61,8 @@ Namespace TORTERIO.TORTERIOCollections
                 Remove(CStr(obj))
                 Return
             End If
-            MyBase.Remove(obj)
-            RemoveKeysOf(obj)
+            Dim index As Integer = IndexOf(obj)
+            If index >= 0 Then RemoveAt(index)
         End Sub
 
         Public Overrides Sub RemoveAt(ByVal index As Integer)
