@@ -138,7 +138,7 @@ Partial Public Class FMAuftragsverwaltung
 
     ''' <summary>
     ''' Fills the *_VIRTRESPNR columns with the real persons behind the virtual persons
-    ''' (dbo.ResolvePNRs) of Auftraggeber, Bearbeiter and Ausfuehrende.
+    ''' (FMCommon.ResolvePnrs) of Auftraggeber, Bearbeiter and Ausfuehrende.
     ''' </summary>
     Private Shared Sub ResolveVirtualPersonsFromAuftraege(ds As TORTERIODataSource, dt As DataTable)
         Dim resolved As New Dictionary(Of String, String)
@@ -148,7 +148,7 @@ Partial Public Class FMAuftragsverwaltung
                 Dim pnrs = row(col).ToString
                 If pnrs.Trim(";"c, " "c) = "" Then Continue For
                 If Not resolved.ContainsKey(pnrs) Then
-                    resolved.Add(pnrs, ds.GetValue("SELECT dbo.ResolvePNRs(@pnrs, ';')", ds.GetNewParameter("@pnrs", pnrs)).ToString)
+                    resolved.Add(pnrs, FMCommon.ResolvePnrs(ds, pnrs))
                 End If
                 row(col & "_VIRTRESPNR") = resolved(pnrs)
             Next
