@@ -15,10 +15,6 @@ Public Class FMDocuments
 
     Private Const DatumFormat As String = "dd.MM.yyyy"
 
-    Private Shared Function P(ds As TORTERIODataSource, name As String, value As Object) As DbParameter
-        Return ds.GetNewParameter(name, If(value, DBNull.Value))
-    End Function
-
     Private Shared Function ToDatum(d As Date?) As String
         Return If(d.HasValue, d.Value.ToString(DatumFormat), "")
     End Function
@@ -54,7 +50,7 @@ Public Class FMDocuments
         ix.AddDataParameter("UId", uid)
         ix.AddDataParameter("CRDAT", created)
         ix.PerformInsert()
-        Dim docId As Integer = CInt(ds.GetValue("SELECT MAX(ID) FROM ixDoc WHERE RKVID=@key", P(ds, "@key", If(doc.Key, ""))))
+        Dim docId As Integer = CInt(ds.GetValue("SELECT MAX(ID) FROM ixDoc WHERE RKVID=@key", ds.GetNewParameter("@key", If(doc.Key, ""))))
         doc.Id = docId
 
         Dim ext As New InsertUpateManager(ds, "T_DOC_EXT")
@@ -89,8 +85,8 @@ Public Class FMDocuments
         im.AddDataParameter("FirmenID", If(doc.Firma = 0, -1, doc.Firma))
         im.AddDataParameter("Schlagwoerter", If(doc.Schlagwoerter, ""))
         im.AddDataParameter("Schlagwoerter2", If(doc.Schlagwoerter2, ""))
-        im.AddDataParameter("LaufzeitVon", If(doc.LaufzeitVon, DBNull.Value))
-        im.AddDataParameter("LaufzeitBis", If(doc.LaufzeitBis, DBNull.Value))
+        im.AddDataParameter("LaufzeitVon", doc.LaufzeitVon)
+        im.AddDataParameter("LaufzeitBis", doc.LaufzeitBis)
         im.AddDataParameter("Sub_Key_Type", If(doc.Sub_Key_Type, ""))
         im.AddDataParameter("Sub_Key_Value", If(doc.Sub_Key_Value, ""))
     End Sub
@@ -119,14 +115,14 @@ Public Class FMDocuments
     ''' Writes the content of the document (Data as it is, with its BinaryFormat) to T_DOC_BIN.
     ''' </summary>
     Public Shared Sub UpdateDocumentDBData(ds As TORTERIODataSource, doc As Document, uid As Integer)
-        Dim exists = CInt(ds.GetValue("SELECT COUNT(*) FROM T_DOC_BIN WHERE DocID=@id", P(ds, "@id", doc.Id))) > 0
+        Dim exists = CInt(ds.GetValue("SELECT COUNT(*) FROM T_DOC_BIN WHERE DocID=@id", ds.GetNewParameter("@id", doc.Id))) > 0
         Dim bin As New InsertUpateManager(ds, "T_DOC_BIN")
-        bin.AddDataParameter("Data", If(doc.Data, DBNull.Value), DbType.Binary)
+        bin.AddDataParameter("Data", doc.Data, DbType.Binary)
         bin.AddDataParameter("BinaryFormat", CInt(doc.BinaryFormat))
-        bin.AddDataParameter("Thumbnail", If(doc.Thumbnail, DBNull.Value), DbType.Binary)
+        bin.AddDataParameter("Thumbnail", doc.Thumbnail, DbType.Binary)
         bin.AddDataParameter("MD5Hash", If(doc.MD5Hash, If(doc.Data Is Nothing, "", GetMD5Hash(doc.GetDecompressedData()))))
-        bin.AddDataParameter("FileCreatedDate", If(doc.FileCreateDate, DBNull.Value))
-        bin.AddDataParameter("FileChangedDate", If(doc.FileChangeDate, DBNull.Value))
+        bin.AddDataParameter("FileCreatedDate", doc.FileCreateDate)
+        bin.AddDataParameter("FileChangedDate", doc.FileChangeDate)
         If exists Then
             bin.AddCHParameters(uid)
             bin.AddWhereParameter("DocID", doc.Id)
@@ -149,7 +145,7 @@ Public Class FMDocuments
                   If(withData, ", bin.Data, bin.Thumbnail", "") & vbNewLine &
                   "FROM ixDoc ix LEFT JOIN T_DOC_EXT ext ON ext.DocID = ix.ID LEFT JOIN T_DOC_CAT cat ON cat.CategoryID = ext.CategoryId" & vbNewLine &
                   "LEFT JOIN T_DOC_BIN bin ON bin.DocID = ix.ID WHERE ix.ID=@id"
-        Dim dt = ds.RunQuery(sql, P(ds, "@id", docId))
+        Dim dt = ds.RunQuery(sql, ds.GetNewParameter("@id", docId))
         If dt Is Nothing OrElse dt.Rows.Count = 0 Then Return Nothing
         Dim r = dt.Rows(0)
         Dim doc As New Document With {
@@ -196,9 +192,9 @@ Public Class FMDocuments
     ''' </summary>
     Public Shared Sub DeleteDocument(ds As TORTERIODataSource, docId As Integer)
         For Each table In {"T_DOC_ASSIGN", "T_DOC_CLIPBOARD", "T_DOC_BIN", "T_DOC_EXT"}
-            ds.ExcecuteNonQuery("DELETE FROM " & table & " WHERE DocID=@id", P(ds, "@id", docId))
+            ds.ExcecuteNonQuery("DELETE FROM " & table & " WHERE DocID=@id", ds.GetNewParameter("@id", docId))
         Next
-        ds.ExcecuteNonQuery("DELETE FROM ixDoc WHERE ID=@id", P(ds, "@id", docId))
+        ds.ExcecuteNonQuery("DELETE FROM ixDoc WHERE ID=@id", ds.GetNewParameter("@id", docId))
     End Sub
 
     Private Const DocListSql As String = "SELECT ix.ID, ix.ID as DocID, ix.RKVID, ext.RKV_ID, ix.Name, ix.Label, ix.Ext, ix.Path, ix.Tooltip, ext.CategoryId, ext.WID, ext.Bezeichnung, ext.Kurzinfo, ext.AZ," & vbNewLine &
@@ -210,7 +206,7 @@ Public Class FMDocuments
     ''' </summary>
     Public Shared Function SelectDocuments(ds As TORTERIODataSource, keyType As DocumentKeyType, key As String, categoryId As Integer, wordId As Integer) As DataTable
         Return ds.RunQuery(DocListSql & "WHERE ix.RKV=@keytype AND ext.RKV_ID=@key AND ext.CategoryId=@cat AND ext.WID=@wid ORDER BY ix.ID",
-                           P(ds, "@keytype", keyType.ToString), P(ds, "@key", key), P(ds, "@cat", categoryId), P(ds, "@wid", wordId))
+                           ds.GetNewParameter("@keytype", keyType.ToString), ds.GetNewParameter("@key", key), ds.GetNewParameter("@cat", categoryId), ds.GetNewParameter("@wid", wordId))
     End Function
 
     ''' <summary>
@@ -218,14 +214,14 @@ Public Class FMDocuments
     ''' </summary>
     Public Shared Function GetAlleDokumente(ds As TORTERIODataSource, key As String, categoryId As Integer, wordId As Integer) As DataTable
         Return ds.RunQuery(DocListSql & "WHERE ext.RKV_ID=@key AND ext.CategoryId=@cat AND ext.WID=@wid AND (ext.LaufzeitBis IS NULL OR ext.LaufzeitBis > GETDATE()) ORDER BY ix.ID",
-                           P(ds, "@key", key), P(ds, "@cat", categoryId), P(ds, "@wid", wordId))
+                           ds.GetNewParameter("@key", key), ds.GetNewParameter("@cat", categoryId), ds.GetNewParameter("@wid", wordId))
     End Function
 
     ''' <summary>
     ''' The documents of a comma separated id list.
     ''' </summary>
     Public Shared Function GetAlleDokumenteByDocIDs(ds As TORTERIODataSource, docIds As String) As DataTable
-        Return ds.RunQuery(DocListSql & "WHERE ix.ID IN (SELECT PNR FROM dbo.spSplitString(@ids, ',')) ORDER BY ix.ID", P(ds, "@ids", docIds))
+        Return ds.RunQuery(DocListSql & "WHERE ix.ID IN (SELECT PNR FROM dbo.spSplitString(@ids, ',')) ORDER BY ix.ID", ds.GetNewParameter("@ids", docIds))
     End Function
 
     ''' <summary>
@@ -234,7 +230,7 @@ Public Class FMDocuments
     ''' </summary>
     Public Shared Function GetDocumentCount(ds As TORTERIODataSource, key As String, extraRkvIds As IEnumerable(Of String), extraCatIds As IEnumerable(Of Integer), extraWordIds As IEnumerable(Of Integer)) As Integer
         Dim sql = "SELECT COUNT(*) FROM T_DOC_EXT WHERE (T_DOC_EXT.RKV_ID=@key " & GetDocumentExtraSqlCondition("T_DOC_EXT", extraRkvIds, extraCatIds, extraWordIds) & ")"
-        Return CInt(ds.GetValue(sql, P(ds, "@key", key)))
+        Return CInt(ds.GetValue(sql, ds.GetNewParameter("@key", key)))
     End Function
 
     ''' <summary>
@@ -257,14 +253,14 @@ Public Class FMDocuments
                   " ext.AZ as dox_txt_AZ, ext.Schlagwoerter as dox_txt_Schlagwoerter, ix.CRDAT as dox_dat_CRDAT" & vbNewLine &
                   "FROM ixDoc ix INNER JOIN T_DOC_EXT ext ON ext.DocID = ix.ID" & vbNewLine &
                   "WHERE ext.RKV_ID IN (SELECT PNR FROM dbo.spSplitString(@ids, ',')) AND ext.CategoryId=@cat AND ext.WID=@wid ORDER BY ext.RKV_ID, ix.ID"
-        Return ds.RunQuery(sql, P(ds, "@ids", If(rkvIds, "")), P(ds, "@cat", categoryId), P(ds, "@wid", wordId))
+        Return ds.RunQuery(sql, ds.GetNewParameter("@ids", If(rkvIds, "")), ds.GetNewParameter("@cat", categoryId), ds.GetNewParameter("@wid", wordId))
     End Function
 
     ''' <summary>
     ''' The keyword definitions of a kind ("Schlagwort" or "Schlagwort2"), column Schlagwort.
     ''' </summary>
     Public Shared Function GetAlleSchlagwortdefinitionen(ds As TORTERIODataSource, typ As String) As DataTable
-        Return ds.RunQuery("SELECT AutoID, Schlagwort FROM T_DOC_SCHLAGWORT WHERE Typ=@typ ORDER BY Schlagwort", P(ds, "@typ", typ))
+        Return ds.RunQuery("SELECT AutoID, Schlagwort FROM T_DOC_SCHLAGWORT WHERE Typ=@typ ORDER BY Schlagwort", ds.GetNewParameter("@typ", typ))
     End Function
 
 #End Region
@@ -275,7 +271,7 @@ Public Class FMDocuments
     ''' Creates the category when it does not exist.
     ''' </summary>
     Public Shared Sub CreateCategory(ds As TORTERIODataSource, categoryId As Integer, providedName As String, category As String, catDir As String)
-        If CInt(ds.GetValue("SELECT COUNT(*) FROM T_DOC_CAT WHERE CategoryID=@cat", P(ds, "@cat", categoryId))) > 0 Then Return
+        If CInt(ds.GetValue("SELECT COUNT(*) FROM T_DOC_CAT WHERE CategoryID=@cat", ds.GetNewParameter("@cat", categoryId))) > 0 Then Return
         Dim im As New InsertUpateManager(ds, "T_DOC_CAT")
         im.AddDataParameter("CategoryID", categoryId)
         im.AddDataParameter("Category", category)
@@ -288,7 +284,7 @@ Public Class FMDocuments
     ''' Creates the word of a category when it does not exist.
     ''' </summary>
     Public Shared Sub CreateWord(ds As TORTERIODataSource, categoryId As Integer, wordId As Integer, word As String)
-        If CInt(ds.GetValue("SELECT COUNT(*) FROM T_DOC_WORDTOCAT WHERE CategoryID=@cat AND WID=@wid", P(ds, "@cat", categoryId), P(ds, "@wid", wordId))) > 0 Then Return
+        If CInt(ds.GetValue("SELECT COUNT(*) FROM T_DOC_WORDTOCAT WHERE CategoryID=@cat AND WID=@wid", ds.GetNewParameter("@cat", categoryId), ds.GetNewParameter("@wid", wordId))) > 0 Then Return
         Dim im As New InsertUpateManager(ds, "T_DOC_WORDTOCAT")
         im.AddDataParameter("CategoryID", categoryId)
         im.AddDataParameter("WID", wordId)
@@ -319,7 +315,7 @@ Public Class FMDocuments
     ''' Condition on the key column that fits the key (Integer, String or Guid) plus its parameter.
     ''' </summary>
     Private Shared Function KeyCondition(ds As TORTERIODataSource, key As Object, params As List(Of DbParameter)) As String
-        params.Add(P(ds, "@key", key))
+        params.Add(ds.GetNewParameter("@key", key))
         If TypeOf key Is Integer Then Return "AssignKeyInt=@key"
         If TypeOf key Is Guid Then Return "AssignKeyUid=@key"
         Return "AssignKeyStr=@key"
@@ -331,12 +327,12 @@ Public Class FMDocuments
     ''' </summary>
     Public Shared Function SelectDocumentAssigns(ds As TORTERIODataSource, assignType As DocumentAssignType, keyInt As Integer?, keyStr As String, keyUid As Guid?) As IEnumerable(Of DocumentAssign)
         Dim key As Object = If(keyInt.HasValue, CObj(keyInt.Value), If(keyUid.HasValue, CObj(keyUid.Value), keyStr))
-        Dim params As New List(Of DbParameter) From {P(ds, "@type", CInt(assignType))}
+        Dim params As New List(Of DbParameter) From {ds.GetNewParameter("@type", CInt(assignType))}
         Return ToAssigns(ds.RunQuery("SELECT * FROM T_DOC_ASSIGN WHERE AssignType=@type AND " & KeyCondition(ds, key, params) & " ORDER BY ID", params.ToArray))
     End Function
 
     Public Shared Function SelectDocumentAssignsWithCatId(ds As TORTERIODataSource, assignType As DocumentAssignType, key As Object, categoryId As Integer, wordId As Integer) As IEnumerable(Of DocumentAssign)
-        Dim params As New List(Of DbParameter) From {P(ds, "@type", CInt(assignType)), P(ds, "@cat", categoryId), P(ds, "@wid", wordId)}
+        Dim params As New List(Of DbParameter) From {ds.GetNewParameter("@type", CInt(assignType)), ds.GetNewParameter("@cat", categoryId), ds.GetNewParameter("@wid", wordId)}
         Return ToAssigns(ds.RunQuery("SELECT * FROM T_DOC_ASSIGN WHERE AssignType=@type AND CategoryID=@cat AND WordID=@wid AND " & KeyCondition(ds, key, params) & " ORDER BY ID", params.ToArray))
     End Function
 
@@ -344,7 +340,7 @@ Public Class FMDocuments
     ''' Number of equal assignments (document, kind, key, category and word).
     ''' </summary>
     Public Shared Function ExistsDocumentAssign(ds As TORTERIODataSource, assign As DocumentAssign) As Integer
-        Dim params As New List(Of DbParameter) From {P(ds, "@doc", assign.DocId), P(ds, "@type", CInt(assign.AssignType)), P(ds, "@cat", assign.CategoryId), P(ds, "@wid", assign.WordId)}
+        Dim params As New List(Of DbParameter) From {ds.GetNewParameter("@doc", assign.DocId), ds.GetNewParameter("@type", CInt(assign.AssignType)), ds.GetNewParameter("@cat", assign.CategoryId), ds.GetNewParameter("@wid", assign.WordId)}
         Return CInt(ds.GetValue("SELECT COUNT(*) FROM T_DOC_ASSIGN WHERE DocID=@doc AND AssignType=@type AND ISNULL(CategoryID,-1)=ISNULL(@cat,-1) AND ISNULL(WordID,-1)=ISNULL(@wid,-1) AND " &
                                 KeyCondition(ds, assign.AssignKey, params), params.ToArray))
     End Function
@@ -353,22 +349,22 @@ Public Class FMDocuments
         Dim im As New InsertUpateManager(ds, "T_DOC_ASSIGN")
         im.AddDataParameter("DocID", assign.DocId)
         im.AddDataParameter("AssignType", CInt(assign.AssignType))
-        im.AddDataParameter("AssignKeyInt", If(assign.AssignKeyInt, DBNull.Value))
-        im.AddDataParameter("AssignKeyStr", If(assign.AssignKeyStr, DBNull.Value))
-        im.AddDataParameter("AssignKeyUid", If(assign.AssignKeyUid, DBNull.Value))
-        im.AddDataParameter("CategoryID", If(assign.CategoryId, DBNull.Value))
-        im.AddDataParameter("WordID", If(assign.WordId, DBNull.Value))
+        im.AddDataParameter("AssignKeyInt", assign.AssignKeyInt)
+        im.AddDataParameter("AssignKeyStr", assign.AssignKeyStr)
+        im.AddDataParameter("AssignKeyUid", assign.AssignKeyUid)
+        im.AddDataParameter("CategoryID", assign.CategoryId)
+        im.AddDataParameter("WordID", assign.WordId)
         im.AddDataParameter("CRUID", uid)
         im.AddDataParameter("CRDAT", Now)
         im.PerformInsert()
     End Sub
 
     Public Shared Sub DeleteDocumentAssign(ds As TORTERIODataSource, assignId As Integer)
-        ds.ExcecuteNonQuery("DELETE FROM T_DOC_ASSIGN WHERE ID=@id", P(ds, "@id", assignId))
+        ds.ExcecuteNonQuery("DELETE FROM T_DOC_ASSIGN WHERE ID=@id", ds.GetNewParameter("@id", assignId))
     End Sub
 
     Public Shared Function ExistsDocumentInClipboard(ds As TORTERIODataSource, docId As Integer, uid As Integer) As Integer
-        Return CInt(ds.GetValue("SELECT COUNT(*) FROM T_DOC_CLIPBOARD WHERE DocID=@doc AND UID=@uid", P(ds, "@doc", docId), P(ds, "@uid", uid)))
+        Return CInt(ds.GetValue("SELECT COUNT(*) FROM T_DOC_CLIPBOARD WHERE DocID=@doc AND UID=@uid", ds.GetNewParameter("@doc", docId), ds.GetNewParameter("@uid", uid)))
     End Function
 
     Public Shared Sub InsertDocumentToClipboard(ds As TORTERIODataSource, docId As Integer, uid As Integer)
