@@ -67,9 +67,11 @@ Namespace Documents
             End If
 
             If doc.DataType <> DocumentDataType.File AndAlso doc.Data Is Nothing AndAlso File.Exists(doc.SourceFile) Then
+                ' SetNewDocumentData has already tried the thumbnail.
                 doc.SetNewDocumentData(doc.SourceFile)
+            ElseIf doc.Thumbnail Is Nothing AndAlso doc.Data IsNot Nothing Then
+                doc.Thumbnail = GetThumbnail(doc)
             End If
-            If doc.Thumbnail Is Nothing AndAlso doc.Data IsNot Nothing Then doc.Thumbnail = GetThumbnail(doc)
 
             doc.Id = FMDocuments.InsertDocument(ds, doc, uid, Nothing)
             Return doc.Id
