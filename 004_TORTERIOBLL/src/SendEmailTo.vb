@@ -66,30 +66,37 @@ Namespace SendEmailTo
         ''' </summary>
         Public Function SendMailPopup(subject As String, body As String) As Integer
             Dim msg As New MapiMessage With {.subject = subject, .noteText = body, .recipCount = m_Recipients.Count, .fileCount = m_Attachments.Count}
-            Dim blocks As New List(Of IntPtr)
+            Dim frees As New List(Of Action)
             Try
-                msg.recips = ToArray(m_Recipients.Select(Function(a) New MapiRecipDesc With {.recipClass = MAPI_TO, .name = a, .address = "SMTP:" & a}), blocks)
-                msg.files = ToArray(m_Attachments.Select(Function(f) New MapiFileDesc With {.position = -1, .path = f, .name = IO.Path.GetFileName(f)}), blocks)
+                msg.recips = ToArray(m_Recipients.Select(Function(a) New MapiRecipDesc With {.recipClass = MAPI_TO, .name = a, .address = "SMTP:" & a}), frees)
+                msg.files = ToArray(m_Attachments.Select(Function(f) New MapiFileDesc With {.position = -1, .path = f, .name = IO.Path.GetFileName(f)}), frees)
                 Return MAPISendMail(IntPtr.Zero, IntPtr.Zero, msg, MAPI_LOGON_UI Or MAPI_DIALOG, 0)
             Finally
-                For Each block In blocks
-                    Marshal.FreeHGlobal(block)
+                For Each free In frees
+                    free()
                 Next
             End Try
         End Function
 
         ''' <summary>
-        ''' Copies the structures into one unmanaged block (the block and the strings in it are
-        ''' freed through blocks).
+        ''' Copies the structures into one unmanaged block; frees gets what releases the strings in it
+        ''' and the block.
         ''' </summary>
-        Private Shared Function ToArray(Of T As Structure)(items As IEnumerable(Of T), blocks As List(Of IntPtr)) As IntPtr
+        Private Shared Function ToArray(Of T As Structure)(items As IEnumerable(Of T), frees As List(Of Action)) As IntPtr
             Dim list = items.ToList
             If list.Count = 0 Then Return IntPtr.Zero
             Dim size = Marshal.SizeOf(GetType(T))
             Dim block = Marshal.AllocHGlobal(size * list.Count)
-            blocks.Add(block)
+            Dim copied = 0
+            frees.Add(Sub()
+                          For i = 0 To copied - 1
+                              Marshal.DestroyStructure(block + i * size, GetType(T))
+                          Next
+                          Marshal.FreeHGlobal(block)
+                      End Sub)
             For i = 0 To list.Count - 1
                 Marshal.StructureToPtr(list(i), block + i * size, False)
+                copied += 1
             Next
             Return block
         End Function
