@@ -4,7 +4,6 @@ Imports TORTERIO.BLL.Documents
 Imports TORTERIO.BLL.Forms
 Imports TORTERIO.BLL.Report
 Imports TORTERIO.PlugInLib
-Imports TORTERIO.XMLStructure
 
 ''' <summary>
 ''' Menu "Dokumente": documents, reports, persons and companies. Opens the screens of this area that
@@ -22,29 +21,17 @@ Partial Public Class MainForm
         mnu.DropDownItems.Add("ixFMS-Dokumente zuweisen...", Nothing, Sub() ShowIxFmsDocuments())
         mnu.DropDownItems.Add("Dokument unterschreiben...", Nothing, Sub() SignDocument())
         mnu.DropDownItems.Add(New ToolStripSeparator())
-        mnu.DropDownItems.Add("Dokumentkategorien...", Nothing, Sub() ShowScreen(New FDocKategorieEdit(DocDataSource)))
+        mnu.DropDownItems.Add("Dokumentkategorien...", Nothing, Sub() ShowScreen(New FDocKategorieEdit(DataSource)))
         mnu.DropDownItems.Add("Schlagwörter...", Nothing, Sub() EditKeywords(enumSchlagwort.Schlagwort))
         mnu.DropDownItems.Add("Schlagwörter 2...", Nothing, Sub() EditKeywords(enumSchlagwort.Schlagwort2))
         mnu.DropDownItems.Add(New ToolStripSeparator())
         mnu.DropDownItems.Add("Firmen und Ansprechpartner...", Nothing, Sub() ShowCompanies())
-        mnu.DropDownItems.Add("Personen suchen...", Nothing, Sub() ShowScreen(New FIPAFindPers(DocDataSource)))
+        mnu.DropDownItems.Add("Personen suchen...", Nothing, Sub() ShowScreen(New FIPAFindPers(DataSource)))
         mnu.DropDownItems.Add(New ToolStripSeparator())
         mnu.DropDownItems.Add("Bericht öffnen oder drucken...", Nothing, Sub() ShowScreen(New FReportOpenOrPrint()))
         mnu.DropDownItems.Add("Fortschrittsanzeige...", Nothing, Sub() ShowScreen(New FProgressform(0, 100, 800, 400, "Fortschrittsanzeige / Loggingfenster")))
         Return mnu
     End Function
-
-    Private ReadOnly Property DocDataSource As TORTERIODataSource
-        Get
-            Return XMLProject.ActiveProject.DefaultDataSource
-        End Get
-    End Property
-
-    Private Sub ShowScreen(frm As Form)
-        Using frm
-            frm.ShowDialog(Me)
-        End Using
-    End Sub
 
     ''' <summary>Lets the user tick one row of table (ListSelection); Nothing when cancelled or empty.</summary>
     Private Function PickRow(table As DataTable, infoText As String, ParamArray hidden As String()) As DataRow
@@ -71,7 +58,7 @@ Partial Public Class MainForm
     End Function
 
     Private Function PickProperty() As DataRow
-        Return PickRow(DocDataSource.RunQuery("SELECT ID, LIEGID, Wirtschaftskoerper, Strasse, Ort FROM T_LIEGENSCHAFT ORDER BY LIEGID"),
+        Return PickRow(DataSource.RunQuery("SELECT ID, LIEGID, Wirtschaftskoerper, Strasse, Ort FROM T_LIEGENSCHAFT ORDER BY LIEGID"),
                        "Liegenschaft wählen", "ID")
     End Function
 
@@ -79,10 +66,10 @@ Partial Public Class MainForm
     Private Sub ShowDocuments()
         Dim lieg = PickProperty()
         If lieg Is Nothing Then Return
-        Dim word = PickRow(DocDataSource.RunQuery("SELECT c.CategoryID, c.Category, w.WID, w.WORD FROM T_DOC_CAT c INNER JOIN T_DOC_WORDTOCAT w ON w.CategoryID = c.CategoryID ORDER BY c.Category, w.WORD"),
+        Dim word = PickRow(DataSource.RunQuery("SELECT c.CategoryID, c.Category, w.WID, w.WORD FROM T_DOC_CAT c INNER JOIN T_DOC_WORDTOCAT w ON w.CategoryID = c.CategoryID ORDER BY c.Category, w.WORD"),
                            "Kategorie und Wort wählen", "CategoryID", "WID")
         If word Is Nothing Then Return
-        ShowScreen(New FDoc(DocDataSource, PlugInManager.Instance, CInt(word("CategoryID")), CInt(word("WID")), CStr(lieg("LIEGID")), True))
+        ShowScreen(New FDoc(DataSource, PlugInManager.Instance, CInt(word("CategoryID")), CInt(word("WID")), CStr(lieg("LIEGID")), True))
     End Sub
 
     ''' <summary>FDocixfms: the ixFMS documents of a property, to be filed into a category and word.</summary>
@@ -91,15 +78,15 @@ Partial Public Class MainForm
         If lieg Is Nothing Then Return
         Dim objId = AskText("Objekt-Nummer", "000")
         If objId Is Nothing Then Return
-        ShowScreen(New FDocixfms("ixFMS", CStr(lieg("LIEGID")), objId, CInt(lieg("ID")), True, DocDataSource, PlugInManager.Instance))
+        ShowScreen(New FDocixfms("ixFMS", CStr(lieg("LIEGID")), objId, CInt(lieg("ID")), True, DataSource, PlugInManager.Instance))
     End Sub
 
     ''' <summary>FDocSign for a document: its signing link as QR code, link and mail.</summary>
     Private Sub SignDocument()
-        Dim doc = PickRow(DocDataSource.RunQuery("SELECT ix.ID, ix.Name, ix.Label, ext.RKV_ID FROM ixDoc ix LEFT JOIN T_DOC_EXT ext ON ext.DocID = ix.ID ORDER BY ix.Name"),
+        Dim doc = PickRow(DataSource.RunQuery("SELECT ix.ID, ix.Name, ix.Label, ext.RKV_ID FROM ixDoc ix LEFT JOIN T_DOC_EXT ext ON ext.DocID = ix.ID ORDER BY ix.Name"),
                           "Dokument wählen")
         If doc Is Nothing Then Return
-        ShowScreen(New FDocSign(DocDataSource, CInt(doc("ID")), Signing.SignState.None))
+        ShowScreen(New FDocSign(DataSource, CInt(doc("ID")), Signing.SignState.None))
     End Sub
 
     ''' <summary>FEintragAdd on the keyword definitions (T_DOC_SCHLAGWORT) of one kind.</summary>
@@ -107,7 +94,7 @@ Partial Public Class MainForm
         Dim spalten As New dtSpalten()
         spalten.AddNeueSpalte("colSchlagwort", "Schlagwort", "Schlagwort", 300, DataGridViewAutoSizeColumnMode.Fill)
         Dim title = If(art = enumSchlagwort.Schlagwort2, "Schlagwörter 2", "Schlagwörter")
-        Dim frm As New FEintragAdd(DocDataSource, title, title & " der Dokumente", "T_DOC_SCHLAGWORT", "Schlagwort", "AutoID", spalten) With {
+        Dim frm As New FEintragAdd(DataSource, title, title & " der Dokumente", "T_DOC_SCHLAGWORT", "Schlagwort", "AutoID", spalten) With {
             .EnumModulUnterscheidung = Enum_ModulUnterscheidung.Schlagwoerter,
             .WhereBedingungSQL = "where Typ = '" & art.ToString() & "' order by Schlagwort",
             .ZusatzFuerInsertStatements = New Dictionary(Of String, String) From {{"Typ", art.ToString()}},
@@ -120,13 +107,13 @@ Partial Public Class MainForm
 
     Private Sub ShowCompanies()
         Dim firmaId As Integer
-        Using list As New FCompanyList(DocDataSource, PlugInManager.Instance.SecurityProvider) With {.SingleSelect = True}
+        Using list As New FCompanyList(DataSource, PlugInManager.Instance.SecurityProvider) With {.SingleSelect = True}
             If list.ShowDialog(Me) <> DialogResult.OK OrElse list.SelectedRow Is Nothing Then Return
             firmaId = CInt(list.SelectedRow("AutoId"))
         End Using
         Dim selected As String = Nothing
         m_Ansprechpartner.TryGetValue(firmaId, selected)
-        Using frm As New FFirmaSelectAnsprechpartner(DocDataSource, firmaId, If(selected, ""))
+        Using frm As New FFirmaSelectAnsprechpartner(DataSource, firmaId, If(selected, ""))
             frm.ShowDialog(Me)
             ' Closed without Zuweisen the list stays empty and the earlier choice is kept.
             If frm.p_AnsprechpartnerIDs = "" Then Return

@@ -1,6 +1,5 @@
 Imports TORTERIO.BLL
 Imports TORTERIO.PlugInLib
-Imports TORTERIO.XMLStructure
 
 ''' <summary>
 ''' Menu "Liegenschaften": properties, inventory, lookups, versions and assignments.
@@ -24,7 +23,7 @@ Partial Public Class MainForm
             .Add(New ToolStripSeparator())
             .Add("Lookup-Werte ...", Nothing, Sub() ShowLookup(False))
             .Add("Lookup bearbeiten ...", Nothing, Sub() ShowLookup(True))
-            .Add("Bezugsgrößen", Nothing, Sub() ShowFacilityForm(New FBezugsgroessenEdit(FacilityDs, EnumModulname.Liegenschaftsmanagement)))
+            .Add("Bezugsgrößen", Nothing, Sub() ShowFacilityForm(New FBezugsgroessenEdit(DataSource, EnumModulname.Liegenschaftsmanagement)))
             .Add("Gruppen ...", Nothing, Sub() ShowGroups())
             .Add(New ToolStripSeparator())
             .Add("Umwelt: Liegenschaftszuweisung ...", Nothing, Sub() ShowLiegItemZuw())
@@ -33,12 +32,6 @@ Partial Public Class MainForm
         End With
         Return mnu
     End Function
-
-    Private Shared ReadOnly Property FacilityDs As TORTERIODataSource
-        Get
-            Return XMLProject.ActiveProject.DefaultDataSource
-        End Get
-    End Property
 
     Private Shared ReadOnly Property CurrentUserId As Integer
         Get
@@ -54,7 +47,7 @@ Partial Public Class MainForm
 
     Private Sub ShowFacilityForm(frm As Form)
         frm.StartPosition = FormStartPosition.CenterParent
-        frm.ShowDialog(Me)
+        ShowScreen(frm)
     End Sub
 
     ''' <summary>Zeigt ein Steuerelement in einem schlichten Fenster.</summary>
@@ -72,7 +65,7 @@ Partial Public Class MainForm
         For i = 0 To spalten.Length - 1 Step 2
             dt.AddNeueSpalte("col" & spalten(i), spalten(i + 1), spalten(i), If(i = 0, 100, 250), If(i = 0, DataGridViewAutoSizeColumnMode.None, DataGridViewAutoSizeColumnMode.Fill))
         Next
-        Using fa As New FAuswahl(FacilityDs, titel, Icon, ueberschrift, daten, dt, rueckgabe)
+        Using fa As New FAuswahl(DataSource, titel, Icon, ueberschrift, daten, dt, rueckgabe)
             fa.RueckgabeNumericOrString = EnumRueckgabeNumericOrString.Text
             fa.StartPosition = FormStartPosition.CenterParent
             If fa.ShowDialog(Me) <> DialogResult.OK OrElse fa.AuswahlString = "" Then Return Nothing
@@ -81,7 +74,7 @@ Partial Public Class MainForm
     End Function
 
     Private Function LiegenschaftAuswahl() As String
-        Return Auswahl("Auswahl Liegenschaft", "Liegenschaftsauswahl", FMLiegenschaftsLayer.GetAlleLiegenschaften(FacilityDs, "wirtschaftskoerper"),
+        Return Auswahl("Auswahl Liegenschaft", "Liegenschaftsauswahl", FMLiegenschaftsLayer.GetAlleLiegenschaften(DataSource, "wirtschaftskoerper"),
                        "liegid", "liegid", "LiegID", "wirtschaftskoerper", "Wirtschaftskörper")
     End Function
 
@@ -89,11 +82,11 @@ Partial Public Class MainForm
         Dim liegId = LiegenschaftAuswahl()
         If liegId Is Nothing Then Return
         Dim allowWrite = PlugInManager.Instance.SecurityProvider.GetInheritedSecPolicy("Liegenschaftsmanagement").AllowWrite
-        ShowFacilityForm(New FInventarUebersicht(FacilityDs, liegId, CurrentUserId, CurrentUserName, allowWrite))
+        ShowFacilityForm(New FInventarUebersicht(DataSource, liegId, CurrentUserId, CurrentUserName, allowWrite))
     End Sub
 
     Private Sub ShowTreeAuswahl()
-        Using f As New FormTreeAuswahl(FacilityDs, "", True, Nothing)
+        Using f As New FormTreeAuswahl(DataSource, "", True, Nothing)
             f.StartPosition = FormStartPosition.CenterParent
             If f.ShowDialog(Me) = DialogResult.OK Then
                 MsgBox("Ausgewählte Knoten: " & String.Join(", ", f.SelNodes), MsgBoxStyle.Information)
@@ -104,14 +97,14 @@ Partial Public Class MainForm
     Private Sub ShowAutomZuweisung(flaechenzuweisung As Boolean)
         Dim liegId = LiegenschaftAuswahl()
         If liegId Is Nothing Then Return
-        ShowFacilityForm(New FAutomZuweisung(FacilityDs, liegId, "", flaechenzuweisung, liegId))
+        ShowFacilityForm(New FAutomZuweisung(DataSource, liegId, "", flaechenzuweisung, liegId))
     End Sub
 
     ''' <summary>Versionen der Flächen (Bereich 3) einer Liegenschaft; die Schaltflächen nach den Rechten der Versionsverwaltung.</summary>
     Private Sub ShowVersionAdmin()
         Dim liegId = LiegenschaftAuswahl()
         If liegId Is Nothing Then Return
-        Dim f As New FVersionAdmin(FacilityDs, 3, liegId, CurrentUserId)
+        Dim f As New FVersionAdmin(DataSource, 3, liegId, CurrentUserId)
         Dim sec = PlugInManager.Instance.SecurityProvider
         Dim write = sec.GetInheritedSecPolicy("Flaechenmanagement_Versionsverwaltung").AllowWrite
         With f.VersionAdmin
@@ -124,7 +117,7 @@ Partial Public Class MainForm
     Private Sub ShowVersionsvergleich()
         Dim liegId = LiegenschaftAuswahl()
         If liegId Is Nothing Then Return
-        ShowFacilityForm(New Versionsvergleich(FacilityDs, liegId, Nothing, CurrentUserName, "Flaechenmanagement", 3))
+        ShowFacilityForm(New Versionsvergleich(DataSource, liegId, Nothing, CurrentUserName, "Flaechenmanagement", 3))
     End Sub
 
     ''' <summary>Fragt die Liste als "Bereich-Subbereich-Name" (wie die Einstellung LookupPersonenAnzeige sie schreibt).</summary>
@@ -132,15 +125,15 @@ Partial Public Class MainForm
         Dim teile = InputBox("Lookup (Bereich-Subbereich-Name):", "Lookup").Split("-"c)
         If teile.Length < 3 Then Return
         If bearbeiten Then
-            ShowFacilityControl(New LookupBearbeiten(FacilityDs, CStr(CurrentUserId), teile(0), teile(1), teile(2)), "Lookup bearbeiten", New Size(500, 500))
+            ShowFacilityControl(New LookupBearbeiten(DataSource, CStr(CurrentUserId), teile(0), teile(1), teile(2)), "Lookup bearbeiten", New Size(500, 500))
         Else
-            ShowFacilityForm(New FLookup(FacilityDs, teile(0), teile(1), teile(2), CurrentUserId, "value_str") With {.WertSpalteReadonly = False})
+            ShowFacilityForm(New FLookup(DataSource, teile(0), teile(1), teile(2), CurrentUserId, "value_str") With {.WertSpalteReadonly = False})
         End If
     End Sub
 
     Private Sub ShowGroups()
-        Dim groups = String.Join(";", FMCommon.GetGroupIdsByUserID(FacilityDs, CStr(CurrentUserId)))
-        Using f As New FGroups(groups, FacilityDs)
+        Dim groups = String.Join(";", FMCommon.GetGroupIdsByUserID(DataSource, CStr(CurrentUserId)))
+        Using f As New FGroups(groups, DataSource)
             f.StartPosition = FormStartPosition.CenterParent
             If f.ShowDialog(Me) = DialogResult.OK Then
                 MsgBox("Ausgewählte Gruppen: " & f.SelectedGroups, MsgBoxStyle.Information)
@@ -149,7 +142,7 @@ Partial Public Class MainForm
     End Sub
 
     Private Sub ShowLiegItemZuw()
-        Dim ds = FacilityDs
+        Dim ds = DataSource
         Dim items = ds.RunQuery("select autoid, nr, paragraph, massnahmen from t_umw_items where berid = @berid order by autoid",
                                 {ds.GetNewParameter("@berid", FMUmweltLayer.BER_CATALOG_ITEM)})
         Dim id = Auswahl("Auswahl Eintrag", "Umweltmanagement", items, "autoid", "autoid", "Nr.", "massnahmen", "Maßnahme")
@@ -159,7 +152,7 @@ Partial Public Class MainForm
     End Sub
 
     Private Sub ShowVerbrauchsreport()
-        Dim ds = FacilityDs
+        Dim ds = DataSource
         Dim ebb = Auswahl("Auswahl Energiebuchhaltungsbereich", "Energiebuchhaltungsbereich", ds.RunQuery("select EBB_ID, BEZEICHNUNG from T_EM_EBB order by BEZEICHNUNG"),
                           "EBB_ID", "EBB_ID", "EBB", "BEZEICHNUNG", "Bezeichnung")
         If ebb Is Nothing Then Return
@@ -168,7 +161,7 @@ Partial Public Class MainForm
     End Sub
 
     Private Sub ShowAbfallEingabe()
-        Dim ds = FacilityDs
+        Dim ds = DataSource
         Dim rkvId = Auswahl("Auswahl Standort", "Abfallmanagement", FMAbfallLayer.GetAlleAbfallLiegenschaften(ds, False),
                             "rkv_id", "rkv_id", "RKV-ID", "standort", "Standort")
         If rkvId Is Nothing Then Return

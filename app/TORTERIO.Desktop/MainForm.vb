@@ -1,3 +1,5 @@
+Imports TORTERIO.XMLStructure
+
 ''' <summary>
 ''' Main window: a menu that opens the program's screens, and the plan drawing.
 ''' </summary>
@@ -20,6 +22,20 @@ Partial Public Class MainForm
         Controls.Add(Plan)
         Controls.Add(mnuMain)
         MainMenuStrip = mnuMain
+    End Sub
+
+    ''' <summary>The data source of the active project, which the screens of the menus get.</summary>
+    Private ReadOnly Property DataSource As TORTERIODataSource
+        Get
+            Return XMLProject.ActiveProject.DefaultDataSource
+        End Get
+    End Property
+
+    ''' <summary>Shows a screen modally over the main window and disposes it.</summary>
+    Private Sub ShowScreen(frm As Form)
+        Using frm
+            frm.ShowDialog(Me)
+        End Using
     End Sub
 
 End Class
