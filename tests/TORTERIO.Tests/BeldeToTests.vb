@@ -165,17 +165,11 @@ Public Class BeldeToTests
         Assert.True(sym.Selected)
 
         ' The dialog is modal: answer it from its own message loop with 90 degrees and OK.
-        Dim t As New Timer With {.Interval = 50}
-        AddHandler t.Tick, Sub()
-                               Dim f = Application.OpenForms.OfType(Of FRotateGraphObject)().FirstOrDefault()
-                               If f Is Nothing Then Return
-                               t.Stop()
-                               CType(f.Controls.Find("numRot", True)(0), NumericUpDown).Value = 90
-                               CType(f.Controls.Find("cmdOk", True)(0), Button).PerformClick()
-                           End Sub
-        t.Start()
-        h.Doc.ExcecuteCmd(Cmd.Rotate, {Nothing})
-        t.Dispose()
+        Answer(DialogResult.OK, Sub() h.Doc.ExcecuteCmd(Cmd.Rotate, {Nothing}),
+               Sub(f)
+                   Ctl(Of NumericUpDown)(f, "numRot").Value = 90
+                   Ctl(Of Button)(f, "cmdOk").PerformClick()
+               End Sub)
 
         Assert.Equal(90.0, sym.Rotation, 6)
         Dim ext = sym.Extends()

@@ -52,21 +52,9 @@ Public Class GridToolsTests
         btn.PerformClick()
         Dim panel = h.Grid.Controls.OfType(Of ucDGVSPFunc).Single()
         ' "Möchten Sie den Export öffnen?" is answered No from its own message loop.
-        Dim asked As Boolean = False
-        Dim open = Application.OpenForms.Cast(Of Form).ToList()
-        Dim t As New Timer With {.Interval = 50}
-        AddHandler t.Tick, Sub()
-                               Dim f = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(x) Not open.Contains(x))
-                               If f Is Nothing Then Return
-                               t.Stop()
-                               Dim no = f.Controls.OfType(Of Button).FirstOrDefault(Function(b) b.Text = "No" OrElse b.Text = "Nein")
-                               If no IsNot Nothing Then asked = True : no.PerformClick() Else f.Close()
-                           End Sub
-        t.Start()
-        panel.Controls.OfType(Of Button).Single(Function(b) b.Text = "Excel").PerformClick()
-        t.Dispose()
+        Dim asked = Answer(DialogResult.No, Sub() panel.Controls.OfType(Of Button).Single(Function(b) b.Text = "Excel").PerformClick())
         h.Form.Close()
-        Assert.True(asked)
+        Assert.Single(asked)
 
         Dim file = New IO.DirectoryInfo(folder).GetFiles("DataGridView_*.xlsx").Select(Function(f) f.FullName).Except(before).Single()
         Try

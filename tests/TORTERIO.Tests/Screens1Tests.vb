@@ -10,35 +10,6 @@ Imports TORTERIO.PlugInLib
 Public Class Screens1Tests
 
     ''' <summary>
-    ''' Runs action; each message box that shows meanwhile is answered and its text collected, and
-    ''' each other modal dialog is handed once to dialog (which fills and closes it).
-    ''' </summary>
-    Private Shared Function Answering(action As Action, Optional answer As DialogResult = DialogResult.OK, Optional dialog As Action(Of Form) = Nothing) As List(Of String)
-        Dim texts As New List(Of String)
-        Dim handled As New List(Of Form)
-        Dim t As New Timer With {.Interval = 50}
-        AddHandler t.Tick, Sub()
-                               For Each f In Application.OpenForms.Cast(Of Form)().ToList()
-                                   If f.GetType().Name = "MessageBoxForm" Then
-                                       texts.Add(CStr(f.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f)))
-                                       f.DialogResult = answer
-                                   ElseIf dialog IsNot Nothing AndAlso f.Modal AndAlso Not handled.Contains(f) Then
-                                       handled.Add(f)
-                                       dialog(f)
-                                   End If
-                               Next
-                           End Sub
-        t.Start()
-        Try
-            action()
-            Application.DoEvents()
-        Finally
-            t.Dispose()
-        End Try
-        Return texts
-    End Function
-
-    ''' <summary>
     ''' Shows the form (its Load runs, and its timers, such as a filter box's first filtering, have
     ''' their turn) and hands back the named control.
     ''' </summary>
@@ -51,20 +22,8 @@ Public Class Screens1Tests
                 Threading.Thread.Sleep(10)
             End While
         End If
-        Return CType(frm.Controls.Find(name, True)(0), T)
+        Return Ctl(Of T)(frm, name)
     End Function
-
-    ''' <summary>Types a value into a bound grid cell and leaves the row, as a user does.</summary>
-    Private Shared Sub SetCell(grid As DataGridView, row As Integer, column As String, value As Object)
-        grid.Rows(row).Cells(column).Value = value
-        CType(grid.Rows(row).DataBoundItem, DataRowView).EndEdit()
-    End Sub
-
-    ''' <summary>Clicks a cell of the grid (its CellContentClick handler, as the form wires it).</summary>
-    Private Shared Sub ClickCell(frm As Form, grid As DataGridView, row As Integer, column As String)
-        Dim handler = frm.GetType().GetMethod(grid.Name & "_CellContentClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
-        handler.Invoke(frm, {grid, New DataGridViewCellEventArgs(grid.Columns(column).Index, row)})
-    End Sub
 
     Private Shared Sub AddCategory(ds As XMLStructure.TORTERIODataSource)
         ds.ExcecuteNonQuery("INSERT INTO T_DOC_CAT (CategoryID, Category, ProvidedName) VALUES (10, 'Vertraege', 'Liegenschaftsmanagement')")
@@ -80,8 +39,8 @@ Public Class Screens1Tests
         Using frm As New FDocKategorieEdit(ds)
             Dim grid = Find(Of DataGridView)(frm, "dgKat")
             Assert.Equal(1, grid.Rows.Count)
-            SetCell(grid, 0, "colCategory", "Mietvertraege")
-            Dim texts = Answering(Sub() Find(Of Button)(frm, "cmdSave").PerformClick())
+            Edit(grid, 0, "colCategory", "Mietvertraege")
+            Dim texts = Answer(DialogResult.OK, Sub() Find(Of Button)(frm, "cmdSave").PerformClick())
             Assert.Equal({"Speichern erfolgreich"}, texts)
         End Using
         Assert.Equal("Mietvertraege", ds.GetValue("SELECT Category FROM T_DOC_CAT WHERE CategoryID = 10"))
@@ -97,7 +56,7 @@ Public Class Screens1Tests
         Using frm As New FDoc(ds, PlugInManager.Instance, 10, 1, "100001", True)
             Dim grid = Find(Of DataGridView)(frm, "dgDoc")
             Assert.Equal(0, grid.Rows.Count)
-            Dim texts = Answering(Sub() Find(Of Button)(frm, "cmdDocAdd").PerformClick(),
+            Dim texts = Answer(DialogResult.OK, Sub() Find(Of Button)(frm, "cmdDocAdd").PerformClick(),
                                   dialog:=Sub(dlg)
                                               Find(Of TextBox)(dlg, "txtFile").Tag = file
                                               Find(Of TextBox)(dlg, "txtFile").Text = "Mietvertrag"
@@ -122,7 +81,7 @@ Public Class Screens1Tests
         Dim docId = FMDocuments.InsertDocument(ds, New Document With {.Key = "100001", .Category = 10, .Word = 1, .Name = "Plan", .Bezeichnung = "Plan", .Schlagwoerter = "Wartung"}, 1, Nothing)
         Using frm As New FDoc(ds, PlugInManager.Instance, 10, 1, "100001", True)
             Dim grid = Find(Of DataGridView)(frm, "dgDoc")
-            Dim texts = Answering(Sub() ClickCell(frm, grid, 0, "colEditSchlagwort"),
+            Dim texts = Answer(DialogResult.OK, Sub() ClickCell(grid, 0, "colEditSchlagwort"),
                                   dialog:=Sub(dlg)
                                               Dim list = dlg.Controls.OfType(Of CheckedListBox)().First()
                                               Assert.Equal({False, True}, Enumerable.Range(0, 2).Select(Function(i) list.GetItemChecked(i)))
@@ -144,8 +103,8 @@ Public Class Screens1Tests
         Dim shown As String = Nothing
         Using frm As New FDoc(ds, PlugInManager.Instance, 10, 1, "100001", True)
             Dim grid = Find(Of DataGridView)(frm, "dgDoc")
-            SetCell(grid, 0, "colDatErinner", "31.12.2026")
-            Dim texts = Answering(Sub() Find(Of Button)(frm, "cmdSave").PerformClick(), DialogResult.Yes,
+            Edit(grid, 0, "colDatErinner", "31.12.2026")
+            Dim texts = Answer(DialogResult.Yes, Sub() Find(Of Button)(frm, "cmdSave").PerformClick(),
                                   Sub(dlg)
                                       shown = dlg.GetType().Name
                                       dlg.DialogResult = DialogResult.Cancel
@@ -167,15 +126,15 @@ Public Class Screens1Tests
                 .ZusatzFuerInsertStatements = New Dictionary(Of String, String) From {{"Typ", "Schlagwort"}}}
             Dim grid = Find(Of DataGridView)(frm, "dgEintrag")
             Find(Of TextBox)(frm, "tbEintrag").Text = "Brandschutz"
-            Assert.Equal({"Eintrag eingefügt"}, Answering(Sub() Find(Of Button)(frm, "cmdAdd").PerformClick()))
+            Assert.Equal({"Eintrag eingefügt"}, Answer(DialogResult.OK, Sub() Find(Of Button)(frm, "cmdAdd").PerformClick()))
             Find(Of TextBox)(frm, "tbEintrag").Text = "Brandschutz"
-            Assert.Equal({"Eintrag bereits vorhanden."}, Answering(Sub() Find(Of Button)(frm, "cmdAdd").PerformClick()))
+            Assert.Equal({"Eintrag bereits vorhanden."}, Answer(DialogResult.OK, Sub() Find(Of Button)(frm, "cmdAdd").PerformClick()))
             Assert.Equal(1, grid.Rows.Count)
             Assert.Equal("Brandschutz", grid.Rows(0).Cells("colSchlagwort").Value)
 
             ' A keyword that a document carries stays.
             ds.ExcecuteNonQuery("INSERT INTO T_DOC_EXT (DocID, Schlagwoerter) VALUES (1, 'Brandschutz;Wartung')")
-            Dim deleted = Answering(Sub() ClickCell(frm, grid, 0, "colDelete"), DialogResult.Yes)
+            Dim deleted = Answer(DialogResult.Yes, Sub() ClickCell(grid, 0, "colDelete"))
             Assert.Equal("Schlagwort ist noch mindestens einem Dokument zugewiesen. " & vbCrLf & "Schlagwort kann nicht gelöscht werden.", deleted(1))
         End Using
         Assert.Equal(1, CInt(ds.GetValue("SELECT COUNT(*) FROM T_DOC_SCHLAGWORT WHERE Schlagwort = 'Brandschutz' AND Typ = 'Schlagwort' AND CRUID = 1")))
@@ -191,7 +150,7 @@ Public Class Screens1Tests
             Assert.Equal("Grundriss_EG", list.Items(0).Text)
             list.Items(0).Selected = True
             Find(Of TextBox)(frm, "txtDesc").Text = "Grundriss EG"
-            Answering(Sub() Find(Of Button)(frm, "cmdAttach").PerformClick())
+            Answer(DialogResult.OK, Sub() Find(Of Button)(frm, "cmdAttach").PerformClick())
             Assert.Equal("Vertraege", list.Items(0).SubItems(2).Text)
             Assert.Equal("Mietvertrag", list.Items(0).SubItems(3).Text)
         End Using
@@ -257,7 +216,7 @@ Public Class Screens1Tests
         Using frm As New FPersauswahl(ds, "", 10, FPersauswahl.ExternalActions.SelectAddRemove)
             Dim grid = Find(Of DataGridView)(frm, "dgAllePersonen")
             Assert.Equal(1, grid.Rows.Count)
-            Dim texts = Answering(Sub() Find(Of Button)(frm, "cmdAddExternePerson").PerformClick(),
+            Dim texts = Answer(DialogResult.OK, Sub() Find(Of Button)(frm, "cmdAddExternePerson").PerformClick(),
                                   dialog:=Sub(dlg)
                                               Find(Of TextBox)(dlg, "txtFNAMEN").Text = "Extern"
                                               Find(Of TextBox)(dlg, "txtVNAMEN").Text = "Eva"

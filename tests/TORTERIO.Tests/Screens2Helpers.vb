@@ -4,8 +4,8 @@ Imports System.Reflection
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
-''' Drives the screens of the menu "Liegenschaften" in tests: shows a form or a user control (so its Load runs),
-''' finds its controls by name and answers the message boxes its code shows.
+''' Drives the screens of the menus in tests: shows a form or a user control (so its Load runs),
+''' finds its controls by name and answers the message boxes and dialogs its code shows.
 ''' </summary>
 Friend Module Screens2Helpers
 
@@ -29,16 +29,22 @@ Friend Module Screens2Helpers
 
     ''' <summary>
     ''' Runs the action and answers every message box shown meanwhile with the given result; returns the
-    ''' texts of those message boxes.
+    ''' texts of those message boxes. Each other modal dialog is handed once to dialog (which fills and closes it).
     ''' </summary>
-    Public Function Answer(result As DialogResult, action As Action) As List(Of String)
+    Public Function Answer(result As DialogResult, action As Action, Optional dialog As Action(Of Form) = Nothing) As List(Of String)
         Dim texts As New List(Of String)
+        Dim handled As New List(Of Form)
         Dim t As New Timer With {.Interval = 50}
         AddHandler t.Tick, Sub()
                                For Each f In Application.OpenForms.Cast(Of Form)().ToList()
-                                   If f.GetType().Name = "MessageBoxForm" AndAlso f.Visible Then
-                                       texts.Add(CStr(f.GetType().GetField("msgbox_text", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(f)))
-                                       f.DialogResult = result
+                                   If f.GetType().Name = "MessageBoxForm" Then
+                                       If f.Visible Then
+                                           texts.Add(CStr(f.GetType().GetField("msgbox_text", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(f)))
+                                           f.DialogResult = result
+                                       End If
+                                   ElseIf dialog IsNot Nothing AndAlso f.Modal AndAlso Not handled.Contains(f) Then
+                                       handled.Add(f)
+                                       dialog(f)
                                    End If
                                Next
                            End Sub
