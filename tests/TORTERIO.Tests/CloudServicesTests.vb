@@ -1,7 +1,4 @@
-Imports System.Net
-Imports System.Net.Sockets
 Imports CloudServices
-Imports TORTERIO.BLL
 Imports TORTERIO.WebHost
 
 ''' <summary>
@@ -16,15 +13,9 @@ Public Class CloudServicesTests
     Private ReadOnly m_Url As String
 
     Public Sub New()
-        Dim ds = TestDatabase.Create()
-        FMWebLayer.SetPassword(ds, 1, "geheim")
-        Dim l As New TcpListener(IPAddress.Loopback, 0)
-        l.Start()
-        Dim port = CType(l.LocalEndpoint, IPEndPoint).Port
-        l.Stop()
-        m_Server = New WebServer(ds, port)
-        m_Server.Start()
-        m_Url = "http://localhost:" & port & "/RKVViewWeb/CloudServices/CloudServices/"
+        Dim host = WebHostTests.StartServer(TestDatabase.Create())
+        m_Server = host.Server
+        m_Url = "http://localhost:" & host.Port & "/RKVViewWeb/CloudServices/CloudServices/"
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose

@@ -21,15 +21,22 @@ Public Class WebHostTests
     Private ReadOnly m_Cookies As New CookieContainer
 
     Public Sub New()
-        FMWebLayer.SetPassword(m_Ds, 1, "geheim")
+        Dim host = StartServer(m_Ds)
+        m_Server = host.Server
+        m_Base = "http://localhost:" & host.Port & "/RKVViewWeb/api/"
+    End Sub
+
+    ''' <summary>Gives the first user (admin) of ds the password "geheim" and starts the host on ds at a free localhost port.</summary>
+    Friend Shared Function StartServer(ds As TORTERIODataSource) As (Server As WebServer, Port As Integer)
+        FMWebLayer.SetPassword(ds, 1, "geheim")
         Dim probe As New Sockets.TcpListener(IPAddress.Loopback, 0)
         probe.Start()
         Dim port = CType(probe.LocalEndpoint, IPEndPoint).Port
         probe.Stop()
-        m_Server = New WebServer(m_Ds, port)
-        m_Server.Start()
-        m_Base = "http://localhost:" & port & "/RKVViewWeb/api/"
-    End Sub
+        Dim server As New WebServer(ds, port)
+        server.Start()
+        Return (server, port)
+    End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
         m_Server.Stop()
@@ -147,7 +154,7 @@ Public Class WebHostTests
 
         ' As CloudServices.UploadFile sends it: the document as XML and the file as octet-stream.
         Dim bytes = Enumerable.Range(0, 5000).Select(Function(i) CByte(i * 7 Mod 256)).ToArray()
-        Dim doc = CloudServices_toTORTERIODoc("001.002", 4224, 12)
+        Dim doc = CloudServices.CloudServices.toTORTERIODoc(Nothing, "001.002", 4224, 12)
         doc.Name = "Export" : doc.Label = "Export" : doc.Ext = ".rce" : doc.SourceFile = "Export.rce"
         Dim docId = Integer.Parse(Ok("cloud/Upload", Parts("doc", doc.ToXmlString(), "file", bytes)))
 
@@ -158,13 +165,6 @@ Public Class WebHostTests
         Dim list = JArray.Parse(Ok("cloud/GetCloudDokumente?hid=001.002&cat=4224&wid=12"))
         Assert.Equal(docId, CInt(Assert.Single(list)("id")))
     End Sub
-
-    ''' <summary>The document that CloudServices.toTORTERIODoc builds (001), without data.</summary>
-    Private Shared Function CloudServices_toTORTERIODoc(hid As String, cat As Integer, wid As Integer) As Document
-        Return New Document With {.Category = cat, .Word = wid, .Firma = -1, .Key = hid, .DestFile = "Web", .Aktenzeichnung = "", .Bezeichnung = "", .Kurzinfo = "",
-                                  .Schlagwoerter = "", .Schlagwoerter2 = "", .Sub_Key_Type = "", .Sub_Key_Value = "",
-                                  .KeyType = DocumentHelper.DocumentKeyType.Human, .DataType = DocumentHelper.DocumentDataType.Xml}
-    End Function
 
     Public Shared ReadOnly Property Areas As IEnumerable(Of Object())
         Get
