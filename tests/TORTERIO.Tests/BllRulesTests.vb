@@ -33,7 +33,7 @@ Public Class BllRulesTests
         Return uid
     End Function
 
-    Private Shared Function NewAuftrag(ds As TORTERIODataSource, standort As String, Optional auftraggeber As String = Nothing, Optional uid As Integer = 1) As Integer
+    Friend Shared Function NewAuftrag(ds As TORTERIODataSource, standort As String, Optional auftraggeber As String = Nothing, Optional uid As Integer = 1) As Integer
         Dim row = FMAuftragsverwaltung.GetNextAuftrag(ds, Nothing, Nothing, uid)
         row("Bereich") = 1
         row("StatusNum") = 10

@@ -49,9 +49,7 @@ Public Class BllSqlTests
         Dim ds = TestDatabase.Create()
         ds.ExcecuteNonQuery("insert into T_FMS_PERSON (PNR, DVERNR, IDENT, AUSDAT) values ('P1', '1', 'Berger Anna', ''), ('P2', '1', 'Huber Max', '01.01.2000'), ('P3', '1', 'Alt Otto', ''), ('P4', '1', 'Fremd Eva', '')")
         Dim save = Sub(standort As String, auftraggeber As String, chdat As Date)
-                       Dim row = FMAuftragsverwaltung.GetNextAuftrag(ds)
-                       row("Bereich") = 1 : row("StatusNum") = 10 : row("Standort") = standort : row("Auftraggeber") = auftraggeber
-                       Dim id = FMAuftragsverwaltung.SaveAuftrag(ds, row, 1)
+                       Dim id = BllRulesTests.NewAuftrag(ds, standort, auftraggeber)
                        ds.ExcecuteNonQuery("update ATV_Auftrag set CHDAT = @d where ID = @id", ds.GetNewParameter("@d", chdat), ds.GetNewParameter("@id", id))
                    End Sub
         save("000001.001", "P1;P2;", Date.Now)
