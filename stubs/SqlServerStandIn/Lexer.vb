@@ -164,6 +164,12 @@ Friend Module Lexer
         Return root.Kids
     End Function
 
+    ' Object name of the parts of a dotted name: dbo.x -> x, RKV.x -> RKV.x, db.schema.x -> schema.x.
+    Public Function ObjectName(parts As IList(Of String)) As String
+        If parts.Count >= 2 AndAlso parts(parts.Count - 2).Equals("dbo", StringComparison.OrdinalIgnoreCase) Then Return parts.Last()
+        Return String.Join(".", parts.Skip(Math.Max(0, parts.Count - 2)))
+    End Function
+
     Public Function Quote(name As String) As String
         If name.Contains("]") Then Return """" & name.Replace("""", """""") & """"
         Return "[" & name & "]"

@@ -210,11 +210,7 @@ Public Class SqlStandInConnection
             i += 1
             If i < toks.Count AndAlso toks(i - 1).Name IsNot Nothing AndAlso Not toks(i).IsOp(".") Then Exit While
         End While
-        If parts.Count >= 2 AndAlso parts(parts.Count - 2).Equals("dbo", StringComparison.OrdinalIgnoreCase) Then
-            name = parts.Last()
-        Else
-            name = String.Join(".", parts.Skip(Math.Max(0, parts.Count - 2)))
-        End If
+        name = ObjectName(parts)
         Return i
     End Function
 
@@ -553,8 +549,7 @@ Public Class SqlStandInCommand
             For Each p As DbParameter In _params
                 If p.Direction <> ParameterDirection.ReturnValue Then named(p.ParameterName.TrimStart("@"c)) = rn.Vars(p.ParameterName.TrimStart("@"c)).Value
             Next
-            Dim toks = Lexer.Tokenize(CommandText).Where(Function(t) t.Name IsNot Nothing).Select(Function(t) t.Text).ToList()
-            Dim name = If(toks.Count >= 2 AndAlso toks(toks.Count - 2).Equals("dbo", StringComparison.OrdinalIgnoreCase), toks.Last(), String.Join(".", toks.Skip(Math.Max(0, toks.Count - 2))))
+            Dim name = ObjectName(Lexer.Tokenize(CommandText).Where(Function(t) t.Name IsNot Nothing).Select(Function(t) t.Text).ToList())
             Dim sp = rn.CallProcedure(name, New List(Of Object), named)
             Dim rt = _conn.GetRoutine(name)
             For Each p As DbParameter In _params

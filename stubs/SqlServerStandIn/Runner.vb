@@ -435,8 +435,7 @@ Friend Class Runner
             If n(i).Name IsNot Nothing Then parts.Add(n(i).Text)
             i += 1
         End While
-        Dim name = If(parts.Count >= 2 AndAlso parts(parts.Count - 2).Equals("dbo", StringComparison.OrdinalIgnoreCase), parts.Last(),
-                      String.Join(".", parts.Skip(Math.Max(0, parts.Count - 2))))
+        Dim name = ObjectName(parts)
         Dim positional As New List(Of Object), named As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
         Dim outs As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
         Dim k = 0

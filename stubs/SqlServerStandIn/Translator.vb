@@ -124,11 +124,7 @@ Friend Class Translator
     ' Object name of a dotted name: dbo.x -> x, RKV.x -> RKV.x, db.schema.x -> schema.x, tempdb..#t -> #t.
     Private Function ObjName(parts As List(Of Tok)) As String
         If parts.Contains(Nothing) Then Return parts.Last().Text
-        Dim names = parts.Select(Function(p) p.Text).ToList()
-        If names.Count >= 3 Then names = names.Skip(names.Count - 2).ToList()
-        If names.Count = 1 Then Return names(0)
-        If names(0).Equals("dbo", StringComparison.OrdinalIgnoreCase) Then Return names(1)
-        Return names(0) & "." & names(1)
+        Return ObjectName(parts.Select(Function(p) p.Text).ToList())
     End Function
 
     ' Name of a table reference at i (dotted name, #temp or @table variable); returns the index after it.
