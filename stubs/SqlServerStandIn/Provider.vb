@@ -359,20 +359,20 @@ Public Class SqlStandInTransaction
     End Property
 
     Public Overrides Sub Commit()
-        If _done Then Throw New InvalidOperationException("This transaction has completed; it is no longer usable.")
-        _done = True
-        If _conn.TranCount > 0 Then
-            _conn.TranCount = 0
-            _conn.ExecRaw("COMMIT")
-        End If
+        Finish("COMMIT")
     End Sub
 
     Public Overrides Sub Rollback()
+        Finish("ROLLBACK")
+    End Sub
+
+    ' COMMIT or ROLLBACK of the whole transaction, however deep BEGIN TRAN has nested it since.
+    Private Sub Finish(word As String)
         If _done Then Throw New InvalidOperationException("This transaction has completed; it is no longer usable.")
         _done = True
         If _conn.TranCount > 0 Then
             _conn.TranCount = 0
-            _conn.ExecRaw("ROLLBACK")
+            _conn.ExecRaw(word)
         End If
     End Sub
 
