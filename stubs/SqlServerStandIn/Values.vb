@@ -92,6 +92,16 @@ Friend Module Values
         Throw New InvalidCastException("Error converting data type nvarchar to numeric: '" & Convert.ToString(v, Inv) & "'")
     End Function
 
+    ' BIT: 'true'/'false' as text, else a number that is not 0.
+    Private Function ToBool(v As Object) As Boolean
+        If TypeOf v Is String Then
+            Dim s = CStr(v).Trim()
+            If s.Equals("true", StringComparison.OrdinalIgnoreCase) Then Return True
+            If s.Equals("false", StringComparison.OrdinalIgnoreCase) Then Return False
+        End If
+        Return ToDbl(v) <> 0
+    End Function
+
     Public Function AsText(v As Object) As String
         If TypeOf v Is Double Then Return CDbl(v).ToString("R", Inv)
         If TypeOf v Is Byte() Then Return Encoding.Unicode.GetString(CType(v, Byte()))
@@ -167,12 +177,7 @@ Friend Module Values
         Try
             Select Case True
                 Case t Is GetType(Boolean)
-                    If TypeOf v Is String Then
-                        Dim s = CStr(v).Trim()
-                        If s.Equals("true", StringComparison.OrdinalIgnoreCase) Then Return True
-                        If s.Equals("false", StringComparison.OrdinalIgnoreCase) Then Return False
-                    End If
-                    Return ToDbl(v) <> 0
+                    Return ToBool(v)
                 Case t Is GetType(Date)
                     If TypeOf v Is String AndAlso CStr(v).Trim() = "" Then Return New Date(1900, 1, 1)
                     Return AsDate(v)
@@ -217,12 +222,7 @@ Friend Module Values
                 Case "INT", "INTEGER", "BIGINT", "SMALLINT", "TINYINT"
                     Return ToLong(v)
                 Case "BIT"
-                    If TypeOf v Is String Then
-                        Dim s = CStr(v).Trim()
-                        If s.Equals("true", StringComparison.OrdinalIgnoreCase) Then Return 1L
-                        If s.Equals("false", StringComparison.OrdinalIgnoreCase) Then Return 0L
-                    End If
-                    Return If(ToDbl(v) <> 0, 1L, 0L)
+                    Return If(ToBool(v), 1L, 0L)
                 Case "FLOAT", "REAL", "DOUBLE"
                     Return ToDbl(v)
                 Case "DECIMAL", "NUMERIC", "MONEY", "SMALLMONEY"
