@@ -136,7 +136,10 @@ Namespace DGVPrinterHelper
             Dim cellFont = If(m_Grid.DefaultCellStyle.Font, m_Grid.Font)
             If PrintColumnHeaders Then
                 Dim headerFont = If(m_Grid.ColumnHeadersDefaultCellStyle.Font, cellFont)
-                y += DrawRow(g, m_Columns.Select(Function(c) c.HeaderText).ToArray, headerFont, area.Left, y, widths, HeaderCellAlignment, True)
+                Dim headers = m_Columns.Select(Function(c) c.HeaderText).ToArray
+                Dim headerHeight = RowHeight(g, headers, headerFont, widths)
+                DrawRow(g, headers, headerFont, area.Left, y, widths, headerHeight, HeaderCellAlignment, True)
+                y += headerHeight
             End If
 
             While m_NextRow < m_Rows.Count
@@ -144,7 +147,7 @@ Namespace DGVPrinterHelper
                 Dim texts = m_Columns.Select(Function(c) Convert.ToString(row.Cells(c.Index).FormattedValue)).ToArray
                 Dim h = RowHeight(g, texts, cellFont, widths)
                 If y + h > bottom AndAlso y > area.Top + 1 AndAlso m_NextRow > 0 AndAlso h < bottom - area.Top Then Exit While
-                DrawRow(g, texts, cellFont, area.Left, y, widths, StringAlignment.Near, False)
+                DrawRow(g, texts, cellFont, area.Left, y, widths, h, StringAlignment.Near, False)
                 y += h
                 m_NextRow += 1
             End While
@@ -161,8 +164,8 @@ Namespace DGVPrinterHelper
             Return h
         End Function
 
-        Private Function DrawRow(g As Graphics, texts As String(), font As Font, x As Single, y As Single, widths As Single(), align As StringAlignment, bold As Boolean) As Single
-            Dim h = RowHeight(g, texts, font, widths)
+        ''' <summary>Draws a row at the height that RowHeight gave for it.</summary>
+        Private Sub DrawRow(g As Graphics, texts As String(), font As Font, x As Single, y As Single, widths As Single(), h As Single, align As StringAlignment, bold As Boolean)
             Using fmt As New StringFormat(CellFormatFlags) With {.Alignment = align, .LineAlignment = StringAlignment.Center, .Trimming = StringTrimming.EllipsisCharacter},
                   f As New Font(font, If(bold, FontStyle.Bold, font.Style))
                 For i = 0 To texts.Length - 1
@@ -173,8 +176,7 @@ Namespace DGVPrinterHelper
                     x += widths(i)
                 Next
             End Using
-            Return h
-        End Function
+        End Sub
 
         Private Function DrawText(g As Graphics, text As String, font As Font, r As RectangleF, align As StringAlignment, flags As StringFormatFlags) As Single
             Using fmt As New StringFormat(flags) With {.Alignment = align}
