@@ -246,7 +246,7 @@ Friend Class Translator
     Private Shared Function ItemKey(it As FromItem) As String
         If it.Alias IsNot Nothing Then Return it.Alias
         If it.Name Is Nothing Then Return ""
-        Return If(it.Name.Contains("."), it.Name.Substring(it.Name.LastIndexOf("."c) + 1), it.Name)
+        Return it.Name.Substring(it.Name.LastIndexOf("."c) + 1)
     End Function
 
     ' Replaces alias.x by newAlias.x (also inside groups).
@@ -295,7 +295,7 @@ Friend Class Translator
             Dim fromN = Slice(n, iFrom + 1, If(iWhere > 0, iWhere, n.Count))
             Dim tName As String = Nothing
             TableName(target, 0, tName)
-            Dim key = If(tName.Contains("."), tName.Substring(tName.LastIndexOf("."c) + 1), tName)
+            Dim key = tName.Substring(tName.LastIndexOf("."c) + 1)
             Dim fi = FromItems(fromN)
             Dim hit = fi.FirstOrDefault(Function(f) String.Equals(ItemKey(f), key, StringComparison.OrdinalIgnoreCase) AndAlso f.Name IsNot Nothing)
             If hit Is Nothing Then
@@ -342,7 +342,7 @@ Friend Class Translator
         Else
             Dim iWhere = FindTop(n, "WHERE", iFrom)
             Dim fromN = Slice(n, iFrom + 1, If(iWhere > 0, iWhere, n.Count))
-            Dim key = If(tName.Contains("."), tName.Substring(tName.LastIndexOf("."c) + 1), tName)
+            Dim key = tName.Substring(tName.LastIndexOf("."c) + 1)
             Dim hit = FromItems(fromN).FirstOrDefault(Function(f) String.Equals(ItemKey(f), key, StringComparison.OrdinalIgnoreCase) AndAlso f.Name IsNot Nothing)
             If hit Is Nothing Then Throw NeedNot("DELETE ... FROM without the target in the FROM clause")
             Dim o As New List(Of Tok) From {W("DELETE"), W("FROM")}
