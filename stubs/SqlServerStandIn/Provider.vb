@@ -210,11 +210,7 @@ Public Class SqlStandInConnection
             i += 1
             If i < toks.Count AndAlso toks(i - 1).Name IsNot Nothing AndAlso Not toks(i).IsOp(".") Then Exit While
         End While
-        If parts.Count >= 2 AndAlso parts(parts.Count - 2).Equals("dbo", StringComparison.OrdinalIgnoreCase) Then
-            name = parts.Last()
-        Else
-            name = String.Join(".", parts.Skip(Math.Max(0, parts.Count - 2)))
-        End If
+        name = ObjectName(parts)
         Return i
     End Function
 
@@ -363,20 +359,20 @@ Public Class SqlStandInTransaction
     End Property
 
     Public Overrides Sub Commit()
-        If _done Then Throw New InvalidOperationException("This transaction has completed; it is no longer usable.")
-        _done = True
-        If _conn.TranCount > 0 Then
-            _conn.TranCount = 0
-            _conn.ExecRaw("COMMIT")
-        End If
+        Finish("COMMIT")
     End Sub
 
     Public Overrides Sub Rollback()
+        Finish("ROLLBACK")
+    End Sub
+
+    ' COMMIT or ROLLBACK of the whole transaction, however deep BEGIN TRAN has nested it since.
+    Private Sub Finish(word As String)
         If _done Then Throw New InvalidOperationException("This transaction has completed; it is no longer usable.")
         _done = True
         If _conn.TranCount > 0 Then
             _conn.TranCount = 0
-            _conn.ExecRaw("ROLLBACK")
+            _conn.ExecRaw(word)
         End If
     End Sub
 
@@ -553,8 +549,7 @@ Public Class SqlStandInCommand
             For Each p As DbParameter In _params
                 If p.Direction <> ParameterDirection.ReturnValue Then named(p.ParameterName.TrimStart("@"c)) = rn.Vars(p.ParameterName.TrimStart("@"c)).Value
             Next
-            Dim toks = Lexer.Tokenize(CommandText).Where(Function(t) t.Name IsNot Nothing).Select(Function(t) t.Text).ToList()
-            Dim name = If(toks.Count >= 2 AndAlso toks(toks.Count - 2).Equals("dbo", StringComparison.OrdinalIgnoreCase), toks.Last(), String.Join(".", toks.Skip(Math.Max(0, toks.Count - 2))))
+            Dim name = ObjectName(Lexer.Tokenize(CommandText).Where(Function(t) t.Name IsNot Nothing).Select(Function(t) t.Text).ToList())
             Dim sp = rn.CallProcedure(name, New List(Of Object), named)
             Dim rt = _conn.GetRoutine(name)
             For Each p As DbParameter In _params
