@@ -32,7 +32,10 @@ Public Module Program
     Public Sub SetupDatabase(ds As TORTERIODataSource, adminPassword As String)
         Dim folder = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "db")
         For Each script In {"schema.sql", "functions.sql", "firstlogin.sql"}
-            ds.ExcecuteNonQuery(IO.File.ReadAllText(IO.Path.Combine(folder, script)))
+            ' Batch by batch (a batch ends at a line "GO"), so that SQL Server's own provider runs them too.
+            For Each batch In Text.RegularExpressions.Regex.Split(IO.File.ReadAllText(IO.Path.Combine(folder, script)), "^\s*GO\s*$", Text.RegularExpressions.RegexOptions.Multiline Or Text.RegularExpressions.RegexOptions.IgnoreCase)
+                If batch.Trim() <> "" Then ds.ExcecuteNonQuery(batch)
+            Next
         Next
         TORTERIO.BLL.FMWebLayer.SetPassword(ds, 1, adminPassword)
         Console.WriteLine("Datenbank angelegt; Benutzer admin")

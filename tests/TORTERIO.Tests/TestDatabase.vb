@@ -21,10 +21,7 @@ Public NotInheritable Class TestDatabase
     Private Shared Function CreateTemplate() As String
         Dim file = NewFileName()
         Dim ds As New TORTERIODataSource("template", Provider, "Data Source=" & file)
-        Dim folder = IO.Path.Combine(IO.Path.GetDirectoryName(GetType(TestDatabase).Assembly.Location), "db")
-        For Each script In {"schema.sql", "functions.sql", "firstlogin.sql"}
-            ds.ExcecuteNonQuery(IO.File.ReadAllText(IO.Path.Combine(folder, script)))
-        Next
+        TORTERIO.WebHost.Program.CreateDatabase(ds, IO.Path.Combine(IO.Path.GetDirectoryName(GetType(TestDatabase).Assembly.Location), "db"))
         ds.CloseConnection()
         Return file
     End Function
